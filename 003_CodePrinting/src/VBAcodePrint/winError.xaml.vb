@@ -1,0 +1,4 @@
+Namespace VBAcodePrint
+Partial Class ErrorReportWindow
+End Class
+End Namespace
