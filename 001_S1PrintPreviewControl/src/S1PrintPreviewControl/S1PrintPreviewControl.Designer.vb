@@ -1,4 +1,4 @@
-Namespace S1PrintPreviewControl
+Namespace BelveNex.PrintPreview
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class S1PrintPreviewControl
     Inherits System.Windows.Forms.UserControl

@@ -4,7 +4,7 @@ Imports C1.C1Preview
 Imports C1.C1Preview.Export
 Imports C1.Win.C1Preview
 
-Namespace S1PrintPreviewControl
+Namespace BelveNex.PrintPreview
 Partial Public Class S1PrintPreviewControl
 
     Friend WithEvents PageSetupDialog1 As System.Windows.Forms.PageSetupDialog
@@ -25,6 +25,17 @@ Partial Public Class S1PrintPreviewControl
     ''' </summary>
     Private SelectedRenderObject As RenderObject = Nothing
     Private SelectionPen As System.Drawing.Pen = Nothing
+
+    ''' <summary>
+    ''' The Save dialog's filter; its order gives the FilterIndex that Save reads: 1 is PDF, 2 is RTF.
+    ''' </summary>
+    Private Const msgSave As String = "PDF (*.pdf)|*.pdf|RTF (*.rtf)|*.rtf"
+    Private PrinterNameValue As String
+    Private ExportDirectoryValue As String
+    Private ColorModeValue As Boolean = True
+    Private LandscapeValue As Boolean
+    Private PaperKindValue As System.Drawing.Printing.PaperKind = System.Drawing.Printing.PaperKind.Custom
+    Private StatusBarVisibleValue As Boolean
 
 #Region "S1PrintPreview public objects "
 #Region "<<Events>>"
@@ -55,11 +66,15 @@ Partial Public Class S1PrintPreviewControl
     '--------------------------------------------------
     Public Event LongOperation(ByVal sender As Object, ByVal e As LongOperationEventArgs)
 
+    ' An event raised when a shown document's pages are ready in the preview
+    '--------------------------------------------------
+    Public Event PreviewReady()
+
 #End Region
 
     <System.ComponentModel.Description("Toolbar Print button click handler.")> _
     Public Sub Print_Clicked(ByVal sender As Object, ByVal e As EventArgs)
-        Print(True, s1PrintDocument.enSTYLES.standartCommon)
+        Print(True, PrinterName)
     End Sub
 
     <System.ComponentModel.Description("Toolbar Save button click handler.")> _
@@ -102,6 +117,11 @@ Partial Public Class S1PrintPreviewControl
             myPrinterSettings = New System.Drawing.Printing.PrinterSettings
 
             myPrinterSettings.PrinterName = PrinterName
+            myPrinterSettings.DefaultPageSettings.Color = ColorMode
+            myPrinterSettings.DefaultPageSettings.Landscape = Landscape
+            For Each size As System.Drawing.Printing.PaperSize In myPrinterSettings.PaperSizes
+                If size.Kind = PaperKInd Then myPrinterSettings.DefaultPageSettings.PaperSize = size
+            Next
 
             ' IsValid is False when the name matches no installed printer.
             IsPrinterInstalled = myPrinterSettings.IsValid
@@ -129,6 +149,13 @@ Partial Public Class S1PrintPreviewControl
     End Sub
     'END OF PRINT SUB
 
+    ''' <summary>
+    ''' Prints the document in the preview on the printer named by PrinterName.
+    ''' </summary>
+    Public Sub Print(ByVal ShowPrintSetupDialog As Boolean)
+        Print(ShowPrintSetupDialog, PrinterName)
+    End Sub
+
     '---------------------------
     ' Save the document.
     ' Parameters:
@@ -148,13 +175,14 @@ Partial Public Class S1PrintPreviewControl
         vCurrentPreview = My.Resources.Exporting
         IsReserved = False
         Try
-            BasPrintPreviewMain.bootstrap.Configure(My.Resources.SaveSource, My.Resources.SaveModule, My.Resources.SaveAction)
+            BasPrintPreviewMain._activePreviewHost.Configure(My.Resources.SaveSource, My.Resources.SaveModule, My.Resources.SaveAction)
             vMySaveFileDialog = New System.Windows.Forms.SaveFileDialog()
             With CType(vMySaveFileDialog, System.Windows.Forms.SaveFileDialog)
                 ' Personal is the user's documents folder, so dialogs open in its reports
                 ' subfolder.
                 .InitialDirectory = IO.Path.Combine(System.Environment.GetFolderPath _
                 (System.Environment.SpecialFolder.Personal), My.Resources.reports)
+                If Not String.IsNullOrEmpty(ExportDirectory) Then .InitialDirectory = ExportDirectory
                 .FileName = ExportFileNameValue
                 .Filter = msgSave
                 .Title = My.Resources.SaveTitle
@@ -195,7 +223,7 @@ Partial Public Class S1PrintPreviewControl
                             objPagesExporter.Security.AllowCopyContent = False
                             objPagesExporter.Security.AllowEditContent = False
                             objPagesExporter.Security.AllowPrint = False
-                            objPagesExporter.Security.OwnerPassword = BasPrintPreviewMain.TransformText("<pdf-owner-password>")
+                            objPagesExporter.Security.OwnerPassword = BasPrintPreviewMain.ConvertLegacyCharset("<pdf-owner-password>")
                         Else
                             objPagesExporter.Security.AllowCopyContent = True
                             objPagesExporter.Security.AllowEditContent = True
@@ -256,12 +284,12 @@ Partial Public Class S1PrintPreviewControl
 
         Dim lStrErrSource As String = My.Resources.Initialise
         Try
-            BasPrintPreviewMain.bootstrap.Configure(My.Resources.S1PrintPreviewCotrol, My.Resources.PrintPreviewControl, My.Resources.ReadingComponent)
+            BasPrintPreviewMain._activePreviewHost.Configure(My.Resources.S1PrintPreviewCotrol, My.Resources.PrintPreviewControl, My.Resources.ReadingComponent)
 
             ' The Graphics is kept in a module field. Document units are 1/300 inch, so 300 units
             ' measure one inch.
-            BasPrintPreviewMain.graphics = PrintPreviewControl.CreateGraphics()
-            BasPrintPreviewMain.graphics.PageUnit = Drawing.GraphicsUnit.Document
+            BasPrintPreviewMain._previewGraphics = PrintPreviewControl.CreateGraphics()
+            BasPrintPreviewMain._previewGraphics.PageUnit = Drawing.GraphicsUnit.Document
 
             With PrintPreviewControl
                 .NavigationPanelVisible = True
@@ -269,6 +297,7 @@ Partial Public Class S1PrintPreviewControl
                 .PreviewPane.MouseMode = CType(1, MouseModeEnum)
                 .PreviewPane.AntiAliased = True
                 .PreviewPane.CompatibilityOptions.UseGdiPlusTextRendering = True
+                AddHandler .PreviewPane.Paint, AddressOf S1PrintPreviewControl_Paint
             End With
 
             ' The outline view sits nested inside the navigation panel, so the search is
@@ -282,7 +311,7 @@ Partial Public Class S1PrintPreviewControl
             End If
         Catch ex As Exception
             ' A failure is reported, but the control is still created.
-            ShowError(ex, lStrErrSource)
+            ShowException(ex, lStrErrSource)
         End Try
     End Sub
 
@@ -366,6 +395,7 @@ Partial Public Class S1PrintPreviewControl
     Public Sub ShowDocument(ByVal doc As Object)
         ' The document is set before the toolbar handlers are hooked.
         PrintPreviewControl.Document = doc
+        MultiDocument = TryCast(doc, S1MultiDocument)
         ' Remove before Add keeps exactly one handler per button however often ShowDocument is
         ' called; removing a handler that is not attached does nothing.
         RemoveHandler PrintPreviewControl.ToolBars.File.Print.Click, AddressOf Print_Clicked
@@ -374,10 +404,129 @@ Partial Public Class S1PrintPreviewControl
         AddHandler PrintPreviewControl.ToolBars.File.Save.Click, AddressOf Save_Clicked
         PrintPreviewControl.ToolBars.File.Print.Tag = Nothing
         PrintPreviewControl.ToolBars.File.Save.Tag = Nothing
+        RaiseEvent PreviewReady()
     End Sub
     'END OF SHOWDOCUMENT
 
 #Region "<< Properties >>"
+    Public ReadOnly Property PreviewPane() As C1.Win.C1Preview.C1PreviewPane
+        Get
+            Return PrintPreviewControl.PreviewPane
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The width of the navigation panel that holds the outline tab, in pixels.
+    ''' </summary>
+    Public Property PreviewOutlineTabWidth() As Integer
+        Get
+            Return PrintPreviewControl.NavigationPanel.Width
+        End Get
+        Set(ByVal value As Integer)
+            PrintPreviewControl.NavigationPanel.Width = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The printer that Print uses.
+    ''' </summary>
+    Public Property PrinterName() As String
+        Get
+            Return PrinterNameValue
+        End Get
+        Set(ByVal value As String)
+            PrinterNameValue = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Enables the toolbar's Print button.
+    ''' </summary>
+    Public WriteOnly Property AllowPrint() As Boolean
+        Set(ByVal value As Boolean)
+            PrintPreviewControl.ToolBars.File.Print.Enabled = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Enables the toolbar's Save button.
+    ''' </summary>
+    Public WriteOnly Property AllowSave() As Boolean
+        Set(ByVal value As Boolean)
+            PrintPreviewControl.ToolBars.File.Save.Enabled = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Print in colour (True) or in black and white.
+    ''' </summary>
+    Public Property ColorMode() As Boolean
+        Get
+            Return ColorModeValue
+        End Get
+        Set(ByVal value As Boolean)
+            ColorModeValue = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The folder that the Save dialog opens in; Nothing or empty for the reports folder.
+    ''' </summary>
+    Public Property ExportDirectory() As String
+        Get
+            Return ExportDirectoryValue
+        End Get
+        Set(ByVal value As String)
+            ExportDirectoryValue = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Print in landscape.
+    ''' </summary>
+    Public Property Landscape() As Boolean
+        Get
+            Return LandscapeValue
+        End Get
+        Set(ByVal value As Boolean)
+            LandscapeValue = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The paper that Print picks on the printer, where the printer has it.
+    ''' </summary>
+    Public Property PaperKInd() As System.Drawing.Printing.PaperKind
+        Get
+            Return PaperKindValue
+        End Get
+        Set(ByVal value As System.Drawing.Printing.PaperKind)
+            PaperKindValue = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The multi-document shown, whose busy state and progress this control passes on.
+    ''' </summary>
+    Public Property S1MultiDocument() As S1MultiDocument
+        Get
+            Return MultiDocument
+        End Get
+        Set(ByVal value As S1MultiDocument)
+            MultiDocument = value
+            PrintPreviewControl.Document = value
+        End Set
+    End Property
+
+    Public Property StatusBarVisible() As Boolean
+        Get
+            Return StatusBarVisibleValue
+        End Get
+        Set(ByVal value As Boolean)
+            StatusBarVisibleValue = value
+        End Set
+    End Property
+
     Public Property ZoomFactor() As Double
         Get
             ZoomFactor = PrintPreviewControl.PreviewPane.ZoomFactor
@@ -460,6 +609,7 @@ Partial Public Class S1PrintPreviewControl
         End Get
         Set(ByVal Value As S1MultiDocument)
             PrintPreviewControl.Document = Value
+            MultiDocument = Value
         End Set
     End Property
 
@@ -503,8 +653,7 @@ Partial Public Class S1PrintPreviewControl
     End Property
 #End Region
 
-    Private Sub S1PrintPreviewControl_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) _
-    Handles PrintPreviewControl.PreviewPane.Paint
+    Private Sub S1PrintPreviewControl_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
         ' Nothing is drawn until an outline item has been selected.
         If SelectedRenderObject Is Nothing Then
             Exit Sub

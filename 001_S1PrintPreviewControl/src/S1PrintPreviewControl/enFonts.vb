@@ -1,6 +1,6 @@
 Option Explicit On
 
-Namespace S1PrintPreviewControl
+Namespace BelveNex.PrintPreview
 
 ''' <summary>
 ''' Every member has an explicit value, so the order of this list means nothing and gaps between
@@ -65,6 +65,10 @@ Public Enum enFONTS
     TOKEN_STRING = 107
     TOKEN_STRING_C____VERBATIM_ = 108
     TOKEN_TABLE_OF_CONTENTS = 203
+    TOKEN_CODE_HEADER = 204
+    TOKEN_CODE_FOOTER = 205
+    TOKEN_PAGE_FOOTER = 206
+    TOKEN_SOURCE_CODE = 207
     TOKEN_TEXT = 114
     TOKEN_USER_TYPES = 131
     TOKEN_USER_TYPES_DELEGATES_ = 132
@@ -122,6 +126,17 @@ Public Enum enFONTS
     TOKEN_MAIN_HEADER = 190
     TOKEN_SUB_HEADER = 191
     TOKEN_COLUMN_HEADER = 192
+
+    ''' <summary>
+    ''' Fonts that the add-in asks for by name take 210 to 216.
+    ''' </summary>
+    en_Code_Comment = 210
+    Summary_Details = 211
+    PrintPreviewText_12_Bold = 212
+    BasicPrintFont = 213
+    LineNumberFont = 214
+    SourceCode = 215
+    Code = 216
 
     'End of line
     TOKEN_EOL = 900

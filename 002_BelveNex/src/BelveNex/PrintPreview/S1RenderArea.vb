@@ -41,6 +41,28 @@ Public Class S1RenderArea
         End Set
     End Property
 
+    ''' <summary>
+    ''' The width that text is measured against, in inches: the page's width inside its margins.
+    ''' </summary>
+    Public ReadOnly Property InchWidth() As Double
+        Get
+            With m_S1PrintDocument.PageLayout.PageSettings
+                Return .Width.ConvertUnit(UnitTypeEnum.Inch) - .LeftMargin.ConvertUnit(UnitTypeEnum.Inch) - .RightMargin.ConvertUnit(UnitTypeEnum.Inch)
+            End With
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The height that text is measured against, in inches: the page's height inside its margins.
+    ''' </summary>
+    Public ReadOnly Property InchHeight() As Double
+        Get
+            With m_S1PrintDocument.PageLayout.PageSettings
+                Return .Height.ConvertUnit(UnitTypeEnum.Inch) - .TopMargin.ConvertUnit(UnitTypeEnum.Inch) - .BottomMargin.ConvertUnit(UnitTypeEnum.Inch)
+            End With
+        End Get
+    End Property
+
 #End Region
 
     Public Sub New()

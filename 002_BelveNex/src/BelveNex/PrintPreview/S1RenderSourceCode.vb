@@ -420,7 +420,7 @@ Public Class S1RenderSourceCode
 
     Public WriteOnly Property Trace() As Boolean
         Set(ByVal Value As Boolean)
-            BasPrintPreviewMain._activePreviewHost.TraceState = Value
+            BasPrintPreviewMain._activePreviewHost.LoggingEnabled = Value
         End Set
     End Property
 
@@ -547,7 +547,7 @@ Public Class S1RenderSourceCode
 
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.trc(StringResources.GetString(2779), StringResources.GetString(2816), "")
+            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(2816), "")
 
             Dim ExtentOfLine As Double = 0
             Dim ExtentOfExisting As Double = 0
@@ -634,7 +634,7 @@ Public Class S1RenderSourceCode
 
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.trc(StringResources.GetString(2779), StringResources.GetString(2816), "")
+            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(2816), "")
 
             Dim ExtentOfLine As Double = 0
             Dim ExtentOfExisting As Double = 0
@@ -781,7 +781,7 @@ Public Class S1RenderSourceCode
 
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.trc(StringResources.GetString(2779), StringResources.GetString(2843), "")
+            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(2843), "")
 
             Dim extentOfTextLine As Double = 0
             Dim extnetOfExistingLine As Double = 0
@@ -1255,7 +1255,7 @@ Public Class S1RenderSourceCode
     Public Sub MergeTextColumns()
 
         Dim s As String = ""
-        BasPrintPreviewMain._activePreviewHost.trc(StringResources.GetString(2779), StringResources.GetString(3199), "")
+        BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(3199), "")
 
         Dim Padding As Integer = 0
         If mIndentLeft Then Padding = 1
@@ -1289,7 +1289,7 @@ Public Class S1RenderSourceCode
     Public Sub NewPage()
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.trc(StringResources.GetString(2779), StringResources.GetString(3232), "")
+            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(3232), "")
 
             ' Check status of page
             If mCurrentRowIndex > 0 Then
@@ -1305,7 +1305,7 @@ Public Class S1RenderSourceCode
     Private Sub SetupNextLine()
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.trc(StringResources.GetString(2779), StringResources.GetString(3247), "")
+            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(3247), "")
 
             ' Each source line takes two table rows, so row indexes step by 2. The first line
             ' after CreateLineTable lands on row 3, leaving row 0 for the label header.
@@ -1357,7 +1357,7 @@ Public Class S1RenderSourceCode
     Public Sub RenderImageInTextArea(ByVal Filename As String)
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.trc(StringResources.GetString(2779), StringResources.GetString(3280), "")
+            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(3280), "")
 
             Dim arCodeField As C1.C1Preview.RenderArea = New C1.C1Preview.RenderArea
             Dim cImage As C1.C1Preview.RenderImage = New C1.C1Preview.RenderImage()
@@ -1387,7 +1387,7 @@ Public Class S1RenderSourceCode
     Public Sub RenderOutlineMarker(ByVal OutlineKind As BasPrintPreviewMain.enOutlineKind)
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.trc(StringResources.GetString(2779), StringResources.GetString(3323), "")
+            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(3323), "")
 
             ' All the outline shapes are created together, so checking any one of them is enough
             ' to know whether setup has run.
