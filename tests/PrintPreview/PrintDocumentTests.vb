@@ -5,20 +5,98 @@ Namespace PrintPreview
 
     Public Class PrintDocumentTests
 
+        Private Shared Function TextOf(ByVal ro As RenderObject) As String
+            Return CType(ro, RenderText).Text
+        End Function
+
         <Fact>
         Public Sub DocumentsCombineInAMultiDocumentAndGenerateTheirPages()
             Dim first As New S1PrintDocument()
             first.Body.Children.Add(New RenderText("Sub Main()"))
+            Dim breakBefore As New RenderText("End Sub")
+            breakBefore.BreakBefore = BreakEnum.Page
+            first.Body.Children.Add(breakBefore)
             Dim second As New S1PrintDocument()
-            second.Body.Children.Add(New RenderText("End Sub"))
+            second.Body.Children.Add(New RenderText("Option Explicit"))
             Dim multi As New S1MultiDocument()
             multi.AddDocument(first, False)
-            multi.AddDocument(second, False)
+            multi.AddDocument(second, 0, True)
 
             multi.Generate()
 
-            Assert.Equal(2, multi.Items.Count)
             Assert.True(multi.Ready)
+            Assert.Same(second, multi.Items(0).Document)
+            Assert.Equal(1, second.PageCount)
+            Assert.Equal(2, first.PageCount)
+            ' EnsureEvenPages appends the two empty objects that pad the document to an even page.
+            Assert.Equal(3, second.Body.Children.Count)
+        End Sub
+
+        <Fact>
+        Public Sub ParagraphsAreLaidIntoTheAreaWithTheirStyleAndPadding()
+            Dim doc As New S1PrintDocument()
+            Dim area As New S1RenderArea(doc)
+            Dim bold As Style = doc.Style.Children.Add()
+            bold.FontBold = True
+
+            Dim ro As RenderObject = area.Paragraph("Public Sub Run()", bold, New Unit(0.5, UnitTypeEnum.Inch))
+
+            Assert.Same(ro, area.Children(0))
+            Assert.Equal("Public Sub Run()", TextOf(ro))
+            Assert.True(ro.Style.FontBold)
+            Assert.Equal(0.5, ro.Style.Padding.Left.ConvertUnit(UnitTypeEnum.Inch))
+        End Sub
+
+        <Fact>
+        Public Sub TextIsMeasuredInTwipsAndLeavesTheBodyAsItWas()
+            Dim doc As New S1PrintDocument()
+            Dim area As New S1RenderArea(doc)
+
+            Dim shortWidth As Double = area.TextWidth("Dim")
+            Dim longWidth As Double = area.TextWidth("Dim lngCounter As Long")
+
+            Assert.True(shortWidth > 0)
+            Assert.True(longWidth > shortWidth * 3)
+            Assert.True(area("Dim") > 100)
+            Assert.Equal(0, doc.Body.Children.Count)
+        End Sub
+
+        <Fact>
+        Public Sub FooterTemplateSplitsIntoThreeAlignedCells()
+            Dim doc As New S1PrintDocument()
+            Dim area As New S1RenderArea(doc)
+
+            Dim footer As RenderTable = area.CreatePageFooter("Module1|Page [[PageNo]]|2026", doc.Style)
+
+            Assert.Equal("Module1", TextOf(footer.Cells(0, 0).RenderObject))
+            Assert.Equal("Page [[PageNo]]", TextOf(footer.Cells(0, 1).RenderObject))
+            Assert.Equal(AlignHorzEnum.Right, footer.Cells(0, 2).Style.TextAlignHorz)
+            Assert.NotNull(footer.Style.Borders.Top)
+        End Sub
+
+        <Fact>
+        Public Sub FooterTemplateWithoutThreePartsGivesNoTextOrRule()
+            Dim area As New S1RenderArea(New S1PrintDocument())
+
+            Dim twoParts As RenderTable = area.CreatePageFooter("Module1|Page", Nothing)
+
+            Assert.Null(twoParts.Cells(0, 0).RenderObject)
+            Assert.Null(twoParts.Style.Borders.Top)
+        End Sub
+
+        <Fact>
+        Public Sub GridHeadingsAndDataFillTheirRows()
+            Dim doc As New S1PrintDocument()
+            Dim grid As New S1RenderGrid(doc)
+
+            grid.ColumnHeadings("Name", "!Lines")
+            grid.FillCells("Module1|42")
+
+            Assert.Equal("Name", TextOf(grid.Cells(0, 0).RenderObject))
+            Assert.Equal(90.0, grid.Cells(0, 1).RenderObject.Style.TextAngle)
+            Assert.Equal("Lines", TextOf(grid.Cells(0, 1).RenderObject))
+            Assert.Equal("Module1", TextOf(grid.Cells(1, 0).RenderObject))
+            Assert.Equal("42", TextOf(grid.Cells(1, 1).RenderObject))
         End Sub
 
     End Class

@@ -33,7 +33,8 @@ Partial Class S1PrintPreviewControl
         '
         'ImageList1
         '
-        Me.ImageList1.ImageStream = CType(resources.GetObject("ImageList1.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        ' The two list images are blank: no image file ships with the control.
+        Me.ImageList1.Images.AddRange(New System.Drawing.Image() {New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16)})
         Me.ImageList1.TransparentColor = System.Drawing.Color.Transparent
         Me.ImageList1.Images.SetKeyName(0, My.Resources.Common)
         Me.ImageList1.Images.SetKeyName(1, My.Resources.[Nothing])
@@ -87,7 +88,6 @@ Partial Class S1PrintPreviewControl
         Me.PrintPreviewControl.Text = My.Resources.newPrintPreview
         Me.PrintPreviewControl.ToolBars.Zoom.ToolTipZoomFactor = Nothing
         Me.PrintPreviewControl.ToolBars.Zoom.ZoomTool.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.PrintPreviewControl.ToolBars.Zoom.ZoomInTool, Me.PrintPreviewControl.ToolBars.Zoom.ZoomOutTool})
-        Me.PrintPreviewControl.ToolBars.Zoom.ZoomTool.Image = CType(resources.GetObject("PrintPreviewControl.ToolBars.Zoom.ZoomTool.Image"), System.Drawing.Image)
         Me.PrintPreviewControl.ToolBars.Zoom.ZoomTool.ImageTransparentColor = System.Drawing.Color.Magenta
         Me.PrintPreviewControl.ToolBars.Zoom.ZoomTool.Name = "_zoomTool"
         Me.PrintPreviewControl.ToolBars.Zoom.ZoomTool.Size = New System.Drawing.Size(32, 22)

@@ -304,7 +304,7 @@ Public Class S1RenderGrid
         Dim rt As RenderText
 
         For i = cRow To cRow + item.Length - 1
-            arrCell = Data.Split("|")
+            arrCell = item(i - cRow).Split("|")
 
             minCellIndex = mCurrentColumnIndex
 
