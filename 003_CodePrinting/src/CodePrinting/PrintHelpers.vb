@@ -1492,6 +1492,10 @@ Module PrintHelpers
     End Structure
 
     Friend Enum ErrorKind As Integer
+        ''' <summary>
+        ''' No key that the validation accepts: the value of an ErrorKind that nothing has set.
+        ''' </summary>
+        Unregistered = 0
         ErrorSix006 = 6006
         ErrorSix007 = 6007
         ErrorSix004 = 6004
