@@ -85,6 +85,17 @@ Namespace PrintPreview
         End Sub
 
         <Fact>
+        Public Sub NumericColoursAreReadAsWin32Values()
+            Dim doc As New S1PrintDocument()
+
+            Dim red As Color = doc.TranslateColor(" 255")
+            Dim blue As Color = doc.TranslateColor("16711680")
+
+            Assert.Equal(Color.Red.ToArgb(), red.ToArgb())
+            Assert.Equal(Color.Blue.ToArgb(), blue.ToArgb())
+        End Sub
+
+        <Fact>
         Public Sub GridHeadingsAndDataFillTheirRows()
             Dim doc As New S1PrintDocument()
             Dim grid As New S1RenderGrid(doc)
