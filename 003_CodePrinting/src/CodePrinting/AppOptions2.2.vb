@@ -9,9 +9,9 @@ Partial Friend Class AppOptions2
         ' Reload only if the file is over 20 seconds newer than Config's stored date, not this
         ' instance's date.
         If DateDiff(DateInterval.Second, PrintHelpers.Config.ExpiryDate, lastWrite) > 20 Then
-            PrintHelpers.Log.Write(EmbeddedStringTable.GetString(14795))
+            PrintHelpers.Log.WriteToFile(EmbeddedStringTable.GetString(14795))
             PrintHelpers.Config.LoadPrintSettings()
-            PrintHelpers.Log.Write(EmbeddedStringTable.GetString(14922))
+            PrintHelpers.Log.WriteToFile(EmbeddedStringTable.GetString(14922))
         End If
     End Sub
 

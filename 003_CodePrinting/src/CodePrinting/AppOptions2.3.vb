@@ -33,7 +33,7 @@ Namespace CodePrinting
             Dim foundPrinter As Boolean
 
             Try
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(14151), EmbeddedStringTable.GetString(14955), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(14151), EmbeddedStringTable.GetString(14955), "")
                 licenceKey = Nothing
 
                 userName = ""
@@ -48,7 +48,7 @@ Namespace CodePrinting
                 ' the copy throws, the outer Catch handles it and the method returns False.
                 If File.Exists(settingsPath) = False Then
 
-                    PrintHelpers.Log.WriteLog(String.Format(EmbeddedStringTable.GetString(14978), settingsPath))
+                    PrintHelpers.Log.LogMessage(String.Format(EmbeddedStringTable.GetString(14978), settingsPath))
 
                     ' Read-only is cleared on both files before copying, because File.Copy with
                     ' overwrite set to True fails when the destination is read-only.
@@ -254,9 +254,9 @@ Namespace CodePrinting
                     ' rebuilt from the label text and any stored name is ignored. Otherwise the
                     ' stored name wins, and the label text is used only as its default.
                     If .Left._pathValue = tempStrValue Then
-                        .Left._nameValue = PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
+                        .Left._nameValue = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
                     Else
-                        .Left._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
+                        .Left._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
                     End If
 
                     sectionName = EmbeddedStringTable.GetString(16216)
@@ -265,9 +265,9 @@ Namespace CodePrinting
                     tempStrValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16197), "", -1, -1))
 
                     If .Center._pathValue = tempStrValue Then
-                        .Center._nameValue = PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
+                        .Center._nameValue = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
                     Else
-                        .Center._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
+                        .Center._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
                     End If
 
                     sectionName = EmbeddedStringTable.GetString(16350)
@@ -276,9 +276,9 @@ Namespace CodePrinting
                     tempStrValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16197), "", -1, -1))
 
                     If .Right._pathValue = tempStrValue Then
-                        .Right._nameValue = PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
+                        .Right._nameValue = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
                     Else
-                        .Right._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
+                        .Right._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
                     End If
 
                 End With
@@ -293,9 +293,9 @@ Namespace CodePrinting
                     tempStrValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16197), "", -1, -1))
 
                     If .Left._pathValue = tempStrValue Then
-                        .Left._nameValue = PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
+                        .Left._nameValue = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
                     Else
-                        .Left._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
+                        .Left._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
                     End If
 
                     sectionName = EmbeddedStringTable.GetString(16612)
@@ -304,9 +304,9 @@ Namespace CodePrinting
                     tempStrValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16197), "", -1, -1))
 
                     If .Center._pathValue = tempStrValue Then
-                        .Center._nameValue = PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
+                        .Center._nameValue = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
                     Else
-                        .Center._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
+                        .Center._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
                     End If
 
                     sectionName = EmbeddedStringTable.GetString(16740)
@@ -315,9 +315,9 @@ Namespace CodePrinting
                     tempStrValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16197), "", -1, -1))
 
                     If .Right._pathValue = tempStrValue Then
-                        .Right._nameValue = PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
+                        .Right._nameValue = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue)
                     Else
-                        .Right._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
+                        .Right._nameValue = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(12195), PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, tempStrValue), -1, -1))
                     End If
 
                 End With

@@ -45,7 +45,7 @@ Partial Friend Class AppOptions2
         Try
 
 
-            PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(14151), EmbeddedStringTable.GetString(18684), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(14151), EmbeddedStringTable.GetString(18684), "")
 
 
             Dim logMessage As String
@@ -55,13 +55,13 @@ Partial Friend Class AppOptions2
 
             Dim parentElement As XmlElement = Nothing
 
-            PrintHelpers.Log.WriteLog(logMessage)
+            PrintHelpers.Log.LogMessage(logMessage)
 
             Dim element As XmlElement = PrintHelpers.SettingsDocument.SelectSingleNode(section)
 
             If element Is Nothing Then
 
-                PrintHelpers.Log.WriteLog(EmbeddedStringTable.GetString(18744) + section + EmbeddedStringTable.GetString(18777))
+                PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(18744) + section + EmbeddedStringTable.GetString(18777))
                 element = CreateElementPath(section, parentElement)
 
             End If
@@ -91,7 +91,7 @@ Partial Friend Class AppOptions2
 
         Catch ex As Exception
 
-            PrintHelpers.Log.WriteLog(EmbeddedStringTable.GetString(18806) + section + EmbeddedStringTable.GetString(18952) + attributeName + EmbeddedStringTable.GetString(18989) + value.ToString() +
+            PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(18806) + section + EmbeddedStringTable.GetString(18952) + attributeName + EmbeddedStringTable.GetString(18989) + value.ToString() +
                                 EmbeddedStringTable.GetString(19022) + ex.ToString())
 
         End Try

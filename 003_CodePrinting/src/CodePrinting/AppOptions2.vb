@@ -107,7 +107,7 @@ Partial Friend Class AppOptions2
         Dim message As String
         Dim result As Object = ""
         Try
-            PrintHelpers.Logger.AppendLog(EmbeddedStringTable.GetString(14151), EmbeddedStringTable.GetString(14172), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(14151), EmbeddedStringTable.GetString(14172), "")
             result = defaultValue
 
             Dim element As XmlElement
@@ -117,7 +117,7 @@ Partial Friend Class AppOptions2
                 element = PrintHelpers.SettingsDocument.SelectSingleNode(sectionPath)
             Catch ex As Exception
                 message = EmbeddedStringTable.GetString(14193) & sectionPath & EmbeddedStringTable.GetString(14238)
-                PrintHelpers.Logger.WriteLog(message)
+                PrintHelpers.Log.LogMessage(message)
                 element = Nothing
             End Try
 
@@ -378,7 +378,7 @@ Partial Friend Class AppOptions2
         Dim errorContext As String = ""
 
         Try
-            PrintHelpers.Logger.AppendLog(EmbeddedStringTable.GetString(14151), EmbeddedStringTable.GetString(14586), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(14151), EmbeddedStringTable.GetString(14586), "")
 
             Dim RegistryPath As String = Nothing
             Dim AssemblyName As String = ""

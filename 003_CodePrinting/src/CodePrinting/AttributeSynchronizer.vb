@@ -22,7 +22,7 @@ Friend Class AttributeSynchronizer
     Private Sub CheckNodes(ByVal Node As System.Xml.XmlNode, ByVal XPath As String)
         Dim FuncName As String = ""
         Try
-            PrintHelpers.Log.AppendLog(Me.ClassName, EmbeddedStringTable.GetString(19254), "")
+            PrintHelpers.Log.SetContext(Me.ClassName, EmbeddedStringTable.GetString(19254), "")
             If (Node Is Nothing) Then
                 Console.WriteLine(String.Format(EmbeddedStringTable.GetString(19289), EmbeddedStringTable.GetString(19254), XPath))
             Else
@@ -79,7 +79,7 @@ Friend Class AttributeSynchronizer
         Dim neu As System.Xml.XmlNodeList
         Dim bPosChecked As Boolean = False
         Try
-            PrintHelpers.Log.AppendLog(Me.ClassName, EmbeddedStringTable.GetString(19724), "")
+            PrintHelpers.Log.SetContext(Me.ClassName, EmbeddedStringTable.GetString(19724), "")
             If ((Not (XmlDoc Is Nothing) And Not (ObjDoc Is Nothing))) Then
                 Dim Node As System.Xml.XmlNode
                 For Each Node In NodeList
@@ -175,7 +175,7 @@ Friend Class AttributeSynchronizer
     Friend Function SyncFiles(ByVal XMLDocName As String, ByVal OutPath As String) As Boolean
         Dim FuncName As String = ""
         Try
-            PrintHelpers.Log.AppendLog(Me.ClassName, EmbeddedStringTable.GetString(19913), "")
+            PrintHelpers.Log.SetContext(Me.ClassName, EmbeddedStringTable.GetString(19913), "")
             Try
                 ' With no resolver, external DTDs and entities are not fetched while loading.
                 Me.XmlDoc.XmlResolver = Nothing

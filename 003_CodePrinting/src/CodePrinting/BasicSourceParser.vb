@@ -67,7 +67,7 @@ Friend Class BasicSourceParser
     Friend Sub TokenizeLine(ByRef lineChars() As Char, ByRef position As Integer, ByRef tokens As ArrayList, ByVal isVisible As Boolean, ByVal section As PrintHelpers.SectionKind, ByVal skipIndent As Boolean, ByVal level As Integer, ByVal indentWidth As Integer)
         Dim errorContext As String = ""
         Try
-            PrintHelpers.Logger.AppendLog(EmbeddedStringTable.GetString(23804), EmbeddedStringTable.GetString(23831), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(23804), EmbeddedStringTable.GetString(23831), "")
 
 
             Dim isFirst As Boolean = True

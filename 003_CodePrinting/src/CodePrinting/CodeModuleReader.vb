@@ -23,7 +23,7 @@ Friend Class CodeModuleReader
         Dim sResult As String = ""
 
         Try
-            PrintHelpers.Logger.AppendLog(m_SourceName, "get_ProcOfLine", "")
+            PrintHelpers.Log.SetContext(m_SourceName, "get_ProcOfLine", "")
             Dim oResult As Object
             ' The second slot is the ByRef kind; Invoke writes the returned value back into this
             ' array.
@@ -82,7 +82,7 @@ Friend Class CodeModuleReader
         Dim sContext As String = ""
 
         Try
-            PrintHelpers.Logger.AppendLog(m_SourceName, "Ermittle Sub oder Function", "")
+            PrintHelpers.Log.SetContext(m_SourceName, "Ermittle Sub oder Function", "")
             With codeModule
 
                 ' Reset first so that every False return leaves SectionNone.

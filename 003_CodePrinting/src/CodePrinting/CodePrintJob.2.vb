@@ -17,10 +17,10 @@ Partial Class CodePrintJob
 		Dim message As String = ""
 		Try
 
-			Logger.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2246), "")
+			Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2246), "")
 
             With rootDoc
-                Logger.WriteLog(EmbeddedStringTable.GetString(2281) & Trim(AppSettings.PrintSettings.PrinterName))
+                Log.LogMessage(EmbeddedStringTable.GetString(2281) & Trim(AppSettings.PrintSettings.PrinterName))
 
                 Try
                     ' A printer name that cannot be applied falls back to a fixed name rather than
@@ -30,7 +30,7 @@ Partial Class CodePrintJob
                     .Printer = EmbeddedStringTable.GetString(2300)
                 End Try
 
-                Logger.WriteLog(EmbeddedStringTable.GetString(2317) & CInt(AppSettings.PageSetup.PaperSize2))
+                Log.LogMessage(EmbeddedStringTable.GetString(2317) & CInt(AppSettings.PageSetup.PaperSize2))
 
 
                 ' A custom match keeps scanning, so a later entry with the same RawKind can still
@@ -58,12 +58,12 @@ Partial Class CodePrintJob
                     End If
                 Next
 
-                Logger.WriteLog(EmbeddedStringTable.GetString(2342) & CInt(AppSettings.PageSetup.Orientation))
+                Log.LogMessage(EmbeddedStringTable.GetString(2342) & CInt(AppSettings.PageSetup.Orientation))
 
                 .Landscape = AppSettings.PageSetup.Orientation = PaperSource.Landscape2
 
                 Dim unitType As String = AppSettings.PageSetup.Margins.Unit
-                Logger.WriteLog(EmbeddedStringTable.GetString(2371) & AppSettings.PageSetup.Margins.Top2 & unitType)
+                Log.LogMessage(EmbeddedStringTable.GetString(2371) & AppSettings.PageSetup.Margins.Top2 & unitType)
 
                 ' Each margin has its own Try, so one non-numeric value only resets that margin.
                 ' The fallback of 1440 twips is one inch.
@@ -82,7 +82,7 @@ Partial Class CodePrintJob
                     .MarginTop = New C1.C1Preview.Unit(1440, C1.C1Preview.UnitTypeEnum.Twip)
                 End Try
 
-                Logger.WriteLog(EmbeddedStringTable.GetString(2401) & AppSettings.PageSetup.Margins.Bottom & unitType)
+                Log.LogMessage(EmbeddedStringTable.GetString(2401) & AppSettings.PageSetup.Margins.Bottom & unitType)
 
                 Try
                     If unitType = EmbeddedStringTable.GetString(2396) Then
@@ -94,7 +94,7 @@ Partial Class CodePrintJob
                     .MarginBottom = New C1.C1Preview.Unit(1440, C1.C1Preview.UnitTypeEnum.Twip)
                 End Try
 
-                Logger.WriteLog(EmbeddedStringTable.GetString(2432) & AppSettings.PageSetup.Margins.Left2 & unitType)
+                Log.LogMessage(EmbeddedStringTable.GetString(2432) & AppSettings.PageSetup.Margins.Left2 & unitType)
 
                 Try
                     If unitType = EmbeddedStringTable.GetString(2396) Then
@@ -106,7 +106,7 @@ Partial Class CodePrintJob
                     .MarginLeft = New C1.C1Preview.Unit(1440, C1.C1Preview.UnitTypeEnum.Twip)
                 End Try
 
-                Logger.WriteLog(EmbeddedStringTable.GetString(2459) & AppSettings.PageSetup.Margins.Right & unitType)
+                Log.LogMessage(EmbeddedStringTable.GetString(2459) & AppSettings.PageSetup.Margins.Right & unitType)
 
                 Try
                     If unitType = EmbeddedStringTable.GetString(2396) Then
@@ -120,9 +120,9 @@ Partial Class CodePrintJob
 
                 ValidateRegistration()
 
-                Logger.WriteLog(String.Format(EmbeddedStringTable.GetString(2488), Not IsDebugMode))
+                Log.LogMessage(String.Format(EmbeddedStringTable.GetString(2488), Not IsDebugMode))
                 rootDoc.Reserved = Not IsDebugMode
-                Logger.WriteLog(EmbeddedStringTable.GetString(2543))
+                Log.LogMessage(EmbeddedStringTable.GetString(2543))
             End With
 
         Catch ae As ArithmeticException
@@ -149,7 +149,7 @@ Partial Class CodePrintJob
 		Dim message As String = ""
 		Try
 
-			Logger.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2582), "")
+			Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2582), "")
 
 			myCodePane = MyCodeModule.CodePane
 			If myCodePane Is Nothing Then
@@ -215,9 +215,9 @@ Partial Class CodePrintJob
 	Friend Sub InitializePreview(ByVal rootDoc As S1PrintDocument, ByVal prevCtrl As S1PrintPreviewControl, ByVal rndA As S1RenderArea, ByVal rndCd As S1RenderSourceCode)
 		Dim message As String = ""
 		Try
-            Logger.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(802), "")
+            Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(802), "")
 
-			Logger.WriteLog(String.Format(EmbeddedStringTable.GetString(2682), ""))
+			Log.LogMessage(String.Format(EmbeddedStringTable.GetString(2682), ""))
 			message = EmbeddedStringTable.GetString(2682)
 
 			_printDocument = rootDoc
@@ -263,7 +263,7 @@ Partial Class CodePrintJob
 
             _sourceRenderer.ShowGrid = AppSettings.ShowGrid
 
-            Logger.WriteLog(String.Format(EmbeddedStringTable.GetString(2804), ""))
+            Log.LogMessage(String.Format(EmbeddedStringTable.GetString(2804), ""))
 
             ' The explorer window is created only once and then reused by every later preview.
             If m_winSolutionExplorer Is Nothing Then
@@ -283,7 +283,7 @@ Partial Class CodePrintJob
 		' On failure the input comes back unchanged, because tmp already holds it before Replace
 		' runs.
 		Try
-            Logger.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2861), "")
+            Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2861), "")
 			tmp = tmpPath
 			tmp = tmp.Replace(EmbeddedStringTable.GetString(1510), EmbeddedStringTable.GetString(2141))
 

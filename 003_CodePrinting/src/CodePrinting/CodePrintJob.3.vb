@@ -15,7 +15,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
         Try
 
-            PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(3345), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(3345), "")
             i = 0
 
             If PrintHelpers.VbeInstance Is Nothing Then
@@ -161,7 +161,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                 ' during that call. The job then stops after writing a log entry.
                 If PrintHelpers.IsPrintingActive Then
                     PrintHelpers.CurrentOperation = PrintHelpers.OperationKind.NO_OPERATION
-                    PrintHelpers.Log.WriteLog(EmbeddedStringTable.GetString(3824))
+                    PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(3824))
                     System.Windows.Input.Mouse.OverrideCursor = Nothing
                     _isCancelled = False
                     Exit Sub
@@ -169,9 +169,9 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
                 PrintHelpers.ProcessPendingEvents()
 
-                PrintHelpers.Log.WriteLog(EmbeddedStringTable.GetString(3903) & PrintHelpers.CurrentOperation.ToString())
-                PrintHelpers.Log.WriteLog(EmbeddedStringTable.GetString(3942) & enProcWhat.ToString())
-                PrintHelpers.Log.WriteLog(EmbeddedStringTable.GetString(3965) & PrintHelpers.CurrentPrintSection.ToString())
+                PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(3903) & PrintHelpers.CurrentOperation.ToString())
+                PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(3942) & enProcWhat.ToString())
+                PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(3965) & PrintHelpers.CurrentPrintSection.ToString())
 
                 ValidateRegistration()
                 ' Reserved is set a second time so that it follows IsDebugMode as it stands after
@@ -492,7 +492,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
                     _isCancelled = False
 
-                    PrintHelpers.Log.WriteLog(String.Format(EmbeddedStringTable.GetString(4431), PrintHelpers.IsDebugMode))
+                    PrintHelpers.Log.LogMessage(String.Format(EmbeddedStringTable.GetString(4431), PrintHelpers.IsDebugMode))
 
                     Dim szExportFileName As String = ""
                     Dim szExportDirectoryName As String = ""

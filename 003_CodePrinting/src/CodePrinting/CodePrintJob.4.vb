@@ -17,7 +17,7 @@ Partial Friend Class CodePrintJob
 
         Try
 
-            PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(4615), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(4615), "")
 
             Dim lStrProjectName As String = ""
             Dim lStrLibComponentName As String = ""
@@ -88,7 +88,7 @@ Partial Friend Class CodePrintJob
 
                 ValidateRegistration()
 
-                PrintHelpers.Log.WriteLog(EmbeddedStringTable.GetString(4975))
+                PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(4975))
                 l_str_Lib_Name = EmbeddedStringTable.GetString(5006)
                 ' A new document is built for each component. The field is cleared once the
                 ' document is handed on. If an exception skips that step, PreviewDeclarations
@@ -180,7 +180,7 @@ Partial Friend Class CodePrintJob
                         ' The index is built in its own document and added without forcing a new
                         ' page.
                         Dim lIndexPosition As Integer = lIndexDocument.Body.Children.Add(_componentRenderer.BuildRenderArea(lIndexDocument))
-                        m_winSolutionExplorer.SetStatusText(PrintHelpers.Labels.GetLabel(EmbeddedStringTable.GetString(5027)))
+                        m_winSolutionExplorer.SetStatusText(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(5027)))
                         m_S1MultiDocument.AddDocument(lIndexDocument, False)
                     End If
                 End If
@@ -299,7 +299,7 @@ Partial Friend Class CodePrintJob
         lObjSolution = Nothing
 
         Try
-            PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5041), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5041), "")
 
             ' The mode is set before rendering, so the render calls see a custom selection.
             PrintHelpers.Config.ProcedureSettings.ProcessingMode = PrintHelpers.enProcessingWhat.CustomSelection

@@ -357,7 +357,7 @@ Partial Friend Class CodePrintJob
 
                             Case Else
 
-                                Dim l_Result As MsgBoxResult = PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.Translate(EmbeddedStringTable.GetString(5306)), l_sListOfComponents(CInt(l))), "", MsgBoxStyle.Critical)
+                                Dim l_Result As MsgBoxResult = PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(5306)), l_sListOfComponents(CInt(l))), "", MsgBoxStyle.Critical)
 
                                 l_lComponentList = Nothing
 

@@ -17,7 +17,7 @@ Namespace CodePrinting
    Dim oPrintRequest As PrintHelpers.PrintRequest = CType(poTreeNode.Tag, PrintHelpers.PrintRequest)
 
    Try
-    PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5315), "")
+    PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5315), "")
 
     Dim iComponentsProcessed As Integer = 0
     Dim iNoOfComponentsPerProject As Integer = 0
@@ -214,7 +214,7 @@ Namespace CodePrinting
     PrintHelpers.ReportException(oException, sThisProcedureName)
    Finally
     ' Closes the log entry opened at the start of the procedure, whether or not rendering failed.
-    PrintHelpers.Log.EndProcedure()
+    PrintHelpers.Log.ClearContext()
    End Try
 
   End Sub
@@ -233,7 +233,7 @@ Namespace CodePrinting
    Dim bLineState As Boolean = False
 
    Try
-    PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5352), "")
+    PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5352), "")
 
     Dim poCodePane As CodePane
     Dim poCodeModule As CodeModule
@@ -354,7 +354,7 @@ Namespace CodePrinting
     End If
 
    Finally
-    PrintHelpers.Log.EndProcedure()
+    PrintHelpers.Log.ClearContext()
    End Try
 
    System.Windows.Input.Mouse.OverrideCursor = Nothing
@@ -366,7 +366,7 @@ Namespace CodePrinting
    Dim sThisProcedureName As String = ""
    Dim oRenderAreaOverlay As New C1.C1Preview.RenderArea
 
-   PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5457), "")
+   PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5457), "")
 
    Try
 
@@ -443,7 +443,7 @@ Namespace CodePrinting
    Dim sThisProcedureName As String = ""
 
    Try
-    PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5864), "")
+    PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5864), "")
 
     ' Trim turns a Nothing path into an empty string, so a missing path skips the watermark as a
     ' blank one does.

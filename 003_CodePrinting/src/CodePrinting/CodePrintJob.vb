@@ -387,7 +387,7 @@ Friend Partial Class CodePrintJob
         Dim oRender As C1.C1Preview.RenderObject = New C1.C1Preview.RenderEmpty
 
         Try
-            PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2225), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2225), "")
 
             Select Case PrintHelpers.IsPrintingActive
                 Case False
@@ -408,7 +408,7 @@ Friend Partial Class CodePrintJob
         Dim oRender As C1.C1Preview.RenderObject = New C1.C1Preview.RenderEmpty
 
         Try
-            PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2225), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2225), "")
 
             ' An empty line appends a blank entry and returns before the printing check. Blank
             ' lines are therefore added even while printing is active.

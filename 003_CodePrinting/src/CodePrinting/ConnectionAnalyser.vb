@@ -148,7 +148,7 @@ Friend Class ConnectionAnalyser
 
         Try
 
-            PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(81), EmbeddedStringTable.GetString(124), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(81), EmbeddedStringTable.GetString(124), "")
 
             flgMergeWithPrevious = False
             intLineNoCount = 0
@@ -475,7 +475,7 @@ Friend Class ConnectionAnalyser
         Dim oConnection As IndentInfo = Nothing
 
         Try
-            PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(81), EmbeddedStringTable.GetString(272), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(81), EmbeddedStringTable.GetString(272), "")
 
             If intIndex = -1 Then
                 Dim intLastIndex As Integer = mcolConnectionsFromStartLine.Count - 1
@@ -562,7 +562,7 @@ Friend Class ConnectionAnalyser
         Dim strLineText As String = ""
 
         Try
-            PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(81), EmbeddedStringTable.GetString(802), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(81), EmbeddedStringTable.GetString(802), "")
 
             Dim oIndent As New IndentInfo
             Dim flgAdd As Boolean = True

@@ -17,13 +17,13 @@ Friend Class CultureSwitcher
 
         Dim sFunction As String = ""
         Try
-            PrintHelpers.Log.AppendLog(msFILE_NAME, EmbeddedStringTable.GetString(8156), "")
+            PrintHelpers.Log.SetContext(msFILE_NAME, EmbeddedStringTable.GetString(8156), "")
 
             moBaseCultureInfo = Thread.CurrentThread.CurrentCulture
             moBaseUICultureInfo = Thread.CurrentThread.CurrentUICulture
 
-            PrintHelpers.Log.WriteLog(String.Format(EmbeddedStringTable.GetString(8163), moBaseCultureInfo))
-            PrintHelpers.Log.WriteLog(String.Format(EmbeddedStringTable.GetString(8242), moBaseUICultureInfo))
+            PrintHelpers.Log.LogMessage(String.Format(EmbeddedStringTable.GetString(8163), moBaseCultureInfo))
+            PrintHelpers.Log.LogMessage(String.Format(EmbeddedStringTable.GetString(8242), moBaseUICultureInfo))
 
         Catch ex As Exception
             PrintHelpers.ReportException(ex, sFunction)
@@ -39,14 +39,14 @@ Friend Class CultureSwitcher
     Friend Sub ApplyCulture(ByVal bStoreCultureFirst As Boolean)
         Dim sFunction As String = ""
         Try
-            PrintHelpers.Log.AppendLog(msFILE_NAME, EmbeddedStringTable.GetString(7884), "")
+            PrintHelpers.Log.SetContext(msFILE_NAME, EmbeddedStringTable.GetString(7884), "")
 
             Dim cultureInfoCurrent As CultureInfo
             cultureInfoCurrent = Thread.CurrentThread.CurrentUICulture
 
-            PrintHelpers.Log.WriteLog(String.Format(EmbeddedStringTable.GetString(7919), cultureInfoCurrent.Name))
+            PrintHelpers.Log.LogMessage(String.Format(EmbeddedStringTable.GetString(7919), cultureInfoCurrent.Name))
             msNewBaseCultureName = EmbeddedStringTable.GetString(7966)
-            PrintHelpers.Log.WriteLog(String.Format(EmbeddedStringTable.GetString(7977), msNewBaseCultureName))
+            PrintHelpers.Log.LogMessage(String.Format(EmbeddedStringTable.GetString(7977), msNewBaseCultureName))
 
             moCurrentUICultureInfo = New CultureInfo(msNewBaseCultureName)
 
@@ -65,9 +65,9 @@ Friend Class CultureSwitcher
     Friend Sub RestoreUiCulture()
         Dim sFunction As String = ""
         Try
-            PrintHelpers.Log.AppendLog(msFILE_NAME, EmbeddedStringTable.GetString(8036), "")
+            PrintHelpers.Log.SetContext(msFILE_NAME, EmbeddedStringTable.GetString(8036), "")
 
-            PrintHelpers.Log.WriteLog(String.Format(EmbeddedStringTable.GetString(8073), moBaseUICultureInfo.Name))
+            PrintHelpers.Log.LogMessage(String.Format(EmbeddedStringTable.GetString(8073), moBaseUICultureInfo.Name))
             Thread.CurrentThread.CurrentUICulture = moBaseUICultureInfo
         Catch ex As Exception
             PrintHelpers.ReportException(ex, sFunction)

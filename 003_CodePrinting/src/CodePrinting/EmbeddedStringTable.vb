@@ -22,7 +22,7 @@ Friend Class EmbeddedStringTable
             Dim nameBytes As Byte() = Convert.FromBase64String(resourceName)
             resourceName = Encoding.UTF8.GetString(nameBytes, 0, nameBytes.Length)
             Dim resourceStream As System.IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resourceName)
-            StringData = ResourceDecryptor.DecodeWithFallback(97L, resourceStream)
+            StringData = ResourceHelpers.PayloadDecoder.DecodePayload(97L, resourceStream)
         End If
     End Sub
 

@@ -135,7 +135,7 @@ Friend Class KeywordIndex
 
         Try
 
-            PrintHelpers.Logger.AppendLog(EmbeddedStringTable.GetString(8549), EmbeddedStringTable.GetString(8566), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8549), EmbeddedStringTable.GetString(8566), "")
             strProiXMLFileName = PrintHelpers.CreateTocPath()
 
             If File.Exists(strProiXMLFileName) Then

@@ -66,7 +66,7 @@ Friend Class PageIndex
 
         Try
 
-            PrintHelpers.Logger.AppendLog(m_sIndexTitle, EmbeddedStringTable.GetString(3345), "")
+            PrintHelpers.Log.SetContext(m_sIndexTitle, EmbeddedStringTable.GetString(3345), "")
 
             rIndexRenderArea.SetPageHeaderFooter(EmbeddedStringTable.GetString(8409), PrintHelpers.BuildDocumentInfo(PrintHelpers.ActiveProject, PrintHelpers.ActiveComponent), 3, False, True)
 

@@ -192,7 +192,7 @@ Namespace CodePrinting
 
             Try
 
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(8985), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(8985), "")
 
                 Dim AddInLoadedProperly As Boolean = True
 
@@ -229,7 +229,7 @@ Namespace CodePrinting
 
             Try
 
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9014), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9014), "")
 
                 PrintHelpers.Config.SetValue(EmbeddedStringTable.GetString(9037), "")
 
@@ -369,7 +369,7 @@ Namespace CodePrinting
 
             Try
 
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9119), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9119), "")
 
                 ' addInBar is Nothing until MenuIntializedProperly sets it, so on the first start
                 ' there is nothing to remove.
@@ -399,7 +399,7 @@ Namespace CodePrinting
 
             Dim strUrl As String = PrintHelpers.GetOutputPath(EmbeddedStringTable.GetString(9148))
 
-            PrintHelpers.Log.WriteDebug(String.Format(EmbeddedStringTable.GetString(9189), strUrl))
+            PrintHelpers.Log.AppendLine(String.Format(EmbeddedStringTable.GetString(9189), strUrl))
             ' Process.Start opens the path with whatever program the shell associates with it.
             ' There is no Try here, so a failure reaches the caller; HelpMenuItem_Click has no
             ' handler of its own.
@@ -461,7 +461,7 @@ Namespace CodePrinting
 
             Try
 
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9404), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9404), "")
 
                 Dim strDetailsPath As String = ""
                 Dim objAssemblyInfo As New ApplicationServices.AssemblyInfo(Assembly.GetExecutingAssembly())
@@ -500,7 +500,7 @@ Namespace CodePrinting
 
             Finally
 
-                PrintHelpers.Log.ClearStatus()
+                PrintHelpers.Log.ClearContext()
                 ' CurrentExportWindow refers to the dialog only while it is open. Finally drops it
                 ' and clears the log status, even after an error.
                 CurrentExportWindow = Nothing
@@ -519,7 +519,7 @@ Namespace CodePrinting
 
             Try
 
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9627), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9627), "")
 
                 ' Unlike print and export, preview has no debug-mode check and does not wait for
                 ' CurrentOperation to be NO_OPERATION.
@@ -528,7 +528,7 @@ Namespace CodePrinting
                 ' This is set before the work starts, so an exception report carries this text.
                 strMessagePart1 = EmbeddedStringTable.GetString(9646)
 
-                PrintHelpers.Log.WriteLog(EmbeddedStringTable.GetString(9661))
+                PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(9661))
 
                 codeProcessor = New CodePrintJob
 
@@ -561,7 +561,7 @@ Namespace CodePrinting
 
             Try
 
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9692), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9692), "")
 
                 ' Printing runs only in debug mode. The inner Try reports errors from the job, and
                 ' the outer one covers the logging before it.
@@ -569,7 +569,7 @@ Namespace CodePrinting
 
                     Try
 
-                        PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9692), "")
+                        PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9692), "")
 
                         PrintHelpers.CurrentOperation = PrintHelpers.OperationKind.PRINT_OPERATION
 
@@ -621,7 +621,7 @@ Namespace CodePrinting
 
             Try
 
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9707), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9707), "")
 
                 PrintHelpers.Config.Refresh()
 
@@ -776,7 +776,7 @@ Namespace CodePrinting
 
             Try
 
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(10673), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(10673), "")
 
                 '
                 ' Find top level menu bar
@@ -823,7 +823,7 @@ Namespace CodePrinting
 
                     With cbcOptions
                         .FaceId = 837
-                        .TooltipText = PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(9882))
+                        .TooltipText = PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9882))
                     End With
 
                     strMessagePart1 = EmbeddedStringTable.GetString(11021)
@@ -832,15 +832,15 @@ Namespace CodePrinting
                     cbcPrintWhat = CType(addInBar.Controls.Add(4, , , , True), CommandBarComboBox)
                     'Create the combo box with options for what needs to be printed
                     With cbcPrintWhat
-                        .Caption = String.Format(EmbeddedStringTable.GetString(11088), PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(9108)), EmbeddedStringTable.GetString(11101))
+                        .Caption = String.Format(EmbeddedStringTable.GetString(11088), PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9108)), EmbeddedStringTable.GetString(11101))
                         .Clear()
                         ' Each label has the same marker removed that ProcessMenu strips from
                         ' button parameters.
-                        .AddItem(PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(11104)).Replace(EmbeddedStringTable.GetString(9740), ""), 1)
-                        .AddItem(PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(11137)).Replace(EmbeddedStringTable.GetString(9740), ""), 2)
-                        .AddItem(PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(11170)).Replace(EmbeddedStringTable.GetString(9740), ""), 3)
-                        .AddItem(PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(11203)).Replace(EmbeddedStringTable.GetString(9740), ""), 4)
-                        .AddItem(PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(9799)).Replace(EmbeddedStringTable.GetString(9740), ""), 5)
+                        .AddItem(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(11104)).Replace(EmbeddedStringTable.GetString(9740), ""), 1)
+                        .AddItem(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(11137)).Replace(EmbeddedStringTable.GetString(9740), ""), 2)
+                        .AddItem(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(11170)).Replace(EmbeddedStringTable.GetString(9740), ""), 3)
+                        .AddItem(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(11203)).Replace(EmbeddedStringTable.GetString(9740), ""), 4)
+                        .AddItem(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9799)).Replace(EmbeddedStringTable.GetString(9740), ""), 5)
                         .DropDownWidth = 120
                         .Width = 120
                     End With
@@ -861,7 +861,7 @@ Namespace CodePrinting
 
                     With cbcPreview
                         .FaceId = 1446
-                        .TooltipText = PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(9646))
+                        .TooltipText = PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9646))
                     End With
 
                     strMessagePart1 = EmbeddedStringTable.GetString(11291)
@@ -869,7 +869,7 @@ Namespace CodePrinting
                     cbcPrint = CType(addInBar.Controls.Add(1, , , , True), CommandBarButton)
 
                     With cbcPrint
-                        .DescriptionText = PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(9108))
+                        .DescriptionText = PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9108))
                         .FaceId = 986
                     End With
 
@@ -878,7 +878,7 @@ Namespace CodePrinting
                     cbcExport = CType(addInBar.Controls.Add(1, , , , True), CommandBarButton)
 
                     With cbcExport
-                        .DescriptionText = PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(9095))
+                        .DescriptionText = PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9095))
                         .FaceId = 2670
                     End With
 
@@ -887,7 +887,7 @@ Namespace CodePrinting
                     cbcHelp = CType(addInBar.Controls.Add(1, , , , True), CommandBarButton)
 
                     With cbcHelp
-                        .DescriptionText = PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(9914))
+                        .DescriptionText = PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9914))
                         .FaceId = 983
                     End With
 

@@ -1343,17 +1343,19 @@ Module PrintHelpers
 
     Friend Enum LabelKey As Integer
         LabelNone = 0
-        Label1 = 1
-        Label2 = 2
-        Label3 = 3
-        Label4 = 4
-        Label5 = 5
+        General = 1
+        MainWindow = 2
+        Options = 3
+        Preview = 4
+        Common = 5
         LabelSeparator = 6
-        Label7 = 7
-        Label8 = 8
-        Label9 = 9
-        Label10 = 10
-        Label11 = 11
+        PrintSettings = 7
+        Messages = 8
+        Errors = 9
+        About = 10
+        ToolTips = 11
+        Dialogs = 12
+        ErrorSendingMessage = 13
     End Enum
 
     Friend Structure FontState

@@ -75,7 +75,7 @@ Class ReportPrinter
         Dim rtfBox As New RichTextBox
         Dim oRenderRichText As RenderRichText = Nothing
         Try
-            PrintHelpers.Log.AppendLog(msFILE_NAME, EmbeddedStringTable.GetString(7221), "")
+            PrintHelpers.Log.SetContext(msFILE_NAME, EmbeddedStringTable.GetString(7221), "")
             PrintHelpers.IsLogEnabled = True
             ' -- coverpage print -----------------------------------------------------------------------
             Dim oPageLayout As New PageLayout
@@ -112,7 +112,7 @@ Class ReportPrinter
                             rtfBox.LoadFile(PrintHelpers.Config.Current.CoverSheetFile, RichTextBoxStreamType.RichText)
                         Else
                             Dim msgButton As MsgBoxResult
-                            msgButton = PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(7283)), PrintHelpers.Config.Current.CoverSheetFile), "", MsgBoxStyle.Exclamation)
+                            msgButton = PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(7283)), PrintHelpers.Config.Current.CoverSheetFile), "", MsgBoxStyle.Exclamation)
                         End If
 
                         ' Fill the letter text with the prepared data
@@ -145,7 +145,7 @@ Class ReportPrinter
 
                         PrintHelpers.CurrentPrintSection = PrintHelpers.PrintSection.PRINTING_SOURCE_CODE
                     Catch ex As Exception
-                        PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.GetText(EmbeddedStringTable.GetString(7815)), PrintHelpers.Config.Current.CoverSheetFile, ex.ToString), "", MsgBoxStyle.Exclamation)
+                        PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(7815)), PrintHelpers.Config.Current.CoverSheetFile, ex.ToString), "", MsgBoxStyle.Exclamation)
                     End Try
 
                 End If

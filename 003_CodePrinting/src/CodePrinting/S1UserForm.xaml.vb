@@ -18,7 +18,7 @@ Namespace CodePrinting
             Dim objUserState As PrintHelpers.PrintRequest
 
             Try
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2900), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2900), "")
 
                 'Restore user state
                 objUserState = CType(node.Tag, PrintHelpers.PrintRequest)
@@ -67,7 +67,7 @@ Namespace CodePrinting
             Dim l_blnExpanded As Boolean = False
 
             Try
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2935), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2935), "")
 
                 '-------------------------------------------------
                 'Expand node
@@ -130,7 +130,7 @@ Namespace CodePrinting
             Dim strFn As String = ""
 
             Try
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(3012), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(3012), "")
 
                 ' Marks this node and, depth-first, every descendant as rendered.
                 If node IsNot Nothing Then
@@ -182,7 +182,7 @@ Namespace CodePrinting
             ' on its first progress event.
             _pageOffset = 0
 
-            _pageTitle = PrintHelpers.Labels.GetLabel(EmbeddedStringTable.GetString(3057))
+            _pageTitle = PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(3057))
             m_winGenerateProgress.Show()
 
         End Sub
@@ -283,7 +283,7 @@ Namespace CodePrinting
             Dim storedAmendVersion As PrintHelpers.ErrorKind
 
             Try
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(3066), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(3066), "")
 
                 'Get the registration items from the settings
                 strUserRegistration = Trim(PrintHelpers.Config.Registration.RegistrationNumber)
@@ -293,7 +293,7 @@ Namespace CodePrinting
                 'Default (not registered)
                 PrintHelpers.IsDebugMode = False
 
-                PrintHelpers.Log.WriteLog(String.Format(EmbeddedStringTable.GetString(3083), PrintHelpers.IsDebugMode))
+                PrintHelpers.Log.LogMessage(String.Format(EmbeddedStringTable.GetString(3083), PrintHelpers.IsDebugMode))
 
                 ' With an empty product release no check runs and IsDebugMode stays False.
                 If Not strUserProductRelease = "" Then

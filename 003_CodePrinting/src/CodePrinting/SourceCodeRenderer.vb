@@ -80,7 +80,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
         Dim procName As String = ""
         Try
-            PrintHelpers.Logger.AppendLog(EmbeddedStringTable.GetString(24107), EmbeddedStringTable.GetString(24136), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(24107), EmbeddedStringTable.GetString(24136), "")
 
             Dim lbSuppress As Boolean = True
             Dim llCodeBlockLineNumber As Integer
@@ -146,7 +146,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
         Dim llLineNumber As Integer
 
         Try
-            PrintHelpers.Logger.AppendLog(EmbeddedStringTable.GetString(24107), EmbeddedStringTable.GetString(24171), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(24107), EmbeddedStringTable.GetString(24171), "")
 
             lsFullLine = ""
             Dim lsIfLine As String = ""
@@ -240,7 +240,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
         Dim procName As String = ""
 
         Try
-            PrintHelpers.Logger.AppendLog(EmbeddedStringTable.GetString(24107), EmbeddedStringTable.GetString(3345), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(24107), EmbeddedStringTable.GetString(3345), "")
 
             Dim i As Integer
             Dim lbIsIfStatement As Boolean

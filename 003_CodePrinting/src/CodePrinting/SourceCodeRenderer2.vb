@@ -35,7 +35,7 @@ Friend Class SourceCodeRenderer2
             Dim lineWidth As Short, lineColor As Color, found As Boolean = False
 
             PrintHelpers.Log _
-                .AppendLog(EmbeddedStringTable.GetString(23804),
+                .SetContext(EmbeddedStringTable.GetString(23804),
                            EmbeddedStringTable.GetString(24015),
                            "")
 
@@ -84,7 +84,7 @@ Friend Class SourceCodeRenderer2
 
         Try
             PrintHelpers.Log _
-                .AppendLog(EmbeddedStringTable.GetString(23804),
+                .SetContext(EmbeddedStringTable.GetString(23804),
                            EmbeddedStringTable.GetString(2225),
                            "")
 
@@ -115,7 +115,7 @@ Friend Class SourceCodeRenderer2
 
         Try
             PrintHelpers.Log _
-                .AppendLog(EmbeddedStringTable.GetString(23804),
+                .SetContext(EmbeddedStringTable.GetString(23804),
                            EmbeddedStringTable.GetString(2225),
                            "")
 
@@ -153,7 +153,7 @@ Friend Class SourceCodeRenderer2
 
         Try
             PrintHelpers.Log _
-                .AppendLog(EmbeddedStringTable.GetString(23804),
+                .SetContext(EmbeddedStringTable.GetString(23804),
                            EmbeddedStringTable.GetString(24049),
                            "")
 
@@ -213,7 +213,7 @@ Friend Class SourceCodeRenderer2
 
         Try
             PrintHelpers.Log _
-                .AppendLog(EmbeddedStringTable.GetString(23804),
+                .SetContext(EmbeddedStringTable.GetString(23804),
                            EmbeddedStringTable.GetString(24074),
                            "")
 

@@ -25,7 +25,7 @@ Class TocBuilder
 
         Dim errorContext As String = ""
         Try
-            PrintHelpers.Log.AppendLog(className, EmbeddedStringTable.GetString(20818), "")
+            PrintHelpers.Log.SetContext(className, EmbeddedStringTable.GetString(20818), "")
 
             Dim caption As New StringBuilder
 
@@ -137,7 +137,7 @@ Class TocBuilder
 
         Dim errorContext As String = ""
         Try
-            PrintHelpers.Log.AppendLog(className, EmbeddedStringTable.GetString(3345), "")
+            PrintHelpers.Log.SetContext(className, EmbeddedStringTable.GetString(3345), "")
 
             Dim text As String = ""
             treeView = nodeTree

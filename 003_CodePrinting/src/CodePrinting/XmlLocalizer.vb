@@ -160,7 +160,7 @@ Friend Class XmlLocalizer
         Try
             ' Written once per container visited, because the method calls itself for child
             ' containers.
-            PrintHelpers.Log.AppendLog(m_ModuleName, EmbeddedStringTable.GetString(12246), "")
+            PrintHelpers.Log.SetContext(m_ModuleName, EmbeddedStringTable.GetString(12246), "")
 
             For Each oControl In rControl.Controls
                 tControlName = oControl.Name
@@ -507,7 +507,7 @@ Friend Class XmlLocalizer
 
         Try
             ' Logged once per container, including each recursive call.
-            PrintHelpers.Log.AppendLog(m_ModuleName, EmbeddedStringTable.GetString(13503), "")
+            PrintHelpers.Log.SetContext(m_ModuleName, EmbeddedStringTable.GetString(13503), "")
             ' An empty section reaches this break. GetSectionForKey returns an empty section for
             ' any key it does not map.
             If rSection = "" Then

@@ -79,7 +79,7 @@ Namespace VBAcodePrint
 
     Private Sub LocalizeControls()
 
-      PrintHelpers.Labels.Localize(Me, New Object() {grpLoadOptions, lblFilename, chkLoadDefaultOptions, btnBrowse, btnApply, btnClose})
+      PrintHelpers.Labels.ApplyToControls(Me, New Object() {grpLoadOptions, lblFilename, chkLoadDefaultOptions, btnBrowse, btnApply, btnClose})
 
     End Sub
 
@@ -123,11 +123,11 @@ Namespace VBAcodePrint
         Catch ex As Exception
           ' Any failure shows the file name and the full exception text, then keeps the dialog
           ' open for another try.
-          PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.Common, EmbeddedStringTable.GetString(28397)), txtFilename.Text, ex.ToString), "", MsgBoxStyle.Information Or MsgBoxStyle.MsgBoxSetForeground)
+          PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.Common, EmbeddedStringTable.GetString(28397)), txtFilename.Text, ex.ToString), "", MsgBoxStyle.Information Or MsgBoxStyle.MsgBoxSetForeground)
           txtFilename.Focus()
         End Try
       Else
-        PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.Common, EmbeddedStringTable.GetString(28410)), txtFilename.Text), "", MsgBoxStyle.Critical)
+        PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.Common, EmbeddedStringTable.GetString(28410)), txtFilename.Text), "", MsgBoxStyle.Critical)
         txtFilename.Focus()
       End If
 
@@ -139,13 +139,13 @@ Namespace VBAcodePrint
       Dim objOFD As Microsoft.Win32.OpenFileDialog
 
       Try
-        PrintHelpers.Log.AppendLog(_strWindowTitle, EmbeddedStringTable.GetString(28423), "")
+        PrintHelpers.Log.SetContext(_strWindowTitle, EmbeddedStringTable.GetString(28423), "")
 
         'Set Filters
         objOFD = New Microsoft.Win32.OpenFileDialog
 
         With objOFD
-          .Filter = PrintHelpers.Labels.GetText(PrintHelpers.LabelKey.Common, EmbeddedStringTable.GetString(28454))
+          .Filter = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.Common, EmbeddedStringTable.GetString(28454))
           ' FilterIndex is 1-based, so this selects the second filter pair.
           .FilterIndex = 2
           .DefaultExt = EmbeddedStringTable.GetString(25610)

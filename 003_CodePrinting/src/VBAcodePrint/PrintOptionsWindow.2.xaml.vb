@@ -10,7 +10,7 @@ Partial Friend Class PrintOptionsWindow
         Dim sThisProcName As String = ""
         Try
 #Region "Unit Code"
-            PrintHelpers.Labels.TranslateUI(Me, {lblPaperSize, lblOrientation, rbtnPageOrientationPortrait, rbtnPageOrientationLandscape, lblUnits})
+            PrintHelpers.Labels.ApplyToControls(Me, {lblPaperSize, lblOrientation, rbtnPageOrientationPortrait, rbtnPageOrientationLandscape, lblUnits})
 
             LoadPaperSizes()
 
@@ -62,8 +62,8 @@ Partial Friend Class PrintOptionsWindow
             With cboMarginUnits
                 .Items.Clear()
                 PrintHelpers.ProcessPendingEvents()
-                .Items.Add(New ComboItem(PrintHelpers.Labels.Translate(EmbeddedStringTable.GetString(26136)), EmbeddedStringTable.GetString(2396)))
-                .Items.Add(New ComboItem(PrintHelpers.Labels.Translate(EmbeddedStringTable.GetString(26149)), EmbeddedStringTable.GetString(17314)))
+                .Items.Add(New ComboItem(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(26136)), EmbeddedStringTable.GetString(2396)))
+                .Items.Add(New ComboItem(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(26149)), EmbeddedStringTable.GetString(17314)))
                 .SelectedIndex = 0
             End With
 
@@ -237,7 +237,7 @@ Partial Friend Class PrintOptionsWindow
     Private Sub ConvertMarginUnits()
         Dim sThisProcName As String = ""
         Try
-            PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(26172), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(26172), "")
 
             Select Case PrintHelpers.Config.PageSetup.Margins.MarginUnit
                 Case EmbeddedStringTable.GetString(2396)

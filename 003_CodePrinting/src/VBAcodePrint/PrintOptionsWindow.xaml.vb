@@ -73,7 +73,7 @@ Partial Class PrintOptionsWindow
   End Sub
 
     Private Sub LocalizeControls()
-    Call PrintHelpers.Labels.LocalizeControlResources(Me, New Object() {btnCancel, btnDone, btnRestore, btnSaveAs,
+    Call PrintHelpers.Labels.ApplyToControls(Me, New Object() {btnCancel, btnDone, btnRestore, btnSaveAs,
                                                                 expAlternativeLineColor,
                                                                 expBitmaps,
                                                                 expConnectingLines,
@@ -382,7 +382,7 @@ Partial Class PrintOptionsWindow
   Private Sub SaveOptions()
     Dim sCatchMessage As String = ""
     Try
-    PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(19059), "")
+    PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(19059), "")
 
     ' Disabled so Done and Cancel cannot be clicked while the save runs; they are not re-enabled
     ' here.
@@ -403,7 +403,7 @@ Partial Class PrintOptionsWindow
     Dim sCatchMessage As String = ""
     Dim sFilename As String = ""
     Try
-      PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(19059), "")
+      PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(19059), "")
 
       Dim dlgSave As New SaveFileDialog
 

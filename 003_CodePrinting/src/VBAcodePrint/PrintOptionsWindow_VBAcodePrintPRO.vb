@@ -139,7 +139,7 @@ Partial Class PrintOptionsWindow
 
         Try
 
-            PrintHelpers.Logger.AppendLog(EmbeddedStringTable.GetString(13264), sMessage, "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(13264), sMessage, "")
 
             Dim oFileDlg = New System.Windows.Forms.OpenFileDialog
 
@@ -331,7 +331,7 @@ Partial Class PrintOptionsWindow
 
         Try
 
-            PrintHelpers.Logger.AppendLog(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(25993), "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(25993), "")
 
             _hasChanges = True
             pnlDividerLine.Visibility = Visibility.Collapsed

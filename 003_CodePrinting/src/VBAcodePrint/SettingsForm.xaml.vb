@@ -324,7 +324,7 @@ Partial Friend Class PrintOptionsWindow
 
         Try
 
-            PrintHelpers.Logger.AppendLog(EmbeddedStringTable.GetString(13264), cSettingName, "")
+            PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(13264), cSettingName, "")
 
             ' Uses the Windows Forms dialog. The setting and text box change only on OK; cancel
             ' leaves both as they were.

@@ -82,7 +82,7 @@ Namespace VBAcodePrint
 
             Try
 
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(26030), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(26030), "")
 
                 If PrintHelpers.IsTocEnabled Then Exit Sub
                 If PrintHelpers.IsCoverSheetEnabled Then Exit Sub
@@ -273,7 +273,7 @@ Namespace VBAcodePrint
 
             Try
 
-                PrintHelpers.Labels.ApplyCaptions(Me, New Object() {lblDisplayItems, lblFontName, lblFontSize, chkFontBold, chkOutputInColor, lblFontForeground, lblFontBackground})
+                PrintHelpers.Labels.ApplyToControls(Me, New Object() {lblDisplayItems, lblFontName, lblFontSize, chkFontBold, chkOutputInColor, lblFontForeground, lblFontBackground})
 
                 LoadInstalledFonts()
                 RefreshDisplayItems()
@@ -390,7 +390,7 @@ Namespace VBAcodePrint
 
             Try
 
-                PrintHelpers.Log.AppendLog(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(26089), "")
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(26089), "")
 
                 ' Already filling the controls; a nested call returns at once.
                 If PrintHelpers.IsCoverSheetEnabled Then Exit Sub

@@ -35,7 +35,7 @@ Partial Friend Class winPrintPreview
 
 		Try
 
-			PrintHelpers.Logger.AppendLog(EmbeddedStringTable.GetString(29411), EmbeddedStringTable.GetString(29442), "")
+			PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(29411), EmbeddedStringTable.GetString(29442), "")
 
 			Dim sText As String = ""
 
@@ -198,9 +198,9 @@ Partial Friend Class winPrintPreview
 				' The document is detached before the window closes.
 				m_S1PrintPreviewControl.Document = Nothing
 
-				PrintHelpers.Logger.SetStatusBar(EmbeddedStringTable.GetString(29632))
+				PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(29632))
 				PrintHelpers.Config.SetSplashPicture("", "")
-				PrintHelpers.Logger.SetStatusBar(EmbeddedStringTable.GetString(29695))
+				PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(29695))
 			Else
 				' In this file IsCancelled is set only by OnPreviewReady. Until the preview has
 				' been ready once, closing beeps and is refused.
