@@ -40,7 +40,7 @@ Namespace CodePrinting
 
                 ' Resizes FieldDefinitions to 16 slots (0 to 15) and drops any contents from an
                 ' earlier load.
-                ReDim PrintHelpers.Config.FieldDefinitions(15)
+                ReDim PrintHelpers.Config.DividerLineOptions(15)
 
                 ' /// restore the settings file from the template if it isn't present
                 settingsPath = PrintHelpers.CreateDetailsPath()
@@ -118,18 +118,18 @@ Namespace CodePrinting
 
                 sectionName = EmbeddedStringTable.GetString(15222)
 
-                PrintHelpers.Config.Headers.RowIndex = CInt(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15253), 2, -1, -1))
-                PrintHelpers.Config.Headers.Left = CLng(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15264), 0, -1, -1))
-                PrintHelpers.Config.Headers.Position = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15273), 1, -1, -1), BelveNexTools.Interop.Office.MsoBarPosition)
-                PrintHelpers.Config.Headers.Top = CLng(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15290), 25, -1, -1))
-                PrintHelpers.Config.Headers.Visible = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15297), True, -1, -1))
-                PrintHelpers.Config.Headers.ProcessingWhat = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15312), 1, -1, -1), PrintHelpers.enProcessingWhat)
+                PrintHelpers.Config.Toolbar.RowIndex = CInt(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15253), 2, -1, -1))
+                PrintHelpers.Config.Toolbar.Left = CLng(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15264), 0, -1, -1))
+                PrintHelpers.Config.Toolbar.Position = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15273), 1, -1, -1), BelveNexTools.Interop.Office.MsoBarPosition)
+                PrintHelpers.Config.Toolbar.Top = CLng(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15290), 25, -1, -1))
+                PrintHelpers.Config.Toolbar.Visible = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15297), True, -1, -1))
+                PrintHelpers.Config.Toolbar.WhatToPrint = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15312), 1, -1, -1), PrintHelpers.enProcessingWhat)
 
                 ' /// set foreground color
 
                 sectionName = EmbeddedStringTable.GetString(15331)
 
-                With PrintHelpers.Config.ConfigSection
+                With PrintHelpers.Config.AlternativeLineSettings
 
                     stringRGB = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15388), EmbeddedStringTable.GetString(15399), -1, -1))
 
@@ -143,42 +143,42 @@ Namespace CodePrinting
                         arrColor = Split(stringRGB, EmbeddedStringTable.GetString(1907))
                         If UBound(arrColor) = 2 Then
                             ' /// is RGB
-                            .ForeColor = System.Drawing.Color.FromArgb(CByte(arrColor(0)), CByte(arrColor(1)), CByte(arrColor(2)))
+                            .Color = System.Drawing.Color.FromArgb(CByte(arrColor(0)), CByte(arrColor(1)), CByte(arrColor(2)))
                         Else
                             ' /// is ARGB
-                            .ForeColor = System.Drawing.Color.FromArgb(CByte(arrColor(1)), CByte(arrColor(2)), CByte(arrColor(3)))
+                            .Color = System.Drawing.Color.FromArgb(CByte(arrColor(1)), CByte(arrColor(2)), CByte(arrColor(3)))
                         End If
                     Else
                         ' /// is a Named Color
-                        .ForeColor = System.Drawing.Color.FromName(stringRGB)
+                        .Color = System.Drawing.Color.FromName(stringRGB)
                     End If
 
-                    .FontSize = CDec(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15428), New Decimal(30), -1, -1))
+                    .AlphaBlend = CDec(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15428), New Decimal(30), -1, -1))
 
                     ' A stored zero is treated as unset and replaced with the 30 default, so the
                     ' font size can never load as zero.
-                    If .FontSize = 0 Then
-                        .FontSize = New Decimal(30)
+                    If .AlphaBlend = 0 Then
+                        .AlphaBlend = New Decimal(30)
                     End If
 
-                    .Bold = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15449), True, -1, -1))
+                    .UseAlternativeLineColors = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15449), True, -1, -1))
 
                 End With
 
-                With PrintHelpers.Config.ReportWriter
+                With PrintHelpers.Config.PageTitle
                     sectionName = EmbeddedStringTable.GetString(15498)
                     .Content = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15529), PrintHelpers.ContentKind.ContentComment, -1, -1), PrintHelpers.ContentKind)
                     .Caption = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15548), "", -1, -1))
                     .Enabled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), False, -1, -1))
                 End With
 
-                With PrintHelpers.Config.PrinterSetup
+                With PrintHelpers.Config.LineStyle
                     sectionName = EmbeddedStringTable.GetString(15580)
                     .Enabled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), True, -1, -1))
                     .ShadeLines = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15627), True, -1, -1))
 
                     sectionName = EmbeddedStringTable.GetString(15638)
-                    .Border.Width = CShort(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15695), EmbeddedStringTable.GetString(8962), -1, -1))
+                    .Border.LineWidth = CShort(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15695), EmbeddedStringTable.GetString(8962), -1, -1))
 
                     borderRGB = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15388), EmbeddedStringTable.GetString(15714), -1, -1))
 
@@ -188,21 +188,21 @@ Namespace CodePrinting
                         arrBorderColor = Split(borderRGB, EmbeddedStringTable.GetString(1907))
                         If UBound(arrBorderColor) = 2 Then
                             ' /// is RGB
-                            .Border.ForeColor = System.Drawing.Color.FromArgb(CByte(arrBorderColor(0)), CByte(arrBorderColor(1)), CByte(arrBorderColor(2)))
+                            .Border.LineColor = System.Drawing.Color.FromArgb(CByte(arrBorderColor(0)), CByte(arrBorderColor(1)), CByte(arrBorderColor(2)))
                         Else
                             ' /// is ARGB
-                            .Border.ForeColor = System.Drawing.Color.FromArgb(CByte(arrBorderColor(1)), CByte(arrBorderColor(2)), CByte(arrBorderColor(3)))
+                            .Border.LineColor = System.Drawing.Color.FromArgb(CByte(arrBorderColor(1)), CByte(arrBorderColor(2)), CByte(arrBorderColor(3)))
                         End If
                     Else
                         ' /// is a Named Color
-                        .Border.ForeColor = System.Drawing.Color.FromName(borderRGB)
+                        .Border.LineColor = System.Drawing.Color.FromName(borderRGB)
                     End If
                 End With
 
-                With PrintHelpers.Config.PageLayout
+                With PrintHelpers.Config.Pattern
                     sectionName = EmbeddedStringTable.GetString(15741)
                     .Enabled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), False, -1, -1))
-                    .Title = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15778), "", -1, -1))
+                    .Value = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15778), "", -1, -1))
                 End With
 
                 ApplyFontSetting(PrintHelpers.IndentKind.IndentOne)
@@ -210,38 +210,38 @@ Namespace CodePrinting
 
                 sectionName = EmbeddedStringTable.GetString(15795)
 
-                With PrintHelpers.Config.Fonts
+                With PrintHelpers.Config.FontManager
                     .ColorMode = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15822), True, -1, -1))
                 End With
 
                 LoadCustomFonts()
 
-                With PrintHelpers.Config.ReportHeader
+                With PrintHelpers.Config.ProcedureSettings
                     sectionName = EmbeddedStringTable.GetString(14741)
 
                     .Depth = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(14772), EmbeddedStringTable.GetString(6624), -1, -1), PrintHelpers.ProcessingDepth)
 
-                    .Cancelled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15841), 0, -1, -1))
+                    .KeepCodeLinesTogether = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15841), 0, -1, -1))
 
-                    .Paused = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15894), 0, -1, -1))
-                    .LastPage = CLng(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15929), 0, -1, -1))
+                    .IsDone = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15894), 0, -1, -1))
+                    .Counter = CLng(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15929), 0, -1, -1))
                 End With
 
-                With PrintHelpers.Config.DataSource
+                With PrintHelpers.Config.Indent
                     sectionName = EmbeddedStringTable.GetString(15942)
-                    .PageBreaks = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15977), True, -1, -1))
-                    .BreakLines = CInt(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16010), 2, -1, -1))
+                    .IndentCode = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15977), True, -1, -1))
+                    .IndentSpacing = CInt(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16010), 2, -1, -1))
                 End With
 
-                With PrintHelpers.Config.TextStyle
+                With PrintHelpers.Config.IndexSettings
                     sectionName = EmbeddedStringTable.GetString(16031)
-                    .Enabled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), False, -1, -1))
-                    .Flow = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16058), 2, -1, -1), PrintHelpers.FlowKind)
+                    .OutputIndex = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), False, -1, -1))
+                    .Placement = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16058), 2, -1, -1), PrintHelpers.FlowKind)
                 End With
 
                 ' /// ----- header texts
 
-                With PrintHelpers.Config.ColumnSet.Header
+                With PrintHelpers.Config.HeaderFooter.Header
 
                     ' Each of the six header and footer positions follows the same rule, shown in
                     ' the comment at 224.
@@ -285,7 +285,7 @@ Namespace CodePrinting
 
                 ' /// ----- footer texts
 
-                With PrintHelpers.Config.ColumnSet.Footer
+                With PrintHelpers.Config.HeaderFooter.Footer
 
                     sectionName = EmbeddedStringTable.GetString(16478)
 
@@ -322,14 +322,14 @@ Namespace CodePrinting
 
                 End With
 
-                With PrintHelpers.Config.BorderStyle
+                With PrintHelpers.Config.LineNumberOptions
                     sectionName = EmbeddedStringTable.GetString(16852)
-                    .Spacing = CDec(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16891), 1, 1, 100))
-                    .Enabled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), True, -1, -1))
-                    .LineKind = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16908), PrintHelpers.LineKind.LineCode, 0, 5), PrintHelpers.LineKind)
+                    .Interval = CDec(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16891), 1, 1, 100))
+                    .OutputLineNumbers = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), True, -1, -1))
+                    .ResetMode = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16908), PrintHelpers.LineKind.LineCode, 0, 5), PrintHelpers.LineKind)
                 End With
 
-                With PrintHelpers.Config.ImageCache
+                With PrintHelpers.Config.PageSetup
 
                     sectionName = EmbeddedStringTable.GetString(16923)
 
@@ -346,17 +346,17 @@ Namespace CodePrinting
 
                         cultureName = uiCulture.Name
                         If cultureName.ToLower() = EmbeddedStringTable.GetString(16979) Then
-                            .PaperSize = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16960), PaperKind.Letter, -1, -1), PaperKind)
+                            .PaperSize2 = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16960), PaperKind.Letter, -1, -1), PaperKind)
                         Else
-                            .PaperSize = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16960), PaperKind.A4, -1, -1), PaperKind)
+                            .PaperSize2 = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16960), PaperKind.A4, -1, -1), PaperKind)
                         End If
                     Else
                         ' A paper size is stored here, so the A4 default is never used. The branch
                         ' exists so that a stored value always wins over the culture choice.
-                        .PaperSize = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16960), PaperKind.A4, -1, -1), PaperKind)
+                        .PaperSize2 = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16960), PaperKind.A4, -1, -1), PaperKind)
                     End If
 
-                    .Scaling = CInt(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16990), 0, 0, 100))
+                    .Copies = CInt(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16990), 0, 0, 100))
 
                     ' /// ------ set orientation
                     Select Case CInt(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17013), PrintHelpers.PaperSource.PaperDefault, 0, 1))
@@ -371,16 +371,16 @@ Namespace CodePrinting
 
                     sectionName = EmbeddedStringTable.GetString(17036)
 
-                    .Options.Apply = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17105), False, -1, -1))
-                    .Options.IncludeIndex = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17136), False, -1, -1))
-                    .Options.IncludeTitle = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17171), False, -1, -1))
-                    .Options.IncludeSummary = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17222), False, -1, -1))
+                    .Options.NewPagePerComponent = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17105), False, -1, -1))
+                    .Options.NewPagePerDocument = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17136), False, -1, -1))
+                    .Options.ThirdOption = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17171), False, -1, -1))
+                    .Options.FourthOption = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17222), False, -1, -1))
 
                 End With
 
                 ' /// ------ set margins
 
-                With PrintHelpers.Config.ImageCache.Margins
+                With PrintHelpers.Config.PageSetup.Margins
 
                     sectionName = EmbeddedStringTable.GetString(17261)
 
@@ -398,26 +398,26 @@ Namespace CodePrinting
 
                     .Units = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17319), EmbeddedStringTable.GetString(2396), -1, -1))
                     .Bottom = CDec(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17350), marginDefault, CLng(marginMinimum), -1))
-                    .Left = CDec(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15264), marginDefault, CLng(marginMinimum), -1))
-                    .Top = CDec(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15290), marginDefault, CLng(marginMinimum), -1))
+                    .Left2 = CDec(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15264), marginDefault, CLng(marginMinimum), -1))
+                    .Top2 = CDec(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15290), marginDefault, CLng(marginMinimum), -1))
                     .Right = CDec(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17363), marginDefault, CLng(marginMinimum), -1))
 
                 End With
 
                 ' /// ------ set zoom
 
-                With PrintHelpers.Config.Paths
+                With PrintHelpers.Config.Preview
                     sectionName = EmbeddedStringTable.GetString(17374)
-                    ._zoomName = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17405), EmbeddedStringTable.GetString(17440), -1, -1))
+                    .LastPreviewSize = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17405), EmbeddedStringTable.GetString(17440), -1, -1))
                     ' The default is zoom mode 3 of ZoomModeEnum.
-                    ._zoomMode = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17463), CType(3, C1.Win.C1Preview.ZoomModeEnum), 0, 4), C1.Win.C1Preview.ZoomModeEnum)
-                    ._zoomFactor = CDbl(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17480), 1D, 0, 1))
-                    ._zoomPages = CInt(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17501), 170, -1, -1))
+                    .ZoomMode = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17463), CType(3, C1.Win.C1Preview.ZoomModeEnum), 0, 4), C1.Win.C1Preview.ZoomModeEnum)
+                    .ZoomFactor = CDbl(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17480), 1D, 0, 1))
+                    .OutlineWidth = CInt(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17501), 170, -1, -1))
                 End With
 
                 ' /// ------ set printer name, fall back to the default printer if it isn't installed
 
-                With PrintHelpers.Config.Connection
+                With PrintHelpers.Config.PrintSettings
 
                     sectionName = EmbeddedStringTable.GetString(17532)
                     ' The name is trimmed before the comparison below. A match must then be exact
@@ -449,25 +449,25 @@ Namespace CodePrinting
 
                 End With
 
-                With PrintHelpers.Config.Printer
+                With PrintHelpers.Config.TitlePage
                     sectionName = EmbeddedStringTable.GetString(17576)
                     .Text = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17601), EmbeddedStringTable.GetString(17642), -1, -1))
                     .ShowOnFirstPage = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17737), EmbeddedStringTable.GetString(6624), -1, -1))
-                    .ShowOnAllPages = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17774), EmbeddedStringTable.GetString(6624), -1, -1))
+                    .ShowOnEachPage = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17774), EmbeddedStringTable.GetString(6624), -1, -1))
                 End With
 
-                With PrintHelpers.Config.Margins
+                With PrintHelpers.Config.PageNumbers
                     sectionName = EmbeddedStringTable.GetString(17797)
                     .Enabled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), EmbeddedStringTable.GetString(6624), -1, -1))
-                    .ShowHeader = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17820), EmbeddedStringTable.GetString(6624), -1, -1))
-                    .ShowFooter = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17849), EmbeddedStringTable.GetString(6624), -1, -1))
-                    .ShowBorder = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17884), EmbeddedStringTable.GetString(8962), -1, -1))
+                    .ShowTotal = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17820), EmbeddedStringTable.GetString(6624), -1, -1))
+                    .OnHeader = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17849), EmbeddedStringTable.GetString(6624), -1, -1))
+                    .OnFooter = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17884), EmbeddedStringTable.GetString(8962), -1, -1))
                 End With
 
-                With PrintHelpers.Config.Theme
+                With PrintHelpers.Config.Watermark
                     sectionName = EmbeddedStringTable.GetString(17933)
-                    .Enabled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), False, -1, -1))
-                    .Title = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15778), "", -1, -1))
+                    .OutputWatermark = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), False, -1, -1))
+                    .WatermarkFilename = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15778), "", -1, -1))
                 End With
 
                 ' userName and licenceKey still hold the empty string and Nothing assigned at the

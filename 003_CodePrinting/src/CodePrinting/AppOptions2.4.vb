@@ -65,7 +65,7 @@ Partial Friend Class AppOptions2
 
             End Select
 
-            With PrintHelpers.Config.FieldDefinitions(kind)
+            With PrintHelpers.Config.DividerLineOptions(kind)
 
                 .Kind = CType(ReadConfigValue(section, EmbeddedStringTable.GetString(12989), PrintHelpers.HeaderKind.HeaderPage, 0, 4), PrintHelpers.HeaderKind)
 
@@ -76,7 +76,7 @@ Partial Friend Class AppOptions2
             ' step.
             section &= EmbeddedStringTable.GetString(18061)
 
-            With PrintHelpers.Config.FieldDefinitions(kind).Border
+            With PrintHelpers.Config.DividerLineOptions(kind).Border
 
                 Dim colorText As String = CStr(ReadConfigValue(section, EmbeddedStringTable.GetString(15388), EmbeddedStringTable.GetString(15714), -1, -1))
 
@@ -119,7 +119,7 @@ Partial Friend Class AppOptions2
 
                 End If
 
-                .Transparency = CType(ReadConfigValue(section, EmbeddedStringTable.GetString(15695), EmbeddedStringTable.GetString(8962), -1, -1), Short)
+                .LineWidth = CType(ReadConfigValue(section, EmbeddedStringTable.GetString(15695), EmbeddedStringTable.GetString(8962), -1, -1), Short)
 
             End With
 
@@ -144,7 +144,7 @@ Partial Friend Class AppOptions2
 
             ' The list is emptied before any node is parsed. If a node fails part way through, the
             ' earlier nodes stay loaded and the remaining ones are dropped.
-            PrintHelpers.Config.Fonts.CustomFontItems.RemoveAll()
+            PrintHelpers.Config.FontManager.CustomFontItems.RemoveAll()
 
             For Each fontNode As Xml.XmlNode In fontNodes
 
@@ -186,7 +186,7 @@ Partial Friend Class AppOptions2
 
                 ' The id and size must be integers, or Int32.Parse throws and loading stops. The
                 ' four flags accept only two of the three values that IsAffirmative accepts.
-                PrintHelpers.Config.Fonts.CustomFontItems.Add(key, Int32.Parse(idText), caption, nameText, Int32.Parse(sizeText), foreText, backText, boldText = EmbeddedStringTable.GetString(17973) Or boldText = EmbeddedStringTable.GetString(6624), italicText = EmbeddedStringTable.GetString(17973) Or italicText = EmbeddedStringTable.GetString(6624), underlineText = EmbeddedStringTable.GetString(17973) Or underlineText = EmbeddedStringTable.GetString(6624), flagText = EmbeddedStringTable.GetString(17973) Or flagText = EmbeddedStringTable.GetString(6624), False, False)
+                PrintHelpers.Config.FontManager.CustomFontItems.Add(key, Int32.Parse(idText), caption, nameText, Int32.Parse(sizeText), foreText, backText, boldText = EmbeddedStringTable.GetString(17973) Or boldText = EmbeddedStringTable.GetString(6624), italicText = EmbeddedStringTable.GetString(17973) Or italicText = EmbeddedStringTable.GetString(6624), underlineText = EmbeddedStringTable.GetString(17973) Or underlineText = EmbeddedStringTable.GetString(6624), flagText = EmbeddedStringTable.GetString(17973) Or flagText = EmbeddedStringTable.GetString(6624), False, False)
 
 
             Next fontNode
@@ -220,7 +220,7 @@ Partial Friend Class AppOptions2
 
             End Select
 
-            With PrintHelpers.Config.FieldDefinitions(kind)
+            With PrintHelpers.Config.DividerLineOptions(kind)
 
                 WriteSetting(section, EmbeddedStringTable.GetString(12989), .Kind)
 
@@ -228,7 +228,7 @@ Partial Friend Class AppOptions2
 
             section &= EmbeddedStringTable.GetString(18061)
 
-            With PrintHelpers.Config.FieldDefinitions(kind).Border
+            With PrintHelpers.Config.DividerLineOptions(kind).Border
 
                 Dim colorText As String = .LineColor.ToString
                 Dim trimmedText As String = PrintHelpers.TextAfter(colorText, EmbeddedStringTable.GetString(18591))
@@ -246,7 +246,7 @@ Partial Friend Class AppOptions2
                 End If
 
                 ' Transparency is stored as its own value and does not use the colour's alpha.
-                WriteSetting(section, EmbeddedStringTable.GetString(15695), .Transparency)
+                WriteSetting(section, EmbeddedStringTable.GetString(15695), .LineWidth)
 
             End With
 
@@ -271,7 +271,7 @@ Partial Friend Class AppOptions2
             Dim fontItem As BelveNex.PrintPreview.clsFontItem
             Dim fontEnumerator As IDictionaryEnumerator
 
-            With PrintHelpers.Config.Fonts
+            With PrintHelpers.Config.FontManager
 
                 section = EmbeddedStringTable.GetString(15795)
                 ' ColorMode is always written, even when the custom fonts below are not.
@@ -281,11 +281,11 @@ Partial Friend Class AppOptions2
 
             ' Fonts are written only in ColorMode. In any other mode, entries already stored are
             ' left as they are.
-            If PrintHelpers.Config.Fonts.ColorUsing = BelveNex.PrintPreview.enColorUsing.ColorMode Then
+            If PrintHelpers.Config.FontManager.ColorUsing = BelveNex.PrintPreview.enColorUsing.ColorMode Then
 
                 ' The enumeration order of this dictionary is not defined, so the order of the
                 ' written sections can vary.
-                fontEnumerator = CType(PrintHelpers.Config.Fonts.CustomFontItems, DictionaryBase).GetEnumerator()
+                fontEnumerator = CType(PrintHelpers.Config.FontManager.CustomFontItems, DictionaryBase).GetEnumerator()
 
                 While fontEnumerator.MoveNext()
 

@@ -26,7 +26,7 @@ Partial Friend Class AppOptions2
             Dim section As String = EmbeddedStringTable.GetString(15331)
 
             ' Alternate line colour
-            With PrintHelpers.Config.AlternateLine
+            With PrintHelpers.Config.AlternativeLineSettings
                 Dim color_text As String
                 ' The colour's ToString text is cut down to the part between two markers. A named
                 ' colour keeps its name, but text starting with the checked prefix is written as
@@ -41,8 +41,8 @@ Partial Friend Class AppOptions2
                     WriteSetting(section, EmbeddedStringTable.GetString(15388), color_text)
                 End If
                 ' Intensity and UseColor are written whichever branch stored the colour.
-                WriteSetting(section, EmbeddedStringTable.GetString(15428), .Intensity)
-                WriteSetting(section, EmbeddedStringTable.GetString(15449), .UseColor)
+                WriteSetting(section, EmbeddedStringTable.GetString(15428), .AlphaBlend)
+                WriteSetting(section, EmbeddedStringTable.GetString(15449), .UseAlternativeLineColors)
             End With
 
             section = EmbeddedStringTable.GetString(15498)
@@ -63,9 +63,9 @@ Partial Friend Class AppOptions2
                 WriteSetting(section, EmbeddedStringTable.GetString(15567), .Enabled)
 
                 section = EmbeddedStringTable.GetString(15638)
-                WriteSetting(section, EmbeddedStringTable.GetString(15695), .Pen.Width)
+                WriteSetting(section, EmbeddedStringTable.GetString(15695), .Border.LineWidth)
 
-                pen_color = .Pen.Color
+                pen_color = .Border.LineColor
                 ' This is the same colour conversion as for the alternate line colour; both must
                 ' change together or the two keys will be read back differently.
                 pen_color_text = PrintHelpers.TextBefore(PrintHelpers.TextAfter(pen_color.ToString, EmbeddedStringTable.GetString(18591)), EmbeddedStringTable.GetString(1447))
@@ -87,13 +87,13 @@ Partial Friend Class AppOptions2
             WriteSetting(section, EmbeddedStringTable.GetString(8626), CultureInfo.CurrentCulture.Name)
 
             ' Headers is a member of this class, not of PrintHelpers.Config.
-            With Headers
+            With Toolbar
                 section = EmbeddedStringTable.GetString(19115)
                 WriteSetting(section, EmbeddedStringTable.GetString(15273), .Position)
                 WriteSetting(section, EmbeddedStringTable.GetString(15253), .RowIndex)
                 WriteSetting(section, EmbeddedStringTable.GetString(15264), .Left)
                 WriteSetting(section, EmbeddedStringTable.GetString(15290), .Top)
-                WriteSetting(section, EmbeddedStringTable.GetString(15312), .Processing)
+                WriteSetting(section, EmbeddedStringTable.GetString(15312), .WhatToPrint)
             End With
 
             ' Fonts
@@ -101,23 +101,23 @@ Partial Friend Class AppOptions2
             SaveFontSetting(PrintHelpers.IndentKind.IndentThree)
             SaveCustomFonts()
 
-            With PrintHelpers.Config.Procedures
+            With PrintHelpers.Config.ProcedureSettings
                 section = EmbeddedStringTable.GetString(14741)
-                WriteSetting(section, EmbeddedStringTable.GetString(15841), .SplitProcedures)
-                WriteSetting(section, EmbeddedStringTable.GetString(15894), .ShowHeaders)
-                WriteSetting(section, EmbeddedStringTable.GetString(15929), .MaxLines)
+                WriteSetting(section, EmbeddedStringTable.GetString(15841), .KeepCodeLinesTogether)
+                WriteSetting(section, EmbeddedStringTable.GetString(15894), .IsDone)
+                WriteSetting(section, EmbeddedStringTable.GetString(15929), .Counter)
             End With
 
-            With PrintHelpers.Config.Index
+            With PrintHelpers.Config.IndexSettings
                 section = EmbeddedStringTable.GetString(16031)
-                WriteSetting(section, EmbeddedStringTable.GetString(15567), .Enabled)
-                WriteSetting(section, EmbeddedStringTable.GetString(16058), .Kind)
+                WriteSetting(section, EmbeddedStringTable.GetString(15567), .OutputIndex)
+                WriteSetting(section, EmbeddedStringTable.GetString(16058), .Placement)
             End With
 
-            With PrintHelpers.Config.Indentation
+            With PrintHelpers.Config.Indent
                 section = EmbeddedStringTable.GetString(15942)
-                WriteSetting(section, EmbeddedStringTable.GetString(15977), .UseTabs)
-                WriteSetting(section, EmbeddedStringTable.GetString(16010), .Size)
+                WriteSetting(section, EmbeddedStringTable.GetString(15977), .IndentCode)
+                WriteSetting(section, EmbeddedStringTable.GetString(16010), .IndentSpacing)
             End With
 
             ' Header
@@ -125,83 +125,83 @@ Partial Friend Class AppOptions2
                 section = EmbeddedStringTable.GetString(16085)
                 ' The same key ids are reused in all six header and footer sections, so only the
                 ' section assigned just before each pair keeps them apart.
-                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Left.Text)
-                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Left.Format)
+                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Left._pathValue)
+                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Left._nameValue)
 
                 section = EmbeddedStringTable.GetString(16216)
-                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Center.Text)
-                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Center.Format)
+                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Center._pathValue)
+                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Center._nameValue)
 
                 section = EmbeddedStringTable.GetString(16350)
-                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Right.Text)
-                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Right.Format)
+                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Right._pathValue)
+                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Right._nameValue)
             End With
 
             ' Footer
             With PrintHelpers.Config.HeaderFooter.Footer
                 section = EmbeddedStringTable.GetString(16478)
-                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Left.Text)
-                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Left.Format)
+                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Left._pathValue)
+                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Left._nameValue)
 
                 section = EmbeddedStringTable.GetString(16612)
-                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Center.Text)
-                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Center.Format)
+                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Center._pathValue)
+                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Center._nameValue)
 
                 section = EmbeddedStringTable.GetString(16740)
-                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Right.Text)
-                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Right.Format)
+                WriteSetting(section, EmbeddedStringTable.GetString(12984), .Right._pathValue)
+                WriteSetting(section, EmbeddedStringTable.GetString(12195), .Right._nameValue)
             End With
 
-            With PrintHelpers.Config.LineNumbers
+            With PrintHelpers.Config.LineNumberOptions
                 section = EmbeddedStringTable.GetString(16852)
                 WriteSetting(section, EmbeddedStringTable.GetString(16891), .Interval)
-                WriteSetting(section, EmbeddedStringTable.GetString(15567), .Enabled)
-                WriteSetting(section, EmbeddedStringTable.GetString(16908), .Kind)
-                WriteSetting(section, EmbeddedStringTable.GetString(19148), .Restart)
+                WriteSetting(section, EmbeddedStringTable.GetString(15567), .OutputLineNumbers)
+                WriteSetting(section, EmbeddedStringTable.GetString(16908), .ResetMode)
+                WriteSetting(section, EmbeddedStringTable.GetString(19148), .HasLineNumbers)
             End With
 
             ' Page setup
-            With PrintHelpers.Config.Page
+            With PrintHelpers.Config.PageSetup
                 section = EmbeddedStringTable.GetString(16923)
                 WriteSetting(section, EmbeddedStringTable.GetString(16990), .Copies)
-                WriteSetting(section, EmbeddedStringTable.GetString(17013), .Source)
-                WriteSetting(section, EmbeddedStringTable.GetString(16960), .PaperKind)
+                WriteSetting(section, EmbeddedStringTable.GetString(17013), .Orientation)
+                WriteSetting(section, EmbeddedStringTable.GetString(16960), .PaperSize2)
 
                 section = EmbeddedStringTable.GetString(17036)
-                WriteSetting(section, EmbeddedStringTable.GetString(17105), .Duplex.Duplex)
-                WriteSetting(section, EmbeddedStringTable.GetString(17136), .Duplex.Vertical)
-                WriteSetting(section, EmbeddedStringTable.GetString(17171), .Duplex.Manual)
-                WriteSetting(section, EmbeddedStringTable.GetString(17222), .Duplex.Reverse)
+                WriteSetting(section, EmbeddedStringTable.GetString(17105), .Options.NewPagePerComponent)
+                WriteSetting(section, EmbeddedStringTable.GetString(17136), .Options.NewPagePerDocument)
+                WriteSetting(section, EmbeddedStringTable.GetString(17171), .Options.ThirdOption)
+                WriteSetting(section, EmbeddedStringTable.GetString(17222), .Options.FourthOption)
             End With
 
             ' Margins
-            With PrintHelpers.Config.Page.Margins
+            With PrintHelpers.Config.PageSetup.Margins
                 section = EmbeddedStringTable.GetString(17261)
                 WriteSetting(section, EmbeddedStringTable.GetString(17319), .Units)
                 WriteSetting(section, EmbeddedStringTable.GetString(17350), .Bottom)
                 ' These key ids are shared with the Headers section; the section is what keeps the
                 ' two values apart.
-                WriteSetting(section, EmbeddedStringTable.GetString(15264), .Left)
+                WriteSetting(section, EmbeddedStringTable.GetString(15264), .Left2)
                 WriteSetting(section, EmbeddedStringTable.GetString(17363), .Right)
-                WriteSetting(section, EmbeddedStringTable.GetString(15290), .Top)
+                WriteSetting(section, EmbeddedStringTable.GetString(15290), .Top2)
             End With
 
             ' Zoom
-            With PrintHelpers.Config.Zoom
+            With PrintHelpers.Config.Preview
                 section = EmbeddedStringTable.GetString(17374)
-                WriteSetting(section, EmbeddedStringTable.GetString(17405), ._zoomName)
-                WriteSetting(section, EmbeddedStringTable.GetString(17463), ._zoomMode)
-                WriteSetting(section, EmbeddedStringTable.GetString(17480), ._zoomFactor)
-                WriteSetting(section, EmbeddedStringTable.GetString(17501), ._zoomPages)
+                WriteSetting(section, EmbeddedStringTable.GetString(17405), .LastPreviewSize)
+                WriteSetting(section, EmbeddedStringTable.GetString(17463), .ZoomMode)
+                WriteSetting(section, EmbeddedStringTable.GetString(17480), .ZoomFactor)
+                WriteSetting(section, EmbeddedStringTable.GetString(17501), .OutlineWidth)
             End With
 
-            With PrintHelpers.Config.Output
+            With PrintHelpers.Config.PrintSettings
                 section = EmbeddedStringTable.GetString(17532)
-                WriteSetting(section, EmbeddedStringTable.GetString(17563), .FileName)
+                WriteSetting(section, EmbeddedStringTable.GetString(17563), .PrinterName)
             End With
 
             ' Project details
-            With PrintHelpers.Config.ProjectDetails
+            With PrintHelpers.Config.Registration
                 section = EmbeddedStringTable.GetString(15037)
                 WriteSetting(section, EmbeddedStringTable.GetString(15111), ._titleText)
                 WriteSetting(section, EmbeddedStringTable.GetString(15078), ._authorText)
@@ -224,10 +224,10 @@ Partial Friend Class AppOptions2
                 WriteSetting(section, EmbeddedStringTable.GetString(17884), .OnFooter)
             End With
 
-            With PrintHelpers.Config.WatermarkImage
+            With PrintHelpers.Config.Watermark
                 section = EmbeddedStringTable.GetString(17933)
-                WriteSetting(section, EmbeddedStringTable.GetString(15567), .Enabled)
-                WriteSetting(section, EmbeddedStringTable.GetString(15778), .Value)
+                WriteSetting(section, EmbeddedStringTable.GetString(15567), .OutputWatermark)
+                WriteSetting(section, EmbeddedStringTable.GetString(15778), .WatermarkFilename)
             End With
 
             ' Write the settings document to disk

@@ -6,34 +6,34 @@ Partial Friend Class AppOptions2
 
     Private Const OptionsTypeName As String = "clsOptions"
 
-    Friend ConfigSection As PrintHelpers.ColorSpec
+    Friend AlternativeLineSettings As PrintHelpers.ColorSpec
 
-    Friend ReportWriter As PrintHelpers.PageState
-    Friend PrinterSetup As PrintHelpers.LineStyleState
-    Friend PageLayout As PrintHelpers.PatternState
-    Friend FieldDefinitions As PrintHelpers.HeaderState()
-    Friend Fonts As New BelveNex.PrintPreview.clsFonts()
-    Friend ColumnSet As PrintHelpers.RefPair
-    Friend ReportHeader As PrintHelpers.ProcessingState
-    Friend DataSource As PrintHelpers.BreakState
-    Friend TextStyle As PrintHelpers.FlowState
-    Friend BorderStyle As PrintHelpers.SpacingState
-    Friend ImageCache As PrintHelpers.PageSetup
+    Friend PageTitle As PrintHelpers.PageState
+    Friend LineStyle As PrintHelpers.LineStyleState
+    Friend Pattern As PrintHelpers.PatternState
+    Friend DividerLineOptions As PrintHelpers.HeaderState()
+    Friend FontManager As New BelveNex.PrintPreview.clsFonts()
+    Friend HeaderFooter As PrintHelpers.RefPair
+    Friend ProcedureSettings As PrintHelpers.ProcessingState
+    Friend Indent As PrintHelpers.BreakState
+    Friend IndexSettings As PrintHelpers.FlowState
+    Friend LineNumberOptions As PrintHelpers.SpacingState
+    Friend PageSetup As PrintHelpers.PageSetup
 
 
     Friend Cache As New Collections.Hashtable
-    Friend Paths As PrintHelpers.ZoomSettings
-    Friend Connection As PrintHelpers.FileNameHolder
+    Friend Preview As PrintHelpers.ZoomSettings
+    Friend PrintSettings As PrintHelpers.FileNameHolder
     Friend Registration As PrintHelpers.ProjectDetails2
     Friend IsRegistered As Boolean
-    Friend Printer As PrintHelpers.TitleState
-    Friend Margins As PrintHelpers.PageFlags
-    Friend Headers As PrintHelpers.CommandBarState
+    Friend TitlePage As PrintHelpers.TitleState
+    Friend PageNumbers As PrintHelpers.PageFlags
+    Friend Toolbar As PrintHelpers.CommandBarState
 
 
     Friend IsTrial As Boolean
 
-    Friend Theme As PrintHelpers.PathResult
+    Friend Watermark As PrintHelpers.PathResult
 
     Private _registrationState As PrintHelpers.ErrorKind
     Private _registrationKey As String
@@ -387,7 +387,7 @@ Partial Friend Class AppOptions2
             Dim XmlFn As String = ""
 
             ' Indices 0 to 15, sixteen entries.
-            PrintHelpers.Config.FieldDefinitions = New PrintHelpers.HeaderState(15) {}
+            PrintHelpers.Config.DividerLineOptions = New PrintHelpers.HeaderState(15) {}
 
             Dim copyToRegistry As Boolean = False
 
@@ -420,7 +420,7 @@ Partial Friend Class AppOptions2
             End If
 
             XmlName = EmbeddedStringTable.GetString(14741)
-            With ReportHeader
+            With ProcedureSettings
                 ' The default is a String, so no numeric parsing or range check applies. The
                 ' attribute text itself must convert to ProcessingDepth, and a failure ends in the
                 ' outer Catch, which makes this method return False.

@@ -125,8 +125,8 @@ Module PrintHelpers
             Dim leftText As String = ""
             Dim centerText As String = ""
             Dim rightText As String = ""
-            Dim refs As SourceRefs = Config.ColumnSet.Footer
-            leftText = BuildPrintHeader(refs.Left2._nameValue, refs.Left2._pathValue, project, component)
+            Dim refs As SourceRefs = Config.HeaderFooter.Footer
+            leftText = BuildPrintHeader(refs.Left._nameValue, refs.Left._pathValue, project, component)
             centerText = BuildPrintHeader(refs.Center._nameValue, refs.Center._pathValue, project, component)
             rightText = BuildPrintHeader(refs.Right._nameValue, refs.Right._pathValue, project, component)
             result = leftText & EmbeddedStringTable.GetString(21584) & centerText & EmbeddedStringTable.GetString(21584) & rightText
@@ -176,7 +176,7 @@ Module PrintHelpers
     End Function
 
     ''' <summary>
-    ''' Header version of BuildDocumentInfo, with the same rules, reading Config.ColumnSet.Header.
+    ''' Header version of BuildDocumentInfo, with the same rules, reading Config.HeaderFooter.Header.
     ''' </summary>
     Friend Function BuildProjectSummary(project As VBProject, component As VBComponent) As String
         Dim errorText As String = ""
@@ -186,8 +186,8 @@ Module PrintHelpers
             Dim leftText As String = ""
             Dim centerText As String = ""
             Dim rightText As String = ""
-            Dim refs As ProjectRefs = Config.ColumnSet.Header
-            leftText = BuildPrintHeader(refs.Left2._nameValue, refs.Left2._pathValue, project, component)
+            Dim refs As ProjectRefs = Config.HeaderFooter.Header
+            leftText = BuildPrintHeader(refs.Left._nameValue, refs.Left._pathValue, project, component)
             centerText = BuildPrintHeader(refs.Center._nameValue, refs.Center._pathValue, project, component)
             rightText = BuildPrintHeader(refs.Right._nameValue, refs.Right._pathValue, project, component)
             result = leftText & EmbeddedStringTable.GetString(21584) & centerText & EmbeddedStringTable.GetString(21584) & rightText
@@ -1020,9 +1020,9 @@ Module PrintHelpers
 
     Friend Structure PageFlags
         Friend Enabled As Boolean
-        Friend SecondFlag As Boolean
-        Friend ThirdFlag As Boolean
-        Friend FourthFlag As Boolean
+        Friend ShowTotal As Boolean
+        Friend OnHeader As Boolean
+        Friend OnFooter As Boolean
     End Structure
 
     Friend Enum FontWeightKind As Integer
@@ -1034,10 +1034,10 @@ Module PrintHelpers
     End Enum
 
     Friend Structure ZoomSettings
-        Friend _zoomName As String
-        Friend _zoomFactor As Double
-        Friend _zoomMode As C1.Win.C1Preview.ZoomModeEnum
-        Friend _zoomPages As Integer
+        Friend LastPreviewSize As String
+        Friend ZoomFactor As Double
+        Friend ZoomMode As C1.Win.C1Preview.ZoomModeEnum
+        Friend OutlineWidth As Integer
     End Structure
 
     Friend Enum MarginPreset As Integer
@@ -1065,8 +1065,8 @@ Module PrintHelpers
     End Enum
 
     Friend Structure BreakState
-        Friend Active As Boolean
-        Friend Position As Integer
+        Friend IndentCode As Boolean
+        Friend IndentSpacing As Integer
     End Structure
 
     Friend Enum ItemLevel As Integer
@@ -1104,10 +1104,10 @@ Module PrintHelpers
     End Enum
 
     Friend Structure ProcessingState
-        Friend What As enProcessingWhat
+        Friend ProcessingWhat As enProcessingWhat
         Friend Depth As ProcessingDepth
         Friend KeepCodeLinesTogether As Boolean
-        Friend LineCount As Long
+        Friend Counter As Long
         Friend IsDone As Boolean
     End Structure
 
@@ -1120,22 +1120,22 @@ Module PrintHelpers
     End Enum
 
     Friend Structure FileNameHolder
-        Friend FileName As String
+        Friend PrinterName As String
     End Structure
 
     Friend Structure LineStyleState
-        Friend Visible As Boolean
+        Friend ShadeLines As Boolean
         Friend Enabled As Boolean
-        Friend LineFormat As BorderStyle2
+        Friend Border As BorderStyle2
     End Structure
 
     Friend Structure CommandBarState
         Friend Visible As Boolean
         Friend Position As BelveNexTools.Interop.Office.MsoBarPosition
         Friend RowIndex As Integer
-        Friend Left2 As Long
-        Friend Top2 As Long
-        Friend LastSelection As enProcessingWhat
+        Friend Left As Long
+        Friend Top As Long
+        Friend WhatToPrint As enProcessingWhat
     End Structure
 
     Friend Enum HeaderKind As Integer
@@ -1147,8 +1147,8 @@ Module PrintHelpers
     End Enum
 
     Friend Structure PathResult
-        Friend Enabled As Boolean
-        Friend FilePath As String
+        Friend OutputWatermark As Boolean
+        Friend WatermarkFilename As String
     End Structure
 
     Friend Structure PrintRequest
@@ -1172,13 +1172,13 @@ Module PrintHelpers
 
     Friend Structure PageState
         Friend Content As ContentKind
-        Friend Text As String
+        Friend Caption As String
         Friend Enabled As Boolean
     End Structure
 
     Friend Structure ProjectRefs
         Friend Center As NameRefs
-        Friend Left2 As NameRefs
+        Friend Left As NameRefs
         Friend Right As NameRefs
     End Structure
 
@@ -1203,8 +1203,8 @@ Module PrintHelpers
     End Enum
 
     Friend Structure PrintOptions
-        Friend FirstOption As Boolean
-        Friend SecondOption As Boolean
+        Friend NewPagePerComponent As Boolean
+        Friend NewPagePerDocument As Boolean
         Friend ThirdOption As Boolean
         Friend FourthOption As Boolean
     End Structure
@@ -1218,7 +1218,7 @@ Module PrintHelpers
 
     Friend Structure SourceRefs
         Friend Center As NameRefs
-        Friend Left2 As NameRefs
+        Friend Left As NameRefs
         Friend Right As NameRefs
     End Structure
 
@@ -1274,9 +1274,9 @@ Module PrintHelpers
     End Structure
 
     Friend Structure TitleState
-        Friend Title As String
-        Friend IsVisible As Boolean
-        Friend IsBold As Boolean
+        Friend Text As String
+        Friend ShowOnFirstPage As Boolean
+        Friend ShowOnEachPage As Boolean
     End Structure
 
     Friend Enum TabStop As Integer
@@ -1305,7 +1305,7 @@ Module PrintHelpers
     Friend Structure MarginSet
         Friend Bottom As Decimal
         Friend Left2 As Decimal
-        Friend MarginUnits As String
+        Friend Units As String
         Friend Right As Decimal
         Friend Top2 As Decimal
     End Structure
@@ -1338,7 +1338,7 @@ Module PrintHelpers
 
     Friend Structure HeaderState
         Friend Kind As HeaderKind
-        Friend LineFormat As BorderStyle2
+        Friend Border As BorderStyle2
     End Structure
 
     Friend Enum LabelKey As Integer
@@ -1488,9 +1488,9 @@ Module PrintHelpers
     End Enum
 
     Friend Structure ColorSpec
-        Friend LineColor As Color
-        Friend Size As Decimal
-        Friend Enabled As Boolean
+        Friend Color As Color
+        Friend AlphaBlend As Decimal
+        Friend UseAlternativeLineColors As Boolean
     End Structure
 
     Friend Enum ErrorKind As Integer
@@ -1530,7 +1530,7 @@ Module PrintHelpers
 
     Friend Structure PatternState
         Friend Enabled As Boolean
-        Friend FilePath As String
+        Friend Value As String
     End Structure
 
     Friend Enum MatchKind As Integer
