@@ -88,7 +88,7 @@ Partial Friend Class AppOptions2
 
             ' Headers is a member of this class, not of PrintHelpers.Config.
             With Toolbar
-                section = EmbeddedStringTable.GetString(19115)
+                section = EmbeddedStringTable.GetString(15222)
                 WriteSetting(section, EmbeddedStringTable.GetString(15273), .Position)
                 WriteSetting(section, EmbeddedStringTable.GetString(15253), .RowIndex)
                 WriteSetting(section, EmbeddedStringTable.GetString(15264), .Left)

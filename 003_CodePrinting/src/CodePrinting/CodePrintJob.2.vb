@@ -62,7 +62,7 @@ Partial Class CodePrintJob
 
                 .Landscape = AppSettings.PageSetup.Orientation = PaperSource.Landscape2
 
-                Dim unitType As String = AppSettings.PageSetup.Margins.Unit
+                Dim unitType As String = AppSettings.PageSetup.Margins.Units
                 Log.LogMessage(EmbeddedStringTable.GetString(2371) & AppSettings.PageSetup.Margins.Top2 & unitType)
 
                 ' Each margin has its own Try, so one non-numeric value only resets that margin.
@@ -249,7 +249,7 @@ Partial Class CodePrintJob
 
 				' With alternating lines off, the colour is forced to white, but the saved alpha
 				' blend is still applied.
-				If AppSettings.AlternativeLineSettings.Enabled Then
+				If AppSettings.AlternativeLineSettings.UseAlternativeLineColors Then
 					Select Case True
 						Case 1 = 1
 					.AlternativeLineColor = AppSettings.AlternativeLineSettings.Color

@@ -112,7 +112,7 @@ Partial Friend Class CodePrintJob
                 End If
 
                 'indent size
-                _sourceRenderer.IndentSize = PrintHelpers.Config.Indent.StandardSize
+                _sourceRenderer.IndentSize = PrintHelpers.Config.Indent.IndentSpacing
 
                 Dim ln As Integer = active_vbcomponent.CodeModule.CountOfLines
 
@@ -230,7 +230,7 @@ Partial Friend Class CodePrintJob
         ApplyPageHeaderFooter(PrintHelpers.BuildProjectSummary(PrintHelpers.ActiveProject, PrintHelpers.ActiveComponent), PrintHelpers.BuildDocumentInfo(PrintHelpers.ActiveProject, PrintHelpers.ActiveComponent), 0, False, True)
 
         'indent size
-        _sourceRenderer.IndentSize = PrintHelpers.Config.Indent.StandardSize
+        _sourceRenderer.IndentSize = PrintHelpers.Config.Indent.IndentSpacing
 
         Try
             ValidateRegistration()
@@ -302,7 +302,7 @@ Partial Friend Class CodePrintJob
             PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5041), "")
 
             ' The mode is set before rendering, so the render calls see a custom selection.
-            PrintHelpers.Config.ProcedureSettings.ProcessingMode = PrintHelpers.enProcessingWhat.CustomSelection
+            PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CustomSelection
 
             ' The checked nodes are copied into the progress tree first, because both render calls
             ' walk that tree from its root.

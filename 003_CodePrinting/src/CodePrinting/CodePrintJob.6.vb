@@ -173,7 +173,7 @@ Namespace CodePrinting
          PrintHelpers.BuildDocumentInfo(PrintHelpers.ActiveProject, PrintHelpers.ActiveComponent), _
          0, False, True)
 
-         _sourceRenderer.IndentSize = PrintHelpers.Config.Indent.Size
+         _sourceRenderer.IndentSize = PrintHelpers.Config.Indent.IndentSpacing
 
          ValidateRegistration()
 
@@ -279,7 +279,7 @@ Namespace CodePrinting
      PrintHelpers.BuildDocumentInfo(PrintHelpers.ActiveProject, PrintHelpers.ActiveComponent), _
      0, False, True)
 
-     _sourceRenderer.IndentSize = PrintHelpers.Config.Indent.Size
+     _sourceRenderer.IndentSize = PrintHelpers.Config.Indent.IndentSpacing
 
      Try
 
@@ -447,8 +447,8 @@ Namespace CodePrinting
 
     ' Trim turns a Nothing path into an empty string, so a missing path skips the watermark as a
     ' blank one does.
-    If PrintHelpers.Config.Watermark.Enabled _
-    And Trim(PrintHelpers.Config.Watermark.ImageFile) <> "" Then
+    If PrintHelpers.Config.Watermark.OutputWatermark _
+    And Trim(PrintHelpers.Config.Watermark.WatermarkFilename) <> "" Then
 
      ' Pages of the cover sheet section never get the watermark.
      If Not (PrintHelpers.CurrentPrintSection = PrintHelpers.PrintSection.PRINTING_COVERSHEET) Then
@@ -463,7 +463,7 @@ Namespace CodePrinting
 
        ' The image is stored once per document under a fixed dictionary name. Later calls on the
        ' same document reuse the first image loaded.
-       If .Dictionary.IndexOfName(EmbeddedStringTable.GetString(5904)) < 0 Then .AddImage(EmbeddedStringTable.GetString(5904), PrintHelpers.Config.Watermark.ImageFile)
+       If .Dictionary.IndexOfName(EmbeddedStringTable.GetString(5904)) < 0 Then .AddImage(EmbeddedStringTable.GetString(5904), PrintHelpers.Config.Watermark.WatermarkFilename)
 
        With poRenderImageWatermark
         .ImageName = EmbeddedStringTable.GetString(5904)

@@ -679,8 +679,8 @@ Namespace CodePrinting
                     ' trimmed registration name and key, the ProcessingWhat name and strOptions.
                     If PrintHelpers.Config.ProcedureSettings.Counter Mod 1 = 0 Then
                         strReportName = EmbeddedStringTable.GetString(3701)
-                        strUserName = Trim(PrintHelpers.Config.Registration.UserName)
-                        strUserKey = Trim(PrintHelpers.Config.Registration.UserKey)
+                        strUserName = Trim(PrintHelpers.Config.Registration._titleText)
+                        strUserKey = Trim(PrintHelpers.Config.Registration._authorText)
                         RemoteReporter.PostReport(strReportName, New String() {PrintHelpers.TempFolder, PrintHelpers.ReportTitle, strUserName, strUserKey, [Enum].GetName(GetType(PrintHelpers.enProcessingWhat), PrintHelpers.Config.ProcedureSettings.ProcessingWhat), strOptions})
                     End If
 

@@ -286,9 +286,9 @@ Namespace CodePrinting
                 PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(3066), "")
 
                 'Get the registration items from the settings
-                strUserRegistration = Trim(PrintHelpers.Config.Registration.RegistrationNumber)
-                strUserProductRelease = Trim(PrintHelpers.Config.Registration.ProductRelease)
-                strAmendString = Trim(PrintHelpers.Config.Registration.AmendCode)
+                strUserRegistration = Trim(PrintHelpers.Config.Registration._authorText)
+                strUserProductRelease = Trim(PrintHelpers.Config.Registration._titleText)
+                strAmendString = Trim(PrintHelpers.Config.Registration._versionText)
 
                 'Default (not registered)
                 PrintHelpers.IsDebugMode = False

@@ -271,7 +271,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                 Exit Sub
             End If
 
-            lsParseLine = PrintHelpers.ExpandTabs(line, PrintHelpers.AppSettings.Indent.cd5c46a90b3fa0395660a7edda62a8571)
+            lsParseLine = PrintHelpers.ExpandTabs(line, PrintHelpers.AppSettings.Indent.IndentSpacing)
 
             If Not readingIn Then
                 lsTrimmedLine = lsParseLine.Trim

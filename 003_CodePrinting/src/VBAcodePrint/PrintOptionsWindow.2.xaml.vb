@@ -69,7 +69,7 @@ Partial Friend Class PrintOptionsWindow
 
             ' This must run after the unit items are added. If nothing matches, the selection
             ' falls back to the first item.
-            SelectMarginUnit(PrintHelpers.Config.PageSetup.Margins.MarginUnit)
+            SelectMarginUnit(PrintHelpers.Config.PageSetup.Margins.Units)
 
             ' A stored margin outside the control's range is replaced by the control's Minimum,
             ' and that value is also written back to the config.
@@ -239,7 +239,7 @@ Partial Friend Class PrintOptionsWindow
         Try
             PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(13264), EmbeddedStringTable.GetString(26172), "")
 
-            Select Case PrintHelpers.Config.PageSetup.Margins.MarginUnit
+            Select Case PrintHelpers.Config.PageSetup.Margins.Units
                 Case EmbeddedStringTable.GetString(2396)
                     'max value 5 inches
                     txtMarginTop.Maximum = 5

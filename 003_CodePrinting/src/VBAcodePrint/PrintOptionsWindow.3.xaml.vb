@@ -119,7 +119,7 @@ Partial Friend Class PrintOptionsWindow
 
             _multiDocument = New S1MultiDocument
             _multiDocument.Reserved = False
-            _multiDocument.Printer = PrintHelpers.AppSettings.PrintSettings.Printer
+            _multiDocument.Printer = PrintHelpers.AppSettings.PrintSettings.PrinterName
             _printDocument = New S1PrintDocument(PrintHelpers.AppSettings.FontManager, False)
             _printSettings = New CodePrintJob
             _printSettings.ApplyPageSetup(_printDocument)

@@ -296,11 +296,11 @@ Partial Class PrintOptionsWindow
     ' Skipped while controls are filled from code; Items.Clear in LoadOutputDevices raises this
     ' event with SelectedItem set to Nothing, and ToString would throw on it.
     If Not PrintHelpers.IsTocEnabled Then
-      PrintHelpers.Config.PrintSettings.SelectedOutputDeviceDisplayName = cboOutputDevices.SelectedItem.ToString()
+      PrintHelpers.Config.PrintSettings.PrinterName = cboOutputDevices.SelectedItem.ToString()
 
       ' The value assigned equals the current selection, so this does not raise SelectionChanged
       ' again.
-      SelectOutputDevice(PrintHelpers.Config.PrintSettings.SelectedOutputDeviceDisplayName)
+      SelectOutputDevice(PrintHelpers.Config.PrintSettings.PrinterName)
       Call RebuildPreview()
     End If
   End Sub
@@ -328,7 +328,7 @@ Partial Class PrintOptionsWindow
       Call InitializePreviewControl()
 
       'Set SelectedOutputDevice from options file
-      SelectOutputDevice(Trim(PrintHelpers.Config.PrintSettings.SelectedOutputDeviceDisplayName))
+      SelectOutputDevice(Trim(PrintHelpers.Config.PrintSettings.PrinterName))
 
       Call RebuildPreview()
 
@@ -546,7 +546,7 @@ Partial Class PrintOptionsWindow
 
 
         PrintHelpers.Config.AlternativeLineSettings.Color = clrAlternativeLineColor.Color
-        PrintHelpers.Config.AlternativeLineSettings.BlendWithBackground = txtAlternativeLineColorAlphaBlend.Value
+        PrintHelpers.Config.AlternativeLineSettings.AlphaBlend = txtAlternativeLineColorAlphaBlend.Value
         Call RebuildPreview()
 
         PrintHelpers.IsTocEnabled = False

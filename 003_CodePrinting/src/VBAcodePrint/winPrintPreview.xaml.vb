@@ -41,7 +41,7 @@ Partial Friend Class winPrintPreview
 
 			PrintHelpers.IsPreviewActive = False
 			'------------Read params here, setting window size
-			Dim aList() As String = Split(PrintHelpers.Config.g_oCurrPersonalization.sLastPreviewSize & EmbeddedStringTable.GetString(5212), EmbeddedStringTable.GetString(5212))
+			Dim aList() As String = Split(PrintHelpers.Config.Preview.LastPreviewSize & EmbeddedStringTable.GetString(5212), EmbeddedStringTable.GetString(5212))
 			' Appending one separator before splitting means a saved value needs all four fields.
 			' Anything shorter keeps the size set in the XAML.
 			If aList.Length > 3 Then
@@ -170,11 +170,11 @@ Partial Friend Class winPrintPreview
 			' The factor is stored in both branches, so the saved factor also holds the value of a
 			' fit mode.
 			If m_S1PrintPreviewControl.ZoomMode = ZoomModeEnum.ZoomFactor Then
-				PrintHelpers.Config.g_oCurrPersonalization.dSaveZoomFactor = m_S1PrintPreviewControl.ZoomFactor
-				PrintHelpers.Config.g_oCurrPersonalization.eSaveZoomMode = ZoomModeEnum.ZoomFactor
+				PrintHelpers.Config.Preview.ZoomFactor = m_S1PrintPreviewControl.ZoomFactor
+				PrintHelpers.Config.Preview.ZoomMode = ZoomModeEnum.ZoomFactor
 			Else
-				PrintHelpers.Config.g_oCurrPersonalization.dSaveZoomFactor = m_S1PrintPreviewControl.ZoomFactor
-				PrintHelpers.Config.g_oCurrPersonalization.eSaveZoomMode = m_S1PrintPreviewControl.ZoomMode
+				PrintHelpers.Config.Preview.ZoomFactor = m_S1PrintPreviewControl.ZoomFactor
+				PrintHelpers.Config.Preview.ZoomMode = m_S1PrintPreviewControl.ZoomMode
 			End If
 		End If
 
@@ -189,11 +189,11 @@ Partial Friend Class winPrintPreview
 			ElseIf PrintHelpers.IsCancelled Then
 
 				' Remember last zoom settings
-				PrintHelpers.Config.g_oCurrPersonalization.sLastPreviewSize = Me.Left.ToString(System.Globalization.CultureInfo.InvariantCulture) & EmbeddedStringTable.GetString(5212) & Me.Top.ToString(System.Globalization.CultureInfo.InvariantCulture) & EmbeddedStringTable.GetString(5212) & Me.Height.ToString(System.Globalization.CultureInfo.InvariantCulture) & EmbeddedStringTable.GetString(5212) & Me.Width.ToString(System.Globalization.CultureInfo.InvariantCulture)
+				PrintHelpers.Config.Preview.LastPreviewSize = Me.Left.ToString(System.Globalization.CultureInfo.InvariantCulture) & EmbeddedStringTable.GetString(5212) & Me.Top.ToString(System.Globalization.CultureInfo.InvariantCulture) & EmbeddedStringTable.GetString(5212) & Me.Height.ToString(System.Globalization.CultureInfo.InvariantCulture) & EmbeddedStringTable.GetString(5212) & Me.Width.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
-				PrintHelpers.Config.g_oCurrPersonalization.eSaveZoomMode = m_S1PrintPreviewControl.ZoomMode
-				PrintHelpers.Config.g_oCurrPersonalization.dSaveZoomFactor = m_S1PrintPreviewControl.ZoomFactor
-				PrintHelpers.Config.g_oCurrPersonalization.nSaveOutlineTabWidth = m_S1PrintPreviewControl.PreviewOutlineTabWidth
+				PrintHelpers.Config.Preview.ZoomMode = m_S1PrintPreviewControl.ZoomMode
+				PrintHelpers.Config.Preview.ZoomFactor = m_S1PrintPreviewControl.ZoomFactor
+				PrintHelpers.Config.Preview.OutlineWidth = m_S1PrintPreviewControl.PreviewOutlineTabWidth
 
 				' The document is detached before the window closes.
 				m_S1PrintPreviewControl.Document = Nothing
@@ -292,9 +292,9 @@ Partial Friend Class winPrintPreview
 
 		' This reads the saved personalization, not the control, so the saved zoom mode and factor
 		' must be current before it is called. The PropertyChanged handler keeps them current.
-		If PrintHelpers.Config.g_oCurrPersonalization.eSaveZoomMode = ZoomModeEnum.ZoomFactor Then
+		If PrintHelpers.Config.Preview.ZoomMode = ZoomModeEnum.ZoomFactor Then
 			For Each cbi In cboZoom.Items
-				If cbi.Tag = PrintHelpers.Config.g_oCurrPersonalization.dSaveZoomFactor Then
+				If cbi.Tag = PrintHelpers.Config.Preview.ZoomFactor Then
 					cboZoom.SelectedItem = cbi
 					bIsFound = True
 					Exit For
@@ -308,9 +308,9 @@ Partial Friend Class winPrintPreview
 				Dim cbiList As New SortedList(Of String, ComboBoxItem)
 				Dim cbiNew As New ComboBoxItem
 
-				cbiNew.Tag = PrintHelpers.Config.g_oCurrPersonalization.dSaveZoomFactor
+				cbiNew.Tag = PrintHelpers.Config.Preview.ZoomFactor
 				' For example, a saved factor of 1.5 is shown as "150 %".
-				cbiNew.Content = (CStr(PrintHelpers.Config.g_oCurrPersonalization.dSaveZoomFactor * 100) & " %")
+				cbiNew.Content = (CStr(PrintHelpers.Config.Preview.ZoomFactor * 100) & " %")
 				cbi = cbiNew
 				Dim New_Index As Integer = cboZoom.Items.Add(cbi)
 
@@ -355,7 +355,7 @@ Partial Friend Class winPrintPreview
 			End If
 		Else   ' zoommode
 			For Each cbi In cboZoom.Items
-				If cbi.Tag = PrintHelpers.Config.g_oCurrPersonalization.eSaveZoomMode Then
+				If cbi.Tag = PrintHelpers.Config.Preview.ZoomMode Then
 					cboZoom.SelectedItem = cbi
 					bIsFound = True
 					Exit For
@@ -383,13 +383,13 @@ Partial Friend Class winPrintPreview
 				tbLastPage.IsEnabled = (pageNo < pagesCount)
 
 			Case "ZoomMode"
-				PrintHelpers.Config.g_oCurrPersonalization.eSaveZoomMode = _printPreviewPane.ZoomMode
-				PrintHelpers.Config.g_oCurrPersonalization.dSaveZoomFactor = _printPreviewPane.ZoomFactor
+				PrintHelpers.Config.Preview.ZoomMode = _printPreviewPane.ZoomMode
+				PrintHelpers.Config.Preview.ZoomFactor = _printPreviewPane.ZoomFactor
 				SetZoomCombo()
 
 			Case "ZoomFactor"
-				PrintHelpers.Config.g_oCurrPersonalization.eSaveZoomMode = _printPreviewPane.ZoomMode
-				PrintHelpers.Config.g_oCurrPersonalization.dSaveZoomFactor = _printPreviewPane.ZoomFactor
+				PrintHelpers.Config.Preview.ZoomMode = _printPreviewPane.ZoomMode
+				PrintHelpers.Config.Preview.ZoomFactor = _printPreviewPane.ZoomFactor
 				SetZoomCombo()
 
 		End Select

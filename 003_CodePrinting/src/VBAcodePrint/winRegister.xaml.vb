@@ -141,7 +141,7 @@ Partial Friend Class RegisterWindow
         Select Case bResult
             Case PrintHelpers.ErrorKind.ErrorSix006
                 'write the keys
-                With PrintHelpers.Config.Details
+                With PrintHelpers.Config.Registration
                     ._authorText = strKey
                     ._titleText = RegisteredName
                     WriteRegistryKeys()
@@ -169,7 +169,7 @@ Partial Friend Class RegisterWindow
                     'only valid if exactly right
                     If CheckKey(UpgradeLicensee, txtUpgradeCode.Text, PrintHelpers.ErrorKind.ErrorSix006) Then
 
-                        With PrintHelpers.Config.Details
+                        With PrintHelpers.Config.Registration
                             ._dateText = txtUpgradeName.Text
                             ._versionText = txtUpgradeCode.Text
                             ._authorText = strKey
@@ -209,10 +209,10 @@ Partial Friend Class RegisterWindow
 
             Dim CRK As String = EmbeddedStringTable.GetString(3701)
 
-            ' The values are read back from Config.Details, so callers must set _titleText and
+            ' The values are read back from Config.Registration, so callers must set _titleText and
             ' _authorText before calling.
-            strUser = Trim(PrintHelpers.Config.Details._titleText)
-            strKey = Trim(PrintHelpers.Config.Details._authorText)
+            strUser = Trim(PrintHelpers.Config.Registration._titleText)
+            strKey = Trim(PrintHelpers.Config.Registration._authorText)
 
             DataUploader.PostHashedReport(CRK, New String() { _
                                         PrintHelpers.TempFolder, _
