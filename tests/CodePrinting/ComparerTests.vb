@@ -18,6 +18,15 @@ Namespace CodePrintingTests
             Assert.Equal("Sheet1", CType(components(2), ComponentInfo).ComponentName)
         End Sub
 
+        <Fact>
+        Public Sub LicencesSortByCustomerOrByChecksum()
+            Dim a As New LicenseInfo With {.CustomerName = "Zed", .Checksum = 1}
+            Dim b As New LicenseInfo With {.CustomerName = "Amy", .Checksum = 9}
+
+            Assert.True(New ComponentSortComparer(True).Compare(a, b) > 0)
+            Assert.True(New ComponentSortComparer(False).Compare(a, b) < 0)
+        End Sub
+
     End Class
 
 End Namespace
