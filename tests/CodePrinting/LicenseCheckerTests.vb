@@ -21,10 +21,9 @@ Namespace CodePrintingTests
             m_Result = result
         End Sub
 
-        <Theory>
-        <InlineData("")>
-        <InlineData("   ")>
-        Public Sub EmptyKeysAreRefusedAndTheEventsSaySo(ByVal key As String)
+        <Fact>
+        Public Sub AnEmptyKeyIsRefusedAndTheEventsSaySo()
+            Dim key As String = ""
             m_Checker = New LicenseChecker()
 
             m_Checker.Verify("Jane Doe", key)

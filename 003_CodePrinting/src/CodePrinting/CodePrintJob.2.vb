@@ -8,7 +8,6 @@ Partial Class CodePrintJob
     Implements IDisposable
 
 #Region " Fields and Constructors "
-	Private Property m_winSolutionExplorer As VBAcodePrint.SolutionExplorerWindow
 
 #End Region
 

@@ -22,8 +22,8 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                 Exit Sub
             End If
 
-            Dim vbeApp As Microsoft.Vbe.Interop.VBE
-            vbeApp = DirectCast(CObj(PrintHelpers.VbeInstance), Microsoft.Vbe.Interop.VBE)
+            Dim vbeApp As BelveNexTools.Interop.VBAExtensibility.VBE
+            vbeApp = DirectCast(CObj(PrintHelpers.VbeInstance), BelveNexTools.Interop.VBAExtensibility.VBE)
             Dim roha As BelveNex.VBEditor.IHostApplication
             roha = vbeApp.HostApplication()
             Dim sVersion As String = roha.Version()
@@ -485,7 +485,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                     ' In non-debug mode, this dialog is shown modally, and the job continues only
                     ' after it is closed.
                     If Not PrintHelpers.IsDebugMode Then
-                        Dim wAbout As New Global.VBAcodePrint.OptionsDialog
+                        Dim wAbout As New Global.VBAcodePrint.AboutWindow
                         wAbout.ShowDialog()
                         wAbout = Nothing
                     End If

@@ -34,7 +34,7 @@ Partial Friend Class CodePrintJob
             PrintHelpers.CurrentPrintSection = PrintHelpers.PrintSection.PRINTING_SOURCE_CODE
             sSelectedComponent = CStr(PrintHelpers.FormatComponentName(active_vbproject, active_vbcomponent))
             ' This node from the progress tree is passed to every progress update below.
-            lSelectedNode = m_winSolutionExplorer.GetNode(m_winSolutionExplorer.trwProgress.RootNode, sSelectedComponent)
+            lSelectedNode = m_winSolutionExplorer.FindNodeByName(m_winSolutionExplorer.trwProgress.RootNode, sSelectedComponent)
 
             lObjSolution = CType(lSelectedNode.Tag, PrintHelpers.PrintRequest)
 
@@ -65,17 +65,17 @@ Partial Friend Class CodePrintJob
 
             Dim lSolutionNode As BelveNex.Controls.TreeNode
 
-            lSolutionNode = m_winSolutionExplorer.GetNode(_leftTreeview.RootNode, CStr(PrintHelpers.FormatComponentName(active_vbproject, active_vbcomponent)))
+            lSolutionNode = m_winSolutionExplorer.FindNodeByName(_leftTreeview.RootNode, CStr(PrintHelpers.FormatComponentName(active_vbproject, active_vbcomponent)))
 
             If lSolutionNode IsNot Nothing Then
                 ' When the node is expanded, it is cloned into the right tree and looked up again,
                 ' so the selection below acts on the node as it now stands.
                 If ExpandComponentNode(active_vbproject, PrintHelpers.ActiveComponent) Then
-                    Dim lTargetNode As BelveNex.Controls.TreeNode = m_winSolutionExplorer.GetNode(_rightTreeview.RootNode, sSelectedComponent)
-                    Dim lSourceNode As BelveNex.Controls.TreeNode = m_winSolutionExplorer.GetNode(_leftTreeview.RootNode, sSelectedComponent)
+                    Dim lTargetNode As BelveNex.Controls.TreeNode = m_winSolutionExplorer.FindNodeByName(_rightTreeview.RootNode, sSelectedComponent)
+                    Dim lSourceNode As BelveNex.Controls.TreeNode = m_winSolutionExplorer.FindNodeByName(_leftTreeview.RootNode, sSelectedComponent)
                     m_winSolutionExplorer.trwProgress.CloneNode(lTargetNode, lSourceNode, True)
 
-                    lSolutionNode = m_winSolutionExplorer.GetNode(_leftTreeview.RootNode, CStr(PrintHelpers.FormatComponentName(active_vbproject, active_vbcomponent)))
+                    lSolutionNode = m_winSolutionExplorer.FindNodeByName(_leftTreeview.RootNode, CStr(PrintHelpers.FormatComponentName(active_vbproject, active_vbcomponent)))
                 End If
 
                 With lSolutionNode

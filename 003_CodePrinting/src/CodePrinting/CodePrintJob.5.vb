@@ -16,10 +16,6 @@ Namespace CodePrinting
 Partial Friend Class CodePrintJob
 
 
-    Private Property m_S1MultiDocument As S1MultiDocument
-
-    Private Property m_winSolutionExplorer As VBAcodePrint.SolutionExplorerWindow
-
     Private Sub PrintComponent(ByVal VBProj As VBProject, ByVal VBComp As VBComponent, ByVal procInfo As LicenseInfo)
 
         Dim p_bError As Boolean
@@ -75,7 +71,7 @@ Partial Friend Class CodePrintJob
 
         Dim l_sProjectName As String = CStr(PrintHelpers.LogComponentStatus(VBProj, VBComp, procInfo.CustomerName, procInfo.Edition))
 
-        Dim l_TreeNode As BelveNex.Controls.TreeNode = m_winSolutionExplorer.GetMemberNode(_leftTreeview.RootNode, l_sProjectName)
+        Dim l_TreeNode As BelveNex.Controls.TreeNode = m_winSolutionExplorer.FindNodeByName(_leftTreeview.RootNode, l_sProjectName)
 
         Select Case p_Kind
             Case PrintHelpers.SectionKind.SectionUnknown
@@ -264,7 +260,7 @@ Partial Friend Class CodePrintJob
 
             Dim _vbprojcomp As PrintHelpers.PrintRequest = CType(tn.Tag, PrintHelpers.PrintRequest)
 
-            PopulateProjectTree(_vbprojcomp.VBProj, iAmount, iCount)
+            PopulateProjectTree(_vbprojcomp.Project, iAmount, iCount)
             iCount += 1
 
         Next
@@ -370,7 +366,7 @@ Partial Friend Class CodePrintJob
                                 l_lComponentList.Sort(l_Comparer)
                             End If
 
-                            projTN = m_winSolutionExplorer.GetMemberNode(_leftTreeview.RootNode, CStr(PrintHelpers.FormatProjectLabel(p_VBProj)))
+                            projTN = m_winSolutionExplorer.FindNodeByName(_leftTreeview.RootNode, CStr(PrintHelpers.FormatProjectLabel(p_VBProj)))
 
                             With m_winSolutionExplorer
                                 .InitializeMemberNodeList()

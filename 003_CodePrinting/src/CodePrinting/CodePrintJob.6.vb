@@ -61,7 +61,7 @@ Namespace CodePrinting
       ' Only fully checked nodes render. Unchecked nodes fall through and do nothing.
       If poTreeNode.CheckState = BelveNex.Controls.TreeNode.CheckBoxState.Checked Then
 
-       Select Case oPrintRequest.iComponentType
+       Select Case oPrintRequest.Kind
 
         Case PrintHelpers.ItemLevel.LevelOne
 
@@ -77,7 +77,7 @@ Namespace CodePrinting
         Case PrintHelpers.ItemLevel.LevelTwo
 
          Dim poVBProject As VBProject
-         poVBProject = oPrintRequest.objVBProject
+         poVBProject = oPrintRequest.Project
 
          iComponentsProcessed = 1
          iNoOfComponentsPerProject = 0
@@ -110,8 +110,8 @@ Namespace CodePrinting
 
         Case PrintHelpers.ItemLevel.LevelThree
 
-         Dim oVBComponent As VBComponent = oPrintRequest.objVBComponent
-         Dim oVBProject As VBProject = oPrintRequest.objVBProject
+         Dim oVBComponent As VBComponent = oPrintRequest.Component
+         Dim oVBProject As VBProject = oPrintRequest.Project
 
          ' Progress counters restart for a single component.
          iNoOfComponentsProcessed = 0
@@ -138,8 +138,8 @@ Namespace CodePrinting
 
          m_winSolutionExplorer.ChangeComponentProgressStatus()
 
-         Dim oVBComponent As VBComponent = oPrintRequest.objVBComponent
-         Dim oVBProject As VBProject = oPrintRequest.objVBProject
+         Dim oVBComponent As VBComponent = oPrintRequest.Component
+         Dim oVBProject As VBProject = oPrintRequest.Project
 
          With m_winSolutionExplorer
           .ComponentProgressVisibility = System.Windows.Visibility.Visible
@@ -185,7 +185,7 @@ Namespace CodePrinting
 
          LineRenderer.CodeLines = _codeLines
 
-         PrintComponent(oVBProject, oVBComponent, oPrintRequest.oComponentOptions)
+         PrintComponent(oVBProject, oVBComponent, oPrintRequest.License)
 
          ' Source lines must be finalised before the watermark and overlay are added and the
          ' document is collected.

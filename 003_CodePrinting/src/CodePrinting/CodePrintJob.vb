@@ -62,7 +62,7 @@ Friend Partial Class CodePrintJob
 
     Private _queuedItems As New Collection
 
-    Private WithEvents m_winGenerateProgress As Global.VBAcodePrint.winGenerateProgress
+    Private WithEvents m_winGenerateProgress As Global.VBAcodePrint.GenerateProgressWindow
 
     Private _isLicenseChecked As Boolean
     Private _isDisposed As Boolean

@@ -31,7 +31,7 @@ Namespace CodePrinting
         ''' <summary>
         ''' This is set only while the options dialog is open and is Nothing at other times.
         ''' </summary>
-        Friend CurrentExportWindow As VBAcodePrint.ExportWindow
+        Friend CurrentExportWindow As VBAcodePrint.PrintOptionsWindow
         Private addInBar As CommandBar
         Private contextMenuPopup As CommandBarPopup = Nothing
         Private menuControl As CommandBarControl = Nothing
@@ -468,7 +468,7 @@ Namespace CodePrinting
 
                 ' winSolutionExplorer is passed as it stands and is Nothing when no explorer
                 ' window is open.
-                CurrentExportWindow = New VBAcodePrint.ExportWindow() With {
+                CurrentExportWindow = New VBAcodePrint.PrintOptionsWindow() With {
                     .winSolutionExplorer = Me._winSolutionExplorer
                 }
 
@@ -716,7 +716,7 @@ Namespace CodePrinting
 
                         Case EmbeddedStringTable.GetString(9897)
 
-                            Dim objPrintWindow As New VBAcodePrint.PrintWindow
+                            Dim objPrintWindow As New VBAcodePrint.RegisterWindow
 
                             'Center the dialog over the editor
                             SetOwnerWindow(objPrintWindow)
@@ -732,7 +732,7 @@ Namespace CodePrinting
 
                         Case EmbeddedStringTable.GetString(9923)
 
-                            Dim objHelpWindow As New VBAcodePrint.HelpWindow
+                            Dim objHelpWindow As New VBAcodePrint.AboutWindow
 
                             SetOwnerWindow(objHelpWindow)
 

@@ -1152,22 +1152,22 @@ Module PrintHelpers
     End Structure
 
     Friend Structure PrintRequest
-        Public Label2 As String
+        Public Key As String
         Public IsSelected As Boolean
         Public Kind As ItemLevel
-        Public Text2 As String
-        Public [Option] As LicenseInfo
+        Public Caption As String
+        Public License As LicenseInfo
         Public Component As VBComponent
         Public Project As VBProject
-        Public Tag As Object
+        Public Item As Object
         Public Suffix As String
-        Public Prefix As String
-        Public IsLeaf As Boolean
-        Public Number As Integer
+        Public GroupName As String
+        Public Queried As Boolean
+        Public Start As Integer
         Public IsRendered As Boolean
         Public Anchor As C1.C1Preview.C1Anchor
         Public Outline As C1.C1Preview.OutlineNode
-        Public RenderTarget As C1.C1Preview.RenderObject
+        Public RenderObject As C1.C1Preview.RenderObject
     End Structure
 
     Friend Structure PageState

@@ -77,7 +77,7 @@ Namespace CodePrinting
                 Dim l_TreeNode As BelveNex.Controls.TreeNode
                 ' The node is looked up by the formatted component name, so that name must match
                 ' the one used when the tree was built.
-                l_TreeNode = m_winSolutionExplorer.FindNode(_rightTreeview.RootNode, CStr(PrintHelpers.FormatComponentName(l_Project, l_Component)))
+                l_TreeNode = m_winSolutionExplorer.FindNodeByName(_rightTreeview.RootNode, CStr(PrintHelpers.FormatComponentName(l_Project, l_Component)))
 
                 'If this branch has children, expand
                 If l_TreeNode.hasChildren = True Then
@@ -158,7 +158,7 @@ Namespace CodePrinting
             PrintHelpers.IsCancelled = True
             If Not PrintHelpers.ActiveProject Is Nothing Then
                 If Not PrintHelpers.IsDebugMode Then
-                    Dim l_Options As New VBAcodePrint.OptionsDialog
+                    Dim l_Options As New VBAcodePrint.AboutWindow
                     l_Options.ShowDialog()
                     l_Options = Nothing
                 End If

@@ -13,7 +13,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
     Implements IDisposable
 #Region "Finalise program lines code statements"
 
-    Private host As Global.VBAcodePrint.PrintHost
+    Private host As Global.VBAcodePrint.SolutionExplorerWindow
     Private sourceRender As S1RenderSourceCode
     Private renderCollector As PageIndex
     Private renderTarget As S1RenderArea
@@ -44,7 +44,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
     Private disposedValue As Boolean
 
     Friend Sub New(
-                       ByVal owner As Global.VBAcodePrint.PrintHost,
+                       ByVal owner As Global.VBAcodePrint.SolutionExplorerWindow,
                        ByRef renderSource As S1RenderSourceCode,
                        ByRef index As PageIndex,
                        ByRef area As S1RenderArea

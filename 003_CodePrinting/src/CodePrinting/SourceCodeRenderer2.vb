@@ -11,9 +11,9 @@ Friend Class SourceCodeRenderer2
     Private Const ModuleName As String = "clsParseBasic"
 
     Private m_Renderer As S1RenderSourceCode
-    Private m_Host As VBAcodePrint.PrintHost
+    Private m_Host As VBAcodePrint.SolutionExplorerWindow
 
-    Friend Sub New(ByRef renderer As S1RenderSourceCode, ByRef host As VBAcodePrint.PrintHost)
+    Friend Sub New(ByRef renderer As S1RenderSourceCode, ByRef host As VBAcodePrint.SolutionExplorerWindow)
         m_Renderer = renderer
         m_Host = host
     End Sub

@@ -1,21 +1,21 @@
 Imports System.ComponentModel
 
-Namespace VBAcodePrint
+Namespace BelveNex.ColorPicker
 ''' <summary>
 ''' The color is set only in the constructor, so handlers can only read it.
 ''' </summary>
 Public Class ColorEventArgs
     Inherits EventArgs
 
-    Private cp As New C1Preview.C1PreviewPersistence.C1PreviewPersistencer
+    Private cp As Color
     Public ReadOnly Property color() As Color
         Get
-            color = cp.color
+            color = cp
         End Get
     End Property
 
     Public Sub New(ByVal newcolor As Color)
-        cp.color = newcolor
+        cp = newcolor
     End Sub
 
 End Class

@@ -6,20 +6,6 @@ Namespace VBAcodePrint
 Partial Friend Class PrintOptionsWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents cboHeaderLeft As System.Windows.Controls.ComboBox
-    Friend WithEvents cboHeaderCenter As System.Windows.Controls.ComboBox
-    Friend WithEvents cboHeaderRight As System.Windows.Controls.ComboBox
-    Friend WithEvents cboFooterLeft As System.Windows.Controls.ComboBox
-    Friend WithEvents cboFooterCenter As System.Windows.Controls.ComboBox
-    Friend WithEvents cboFooterRight As System.Windows.Controls.ComboBox
-    Friend WithEvents cboPaperSizes As System.Windows.Controls.ComboBox
-    Friend WithEvents rbtnPageOrientationPortrait As System.Windows.Controls.RadioButton
-    Friend WithEvents rbtnPageOrientationLandscape As System.Windows.Controls.RadioButton
-    Friend WithEvents txtMarginLeft As ucWpfNumericUpDown
-    Friend WithEvents txtMarginRight As ucWpfNumericUpDown
-    Friend WithEvents txtMarginTop As ucWpfNumericUpDown
-    Friend WithEvents txtMarginBottom As ucWpfNumericUpDown
-    Friend WithEvents cboMarginUnits As System.Windows.Controls.ComboBox
 
     ''' <summary>
     ''' Resets any stored margin outside the range its spin box accepts to a default: 2 when the
