@@ -15,5 +15,36 @@ Partial Friend Class AppOptions2
         End If
     End Sub
 
+    ''' <summary>Draw the source-code table's grid lines.</summary>
+    Friend ShowGrid As Boolean
+    ''' <summary>The paper sizes the chosen printer offers, as the options window lists them.</summary>
+    Friend AvailablePaperSizes As New Collection
+    ''' <summary>The picture and caption shown while a job runs; empty for none.</summary>
+    Friend SplashPicture As String = ""
+    Friend SplashCaption As String = ""
+    Friend Style As New WindowStyle
+
+    Friend Class WindowStyle
+        ''' <summary>The windows' background colour name; empty for the default.</summary>
+        Friend WindowBackground As String = ""
+    End Class
+
+    ''' <summary>Tracing follows the diagnostic log's switch.</summary>
+    Friend ReadOnly Property TraceEnabled As Boolean
+        Get
+            Return PrintHelpers.Log IsNot Nothing AndAlso PrintHelpers.Log.IsEnabled
+        End Get
+    End Property
+
+    Friend Sub SetSplashPicture(ByVal picture As String, ByVal caption As String)
+        SplashPicture = picture
+        SplashCaption = caption
+    End Sub
+
+    ''' <summary>Writes a setting of the options' own section.</summary>
+    Friend Sub WriteSetting(ByVal attributeName As String, ByVal value As Object)
+        WriteSetting(OptionsTypeName, attributeName, value)
+    End Sub
+
 End Class
 End Namespace

@@ -165,14 +165,14 @@ Namespace CodePrinting
 
                 End With
 
-                With PrintHelpers.Config.PageTitle
+                With PrintHelpers.Config.DesignerImage
                     sectionName = EmbeddedStringTable.GetString(15498)
-                    .Content = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15529), PrintHelpers.ContentKind.ContentComment, -1, -1), PrintHelpers.ContentKind)
-                    .Caption = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15548), "", -1, -1))
+                    .Alignment = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15529), PrintHelpers.ContentKind.ContentComment, -1, -1), PrintHelpers.ContentKind)
+                    .ImageFolder = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15548), "", -1, -1))
                     .Enabled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), False, -1, -1))
                 End With
 
-                With PrintHelpers.Config.LineStyle
+                With PrintHelpers.Config.ConnectingLines
                     sectionName = EmbeddedStringTable.GetString(15580)
                     .Enabled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), True, -1, -1))
                     .ShadeLines = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15627), True, -1, -1))
@@ -199,7 +199,7 @@ Namespace CodePrinting
                     End If
                 End With
 
-                With PrintHelpers.Config.Pattern
+                With PrintHelpers.Config.Coversheet
                     sectionName = EmbeddedStringTable.GetString(15741)
                     .Enabled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), False, -1, -1))
                     .Value = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15778), "", -1, -1))
@@ -373,7 +373,7 @@ Namespace CodePrinting
 
                     .Options.NewPagePerComponent = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17105), False, -1, -1))
                     .Options.NewPagePerDocument = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17136), False, -1, -1))
-                    .Options.ThirdOption = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17171), False, -1, -1))
+                    .Options.IsGlobalPageNumbering = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17171), False, -1, -1))
                     .Options.FourthOption = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17222), False, -1, -1))
 
                 End With
@@ -449,19 +449,19 @@ Namespace CodePrinting
 
                 End With
 
-                With PrintHelpers.Config.TitlePage
+                With PrintHelpers.Config.ExportSettings
                     sectionName = EmbeddedStringTable.GetString(17576)
-                    .Text = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17601), EmbeddedStringTable.GetString(17642), -1, -1))
-                    .ShowOnFirstPage = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17737), EmbeddedStringTable.GetString(6624), -1, -1))
-                    .ShowOnEachPage = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17774), EmbeddedStringTable.GetString(6624), -1, -1))
+                    .EnabledComponents = CStr(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17601), EmbeddedStringTable.GetString(17642), -1, -1))
+                    .SortComponentsByName = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17737), EmbeddedStringTable.GetString(6624), -1, -1))
+                    .SortMembersByName = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17774), EmbeddedStringTable.GetString(6624), -1, -1))
                 End With
 
-                With PrintHelpers.Config.PageNumbers
+                With PrintHelpers.Config.TableOfContents
                     sectionName = EmbeddedStringTable.GetString(17797)
-                    .Enabled = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), EmbeddedStringTable.GetString(6624), -1, -1))
-                    .ShowTotal = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17820), EmbeddedStringTable.GetString(6624), -1, -1))
-                    .OnHeader = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17849), EmbeddedStringTable.GetString(6624), -1, -1))
-                    .OnFooter = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17884), EmbeddedStringTable.GetString(8962), -1, -1))
+                    .OutputTOC = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), EmbeddedStringTable.GetString(6624), -1, -1))
+                    .TOCIncludeMethods = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17820), EmbeddedStringTable.GetString(6624), -1, -1))
+                    .TOCIncludeProperties = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17849), EmbeddedStringTable.GetString(6624), -1, -1))
+                    .TOCSortMethodsAndProperties = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(17884), EmbeddedStringTable.GetString(8962), -1, -1))
                 End With
 
                 With PrintHelpers.Config.Watermark

@@ -46,9 +46,9 @@ Partial Friend Class AppOptions2
             End With
 
             section = EmbeddedStringTable.GetString(15498)
-            With PrintHelpers.Config.PageTitle
-                WriteSetting(section, EmbeddedStringTable.GetString(15529), .Content)
-                WriteSetting(section, EmbeddedStringTable.GetString(15548), .Caption)
+            With PrintHelpers.Config.DesignerImage
+                WriteSetting(section, EmbeddedStringTable.GetString(15529), .Alignment)
+                WriteSetting(section, EmbeddedStringTable.GetString(15548), .ImageFolder)
                 WriteSetting(section, EmbeddedStringTable.GetString(15567), .Enabled)
             End With
 
@@ -56,7 +56,7 @@ Partial Friend Class AppOptions2
             Dim pen_color As Color
             Dim file_info As FileInfo
 
-            With PrintHelpers.Config.LineStyle
+            With PrintHelpers.Config.ConnectingLines
                 section = EmbeddedStringTable.GetString(15580)
                 ' LineStyle spans two sections: Enabled goes in the first, while pen width and
                 ' colour go in the second.
@@ -76,7 +76,7 @@ Partial Friend Class AppOptions2
                 End If
             End With
 
-            With PrintHelpers.Config.Pattern
+            With PrintHelpers.Config.Coversheet
                 section = EmbeddedStringTable.GetString(15741)
                 WriteSetting(section, EmbeddedStringTable.GetString(15567), .Enabled)
                 WriteSetting(section, EmbeddedStringTable.GetString(15778), .Value)
@@ -170,7 +170,7 @@ Partial Friend Class AppOptions2
                 section = EmbeddedStringTable.GetString(17036)
                 WriteSetting(section, EmbeddedStringTable.GetString(17105), .Options.NewPagePerComponent)
                 WriteSetting(section, EmbeddedStringTable.GetString(17136), .Options.NewPagePerDocument)
-                WriteSetting(section, EmbeddedStringTable.GetString(17171), .Options.ThirdOption)
+                WriteSetting(section, EmbeddedStringTable.GetString(17171), .Options.IsGlobalPageNumbering)
                 WriteSetting(section, EmbeddedStringTable.GetString(17222), .Options.FourthOption)
             End With
 
@@ -209,19 +209,19 @@ Partial Friend Class AppOptions2
                 WriteSetting(section, EmbeddedStringTable.GetString(15182), ._versionText)
             End With
 
-            With PrintHelpers.Config.TitlePage
+            With PrintHelpers.Config.ExportSettings
                 section = EmbeddedStringTable.GetString(17576)
-                WriteSetting(section, EmbeddedStringTable.GetString(17601), .Text)
-                WriteSetting(section, EmbeddedStringTable.GetString(17737), .ShowOnFirstPage)
-                WriteSetting(section, EmbeddedStringTable.GetString(17774), .ShowOnEachPage)
+                WriteSetting(section, EmbeddedStringTable.GetString(17601), .EnabledComponents)
+                WriteSetting(section, EmbeddedStringTable.GetString(17737), .SortComponentsByName)
+                WriteSetting(section, EmbeddedStringTable.GetString(17774), .SortMembersByName)
             End With
 
-            With PrintHelpers.Config.PageNumbers
+            With PrintHelpers.Config.TableOfContents
                 section = EmbeddedStringTable.GetString(17797)
-                WriteSetting(section, EmbeddedStringTable.GetString(15567), .Enabled)
-                WriteSetting(section, EmbeddedStringTable.GetString(17820), .ShowTotal)
-                WriteSetting(section, EmbeddedStringTable.GetString(17849), .OnHeader)
-                WriteSetting(section, EmbeddedStringTable.GetString(17884), .OnFooter)
+                WriteSetting(section, EmbeddedStringTable.GetString(15567), .OutputTOC)
+                WriteSetting(section, EmbeddedStringTable.GetString(17820), .TOCIncludeMethods)
+                WriteSetting(section, EmbeddedStringTable.GetString(17849), .TOCIncludeProperties)
+                WriteSetting(section, EmbeddedStringTable.GetString(17884), .TOCSortMethodsAndProperties)
             End With
 
             With PrintHelpers.Config.Watermark

@@ -8,9 +8,9 @@ Partial Friend Class AppOptions2
 
     Friend AlternativeLineSettings As PrintHelpers.ColorSpec
 
-    Friend PageTitle As PrintHelpers.PageState
-    Friend LineStyle As PrintHelpers.LineStyleState
-    Friend Pattern As PrintHelpers.PatternState
+    Friend DesignerImage As PrintHelpers.PageState
+    Friend ConnectingLines As PrintHelpers.LineStyleState
+    Friend Coversheet As PrintHelpers.PatternState
     Friend DividerLineOptions As PrintHelpers.HeaderState()
     Friend FontManager As New BelveNex.PrintPreview.clsFonts()
     Friend HeaderFooter As PrintHelpers.RefPair
@@ -26,8 +26,8 @@ Partial Friend Class AppOptions2
     Friend PrintSettings As PrintHelpers.FileNameHolder
     Friend Registration As PrintHelpers.ProjectDetails2
     Friend IsRegistered As Boolean
-    Friend TitlePage As PrintHelpers.TitleState
-    Friend PageNumbers As PrintHelpers.PageFlags
+    Friend ExportSettings As PrintHelpers.TitleState
+    Friend TableOfContents As PrintHelpers.PageFlags
     Friend Toolbar As PrintHelpers.CommandBarState
 
 

@@ -19,24 +19,24 @@ Partial Class CodePrintJob
 			Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(2246), "")
 
             With rootDoc
-                Log.LogMessage(EmbeddedStringTable.GetString(2281) & Trim(AppSettings.PrintSettings.PrinterName))
+                Log.LogMessage(EmbeddedStringTable.GetString(2281) & Trim(Config.PrintSettings.PrinterName))
 
                 Try
                     ' A printer name that cannot be applied falls back to a fixed name rather than
                     ' aborting the setup.
-                    .Printer = Trim(AppSettings.PrintSettings.PrinterName)
+                    .Printer = Trim(Config.PrintSettings.PrinterName)
                 Catch ex As Exception
                     .Printer = EmbeddedStringTable.GetString(2300)
                 End Try
 
-                Log.LogMessage(EmbeddedStringTable.GetString(2317) & CInt(AppSettings.PageSetup.PaperSize2))
+                Log.LogMessage(EmbeddedStringTable.GetString(2317) & CInt(Config.PageSetup.PaperSize2))
 
 
                 ' A custom match keeps scanning, so a later entry with the same RawKind can still
                 ' take over; a non-custom match ends the loop.
                 For Each paperSize As System.Drawing.Printing.PaperSize In rootDoc.PaperSizes(.Printer)
 
-                    If paperSize.RawKind = AppSettings.PageSetup.PaperSize2 Then
+                    If paperSize.RawKind = Config.PageSetup.PaperSize2 Then
                         Select Case True
                             Case paperSize.Kind = System.Drawing.Printing.PaperKind.Custom
                                 .PaperKind = System.Drawing.Printing.PaperKind.Custom
@@ -48,7 +48,7 @@ Partial Class CodePrintJob
                                 Try
                                     ' If the stored value cannot be set as the paper kind, Letter
                                     ' is used instead.
-                                    .PaperKind = AppSettings.PageSetup.PaperSize2
+                                    .PaperKind = Config.PageSetup.PaperSize2
                                 Catch ex As Exception
                                     .PaperKind = System.Drawing.Printing.PaperKind.Letter
                                 End Try
@@ -57,12 +57,12 @@ Partial Class CodePrintJob
                     End If
                 Next
 
-                Log.LogMessage(EmbeddedStringTable.GetString(2342) & CInt(AppSettings.PageSetup.Orientation))
+                Log.LogMessage(EmbeddedStringTable.GetString(2342) & CInt(Config.PageSetup.Orientation))
 
-                .Landscape = AppSettings.PageSetup.Orientation = PaperSource.Landscape2
+                .Landscape = Config.PageSetup.Orientation = PaperSource.Landscape2
 
-                Dim unitType As String = AppSettings.PageSetup.Margins.Units
-                Log.LogMessage(EmbeddedStringTable.GetString(2371) & AppSettings.PageSetup.Margins.Top2 & unitType)
+                Dim unitType As String = Config.PageSetup.Margins.Units
+                Log.LogMessage(EmbeddedStringTable.GetString(2371) & Config.PageSetup.Margins.Top2 & unitType)
 
                 ' Each margin has its own Try, so one non-numeric value only resets that margin.
                 ' The fallback of 1440 twips is one inch.
@@ -72,46 +72,46 @@ Partial Class CodePrintJob
                     ' than the matched one is read as millimetres.
                     If unitType = EmbeddedStringTable.GetString(2396) Then
 
-                        .MarginTop = New C1.C1Preview.Unit(Convert.ToDouble(AppSettings.PageSetup.Margins.Top2), C1.C1Preview.UnitTypeEnum.Inch)
+                        .MarginTop = New C1.C1Preview.Unit(Convert.ToDouble(Config.PageSetup.Margins.Top2), C1.C1Preview.UnitTypeEnum.Inch)
                     Else
-                        .MarginTop = New C1.C1Preview.Unit(Convert.ToDouble(AppSettings.PageSetup.Margins.Top2), C1.C1Preview.UnitTypeEnum.Mm)
+                        .MarginTop = New C1.C1Preview.Unit(Convert.ToDouble(Config.PageSetup.Margins.Top2), C1.C1Preview.UnitTypeEnum.Mm)
                     End If
 
                 Catch ex As Exception
                     .MarginTop = New C1.C1Preview.Unit(1440, C1.C1Preview.UnitTypeEnum.Twip)
                 End Try
 
-                Log.LogMessage(EmbeddedStringTable.GetString(2401) & AppSettings.PageSetup.Margins.Bottom & unitType)
+                Log.LogMessage(EmbeddedStringTable.GetString(2401) & Config.PageSetup.Margins.Bottom & unitType)
 
                 Try
                     If unitType = EmbeddedStringTable.GetString(2396) Then
-                        .MarginBottom = New C1.C1Preview.Unit(Convert.ToDouble(AppSettings.PageSetup.Margins.Bottom), C1.C1Preview.UnitTypeEnum.Inch)
+                        .MarginBottom = New C1.C1Preview.Unit(Convert.ToDouble(Config.PageSetup.Margins.Bottom), C1.C1Preview.UnitTypeEnum.Inch)
                     Else
-                        .MarginBottom = New C1.C1Preview.Unit(Convert.ToDouble(AppSettings.PageSetup.Margins.Bottom), C1.C1Preview.UnitTypeEnum.Mm)
+                        .MarginBottom = New C1.C1Preview.Unit(Convert.ToDouble(Config.PageSetup.Margins.Bottom), C1.C1Preview.UnitTypeEnum.Mm)
                     End If
                 Catch ex As Exception
                     .MarginBottom = New C1.C1Preview.Unit(1440, C1.C1Preview.UnitTypeEnum.Twip)
                 End Try
 
-                Log.LogMessage(EmbeddedStringTable.GetString(2432) & AppSettings.PageSetup.Margins.Left2 & unitType)
+                Log.LogMessage(EmbeddedStringTable.GetString(2432) & Config.PageSetup.Margins.Left2 & unitType)
 
                 Try
                     If unitType = EmbeddedStringTable.GetString(2396) Then
-                        .MarginLeft = New C1.C1Preview.Unit(Convert.ToDouble(AppSettings.PageSetup.Margins.Left2), C1.C1Preview.UnitTypeEnum.Inch)
+                        .MarginLeft = New C1.C1Preview.Unit(Convert.ToDouble(Config.PageSetup.Margins.Left2), C1.C1Preview.UnitTypeEnum.Inch)
                     Else
-                        .MarginLeft = New C1.C1Preview.Unit(Convert.ToDouble(AppSettings.PageSetup.Margins.Left2), C1.C1Preview.UnitTypeEnum.Mm)
+                        .MarginLeft = New C1.C1Preview.Unit(Convert.ToDouble(Config.PageSetup.Margins.Left2), C1.C1Preview.UnitTypeEnum.Mm)
                     End If
                 Catch ex As Exception
                     .MarginLeft = New C1.C1Preview.Unit(1440, C1.C1Preview.UnitTypeEnum.Twip)
                 End Try
 
-                Log.LogMessage(EmbeddedStringTable.GetString(2459) & AppSettings.PageSetup.Margins.Right & unitType)
+                Log.LogMessage(EmbeddedStringTable.GetString(2459) & Config.PageSetup.Margins.Right & unitType)
 
                 Try
                     If unitType = EmbeddedStringTable.GetString(2396) Then
-                        .MarginRight = New C1.C1Preview.Unit(Convert.ToDouble(AppSettings.PageSetup.Margins.Right), C1.C1Preview.UnitTypeEnum.Inch)
+                        .MarginRight = New C1.C1Preview.Unit(Convert.ToDouble(Config.PageSetup.Margins.Right), C1.C1Preview.UnitTypeEnum.Inch)
                     Else
-                        .MarginRight = New C1.C1Preview.Unit(Convert.ToDouble(AppSettings.PageSetup.Margins.Right), C1.C1Preview.UnitTypeEnum.Mm)
+                        .MarginRight = New C1.C1Preview.Unit(Convert.ToDouble(Config.PageSetup.Margins.Right), C1.C1Preview.UnitTypeEnum.Mm)
                     End If
                 Catch ex As Exception
                     .MarginRight = New C1.C1Preview.Unit(1440, C1.C1Preview.UnitTypeEnum.Twip)
@@ -231,36 +231,36 @@ Partial Class CodePrintJob
 
 			With _sourceRenderer
 					Dim cactiveStyle As C1.C1Preview.Style = _printDocument.getStyle(enFonts.Code)
-					.OutputLineNumbers = AppSettings.LineNumberOptions.OutputLineNumbers
-					.LineNumberIncrement = AppSettings.LineNumberOptions.Interval
+					.OutputLineNumbers = Config.LineNumberOptions.OutputLineNumbers
+					.LineNumberIncrement = Config.LineNumberOptions.Interval
 					.LineNumberStyle.Parent = cactiveStyle
 					.LineNumberStyle.AmbientParent = cactiveStyle
 
-					.DrawConnectingLines = AppSettings.ConnectingLineOptions.Draw
-					.LabelConnectingLines = AppSettings.ConnectingLineOptions.Label
+					.DrawConnectingLines = Config.ConnectingLines.Enabled
+					.LabelConnectingLines = Config.ConnectingLines.ShadeLines
 					' When colour mode is off, connecting lines are always black, whatever colour
 					' is saved.
-					.ConnectingLinesColor = CType(IIf(AppSettings.FontManager.ColorMode, AppSettings.ConnectingLineOptions.Appearance.Color, System.Drawing.Color.Black), System.Drawing.Color)
-					.ConnectingLinesThickness = AppSettings.ConnectingLineOptions.Appearance.Thickness
+					.ConnectingLinesColor = CType(IIf(Config.FontManager.ColorMode, Config.ConnectingLines.Border.LineColor, System.Drawing.Color.Black), System.Drawing.Color)
+					.ConnectingLinesThickness = Config.ConnectingLines.Border.LineWidth
 					.CurrentIndentLevel = 0
 					' Line numbering restarts for each new render.
 					.ResetLineNumber = True
 
 				' With alternating lines off, the colour is forced to white, but the saved alpha
 				' blend is still applied.
-				If AppSettings.AlternativeLineSettings.UseAlternativeLineColors Then
+				If Config.AlternativeLineSettings.UseAlternativeLineColors Then
 					Select Case True
 						Case 1 = 1
-					.AlternativeLineColor = AppSettings.AlternativeLineSettings.Color
-					.AlternativeLineColorAlphaBlend = AppSettings.AlternativeLineSettings.AlphaBlend
+					.AlternativeLineColor = Config.AlternativeLineSettings.Color
+					.AlternativeLineColorAlphaBlend = Config.AlternativeLineSettings.AlphaBlend
 					End Select
 				Else
 					.AlternativeLineColor = System.Drawing.Color.White
-					.AlternativeLineColorAlphaBlend = AppSettings.AlternativeLineSettings.AlphaBlend
+					.AlternativeLineColorAlphaBlend = Config.AlternativeLineSettings.AlphaBlend
 				End If
 			End With
 
-            _sourceRenderer.ShowGrid = AppSettings.ShowGrid
+            _sourceRenderer.ShowGrid = Config.ShowGrid
 
             Log.LogMessage(String.Format(EmbeddedStringTable.GetString(2804), ""))
 

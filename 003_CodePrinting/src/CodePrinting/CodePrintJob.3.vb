@@ -91,7 +91,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
                 ' The lock is released with UnlockWindow in the print and export branches and
                 ' again in the final reset below.
-                PrintHelpers.Document.LockWindow(True)
+                PrintHelpers.Document.ApplyCulture(True)
 
                 m_fPreview = New Global.VBAcodePrint.winPrintPreview
 
@@ -109,8 +109,8 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                 If PrintHelpers.IsBusy = False Then
 
                     Dim strType As String = EmbeddedStringTable.GetString(3701)
-                    Dim strName As String = Trim(PrintHelpers.Config.ModuleInfo.ModuleName)
-                    Dim strComment As String = Trim(PrintHelpers.Config.ModuleInfo.ModuleComment)
+                    Dim strName As String = Trim(PrintHelpers.Config.Registration._titleText)
+                    Dim strComment As String = Trim(PrintHelpers.Config.Registration._authorText)
 
                     ' strFileName is still empty in the posted data. It is assigned only
                     ' afterwards, and its only other use is the outer exception handler.
@@ -123,7 +123,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                 End If
 
                 ' check whether to print the startpage
-                If PrintHelpers.Config.CoverPage.OutputIndex Then
+                If PrintHelpers.Config.IndexSettings.OutputIndex Then
                     ' print the startpage cover ...
 
                     _secondDocument = New S1PrintDocument(PrintHelpers.Config.FontManager, False)
@@ -133,7 +133,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
                 End If
 
-                If PrintHelpers.Config.TableOfContents.OutputIndex Then
+                If PrintHelpers.Config.IndexSettings.OutputIndex Then
 
                     _thirdDocument = New S1PrintDocument(PrintHelpers.Config.FontManager, False)
                     Call ApplyPageSetup(_thirdDocument)
@@ -155,7 +155,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                 PrintHelpers.IsPrintingActive = False
                 PrintHelpers.LastTicks = 1L
 
-                _componentRenderer.Initialize()
+                _componentRenderer.ClearEntries()
 
                 ' IsPrintingActive is cleared just before Initialize, so a True value here was set
                 ' during that call. The job then stops after writing a log entry.
@@ -403,7 +403,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                                 Dim prtModules As S1PrintDocument = New S1PrintDocument(PrintHelpers.Config.FontManager, False)
                                 Call ApplyPageSetup(prtModules)
 
-                                Dim vRet As Integer = prtModules.Body.Children.Add(_componentRenderer.RenderDocument(prtModules))
+                                Dim vRet As Integer = prtModules.Body.Children.Add(_componentRenderer.BuildRenderArea(prtModules))
 
                                 m_S1MultiDocument.AddDocument(prtModules, False)
 
@@ -425,7 +425,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
                             If Not PrintHelpers.IsPrintingActive Then
 
-                                If PrintHelpers.Config.TableOfContents.OutputIndex Then
+                                If PrintHelpers.Config.IndexSettings.OutputIndex Then
 
                                     ' CurrentSelection is left out of this list, so a job on
                                     ' selected lines gets no table of contents even when
@@ -449,9 +449,9 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                                         _thirdDocument.Body.Children.Add(_emptyRenderArea)
 
                                         If bIsToc_End Then
-                                            m_S1MultiDocument.AddDocument(_thirdDocument, 1, PrintHelpers.Config.PageSetup.PageNumbering.IsGlobal)
+                                            m_S1MultiDocument.AddDocument(_thirdDocument, 1, PrintHelpers.Config.PageSetup.Options.IsGlobalPageNumbering)
                                         Else
-                                            m_S1MultiDocument.AddDocument(_thirdDocument, 0, PrintHelpers.Config.PageSetup.PageNumbering.IsGlobal)
+                                            m_S1MultiDocument.AddDocument(_thirdDocument, 0, PrintHelpers.Config.PageSetup.Options.IsGlobalPageNumbering)
                                         End If
 
                                     End If
@@ -462,7 +462,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
                         ' The cover page is built last, after the source code and the table of
                         ' contents have been added.
-                        If PrintHelpers.Config.CoverPage.OutputIndex Then
+                        If PrintHelpers.Config.IndexSettings.OutputIndex Then
                             ' prepare the startpage cover print
                             Dim clsCoverSheet As ReportPrinter = New ReportPrinter
 
@@ -473,7 +473,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                             ' add to the existing multi-report instance ...
                             Dim vRet As Integer = _secondDocument.Body.Children.Add(_footerRenderArea)
 
-                            m_S1MultiDocument.AddDocument(_secondDocument, 0, PrintHelpers.Config.PageSetup.PageNumbering.IsGlobal)
+                            m_S1MultiDocument.AddDocument(_secondDocument, 0, PrintHelpers.Config.PageSetup.Options.IsGlobalPageNumbering)
 
                             bIsToc_End = True
                         End If
@@ -613,7 +613,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                                     ' end of PRINTING_SOURCE_CODE
 
                                     ' finally release old preview window
-                                    PrintHelpers.Document.UnlockWindow()
+                                    PrintHelpers.Document.RestoreUiCulture()
                                     m_fPreview = Nothing
 
                                 ElseIf PrintHelpers.CurrentOperation = PrintHelpers.OperationKind.EXPORT_OPERATION Then
@@ -646,7 +646,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                                 End If
 
                                 ' finally release old preview window
-                                PrintHelpers.Document.UnlockWindow()
+                                PrintHelpers.Document.RestoreUiCulture()
                                 m_fPreview = Nothing
 
                             End If
@@ -681,7 +681,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                 PrintHelpers.IsPrintingActive = False
                 PrintHelpers.CurrentPrintSection = PrintHelpers.PrintSection.PRINTING_NOTHING
                 PrintHelpers.CurrentOperation = PrintHelpers.OperationKind.NO_OPERATION
-                PrintHelpers.Document.UnlockWindow()
+                PrintHelpers.Document.RestoreUiCulture()
 
                 _isCancelled = False
             End If

@@ -41,7 +41,7 @@ Partial Friend Class CodePrintJob
 
         l_sComponentName = VBComp.Name
 
-        If PrintHelpers.AppSettings.LineNumberOptions.ResetMode = PrintHelpers.LineKind.LineHeader Then PrintHelpers.PrintCopies = 1
+        If PrintHelpers.Config.LineNumberOptions.ResetMode = PrintHelpers.LineKind.LineHeader Then PrintHelpers.PrintCopies = 1
 
         PrintHelpers.SelectedIndex = 1
 
@@ -233,7 +233,7 @@ Partial Friend Class CodePrintJob
 
                         p_lSTartLine = _sourceRenderer.CurrentRowIndex - 1
 
-                        If PrintHelpers.AppSettings.ProcedureSettings.KeepCodeLinesTogether Then
+                        If PrintHelpers.Config.ProcedureSettings.KeepCodeLinesTogether Then
                             _sourceRenderer.SetRowGroupPageSplitBehaviour(p_lTempSelRowIndex, p_lSTartLine, CType(3, C1.C1Preview.SplitBehaviorEnum))
                         End If
 
@@ -293,7 +293,7 @@ Partial Friend Class CodePrintJob
                     iPrintCount = 1
                     iCount = 0
 
-                    l_sListOfComponents = Split(PrintHelpers.AppSettings.ComponentSettings.ComponentOrder, EmbeddedStringTable.GetString(5212))
+                    l_sListOfComponents = Split(PrintHelpers.Config.ExportSettings.EnabledComponents, EmbeddedStringTable.GetString(5212))
 
                     For l = 0 To UBound(l_sListOfComponents)
 
@@ -361,7 +361,7 @@ Partial Friend Class CodePrintJob
 
                         If Not l_lComponentList Is Nothing Then
 
-                            If PrintHelpers.AppSettings.ComponentSettings.SortComponents Then
+                            If PrintHelpers.Config.ExportSettings.SortComponentsByName Then
                                 l_Comparer = New ComponentNameComparer
                                 l_lComponentList.Sort(l_Comparer)
                             End If
@@ -394,11 +394,11 @@ Partial Friend Class CodePrintJob
 
                     If Not PrintHelpers.IsPrintingActive Then
 
-                        If PrintHelpers.AppSettings.IndexSettings.OutputIndex And PrintHelpers.AppSettings.IndexSettings.Placement = PrintHelpers.FlowKind.FlowStop Then
+                        If PrintHelpers.Config.IndexSettings.OutputIndex And PrintHelpers.Config.IndexSettings.Placement = PrintHelpers.FlowKind.FlowStop Then
 
-                            If PrintHelpers.AppSettings.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CurrentSelection Or PrintHelpers.AppSettings.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CurrentProcedure Or PrintHelpers.AppSettings.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CurrentComponent Or PrintHelpers.AppSettings.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CurrentProject Or PrintHelpers.AppSettings.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CustomSelection Or PrintHelpers.AppSettings.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.AllProjects Then
+                            If PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CurrentSelection Or PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CurrentProcedure Or PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CurrentComponent Or PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CurrentProject Or PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CustomSelection Or PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.AllProjects Then
 
-                                Dim m_d_S1PrintDocument1 As New S1PrintDocument(PrintHelpers.AppSettings.FontManager, False)
+                                Dim m_d_S1PrintDocument1 As New S1PrintDocument(PrintHelpers.Config.FontManager, False)
 
                                 ApplyPageSetup(m_d_S1PrintDocument1)
 

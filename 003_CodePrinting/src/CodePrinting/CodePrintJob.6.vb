@@ -164,7 +164,7 @@ Namespace CodePrinting
          'properties reset this value
          _sourceRenderer.ProcessingMarkupLanguage = False
 
-         _sourceRenderer.Trace = PrintHelpers.Config.TraceRenderSourceCode
+         _sourceRenderer.Trace = PrintHelpers.Config.TraceEnabled
 
          InitializePreview(_printDocument, _previewControl, _renderArea2, _sourceRenderer)
 
@@ -270,7 +270,7 @@ Namespace CodePrinting
      'properties reset this value
      _sourceRenderer.ProcessingMarkupLanguage = False
 
-     _sourceRenderer.Trace = PrintHelpers.Config.TraceRenderSourceCode
+     _sourceRenderer.Trace = PrintHelpers.Config.TraceEnabled
 
      InitializePreview(_printDocument, _previewControl, _renderArea2, _sourceRenderer)
 

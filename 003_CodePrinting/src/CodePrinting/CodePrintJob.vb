@@ -272,7 +272,7 @@ Friend Partial Class CodePrintJob
 
         ' Sorting is optional and applies to the declarations entry as well. Unsorted output keeps
         ' module order.
-        If PrintHelpers.Config.GeneralOptions.SortCodeWithinModule Then
+        If PrintHelpers.Config.ExportSettings.SortMembersByName Then
             Dim objSortComparer As New ComponentSortComparer(True)
             colModuleLines.Sort(objSortComparer)
         End If

@@ -23,22 +23,22 @@ Friend Class KeywordIndex
     End Sub
 
     ''' <summary>
-    ''' These properties read the last selected rule. Until TrySelectKeyword has succeeded once,
+    ''' These properties read the last selected rule. Until IsInstruction has succeeded once,
     ''' m_keyword is Nothing and reading any of them throws.
     ''' </summary>
-    Friend ReadOnly Property IsBold As Boolean
+    Friend ReadOnly Property IsProcedural As Boolean
         Get
             Return m_keyword.IsBold
         End Get
     End Property
 
-    Friend ReadOnly Property IsItalic As Boolean
+    Friend ReadOnly Property IsClass As Boolean
         Get
             Return m_keyword.IsItalic
         End Get
     End Property
 
-    Friend ReadOnly Property IsUnderline As Boolean
+    Friend ReadOnly Property IsForm As Boolean
         Get
             Return m_keyword.IsUnderline
         End Get
@@ -53,13 +53,13 @@ Friend Class KeywordIndex
     ''' <summary>
     ''' Widens the Integer position stored in KeywordEntry.
     ''' </summary>
-    Friend ReadOnly Property StartPosition As Long
+    Friend ReadOnly Property StartLineNo As Long
         Get
             Return m_keyword.StartPosition
         End Get
     End Property
 
-    Friend ReadOnly Property EndPosition As Long
+    Friend ReadOnly Property EndLineNo As Long
         Get
             Return m_keyword.EndPosition
         End Get
@@ -95,7 +95,7 @@ Friend Class KeywordIndex
     ''' example " Dim " looks up "dim". The rules load on first use, and again on every call while
     ''' the table stays empty. A failed lookup keeps the previously selected rule.
     ''' </summary>
-    Friend Function TrySelectKeyword(ByVal keyProg As String) As Boolean
+    Friend Function IsInstruction(ByVal keyProg As String) As Boolean
         Dim z As String
         Dim blOK As Boolean = True
         z = Trim(keyProg).ToLower(PrintHelpers.Culture)
@@ -148,7 +148,7 @@ Friend Class KeywordIndex
                     Try
                         keyword = New KeywordEntry
 
-                        ' Lower-cased with the lookup culture so that keys match TrySelectKeyword.
+                        ' Lower-cased with the lookup culture so that keys match IsInstruction.
                         ' A marker substring is removed before trimming.
                         tag = nodOne.Attributes(EmbeddedStringTable.GetString(8626)).Value.ToLower(PrintHelpers.Culture)
 

@@ -23,7 +23,7 @@ Friend Class PageIndex
         Dim iAnchor As Integer
         Dim anchor As C1.C1Preview.C1Anchor
 
-        If Not PrintHelpers.AppSettings.IndexSettings.OutputIndex Then
+        If Not PrintHelpers.Config.IndexSettings.OutputIndex Then
             Exit Sub
         Else
             anchor = Nothing
@@ -79,7 +79,7 @@ Friend Class PageIndex
                 .HeadingStyle.FontName = EmbeddedStringTable.GetString(8424)
                 .HeadingStyle.FontSize = 12.0F
                 .HeadingStyle.FontBold = True
-                If PrintHelpers.AppSettings.FontManager.ColorMode = True Then
+                If PrintHelpers.Config.FontManager.ColorMode = True Then
                     Select Case 1
                         Case 1
                             .HeadingStyle.TextColor = Drawing.Color.DarkBlue

@@ -122,12 +122,12 @@ Namespace CodePrinting
         ''' Config is refreshed before each action, so the action works from refreshed settings.
         ''' </summary>
         Private Sub cbcExport_Click(ByVal Ctrl As CommandBarButton, ByRef CancelDefault As Boolean)
-            PrintHelpers.Config.Refresh()
+            PrintHelpers.Config.ReloadIfChanged()
             ProcessExportCode()
         End Sub
 
         Private Sub ExportMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean)
-            PrintHelpers.Config.Refresh()
+            PrintHelpers.Config.ReloadIfChanged()
             ProcessExportCode()
         End Sub
 
@@ -140,17 +140,17 @@ Namespace CodePrinting
         End Sub
 
         Private Sub OptionsMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean)
-            PrintHelpers.Config.Refresh()
+            PrintHelpers.Config.ReloadIfChanged()
             DisplayOptionsForSolutionsAndProjects()
         End Sub
 
         Private Sub PreviewMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean)
-            PrintHelpers.Config.Refresh()
+            PrintHelpers.Config.ReloadIfChanged()
             ProcessPriviewCode()
         End Sub
 
         Private Sub PrintMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean)
-            PrintHelpers.Config.Refresh()
+            PrintHelpers.Config.ReloadIfChanged()
             ProcessPrintCode()
         End Sub
 
@@ -231,7 +231,7 @@ Namespace CodePrinting
 
                 PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9014), "")
 
-                PrintHelpers.Config.SetValue(EmbeddedStringTable.GetString(9037), "")
+                PrintHelpers.Config.WriteSetting(EmbeddedStringTable.GetString(9037), "")
 
                 ' Context menus are removed first, then main menu buttons, then the toolbar. Each
                 ' step swallows its own errors, so a failure in one does not skip the next. One
@@ -476,7 +476,7 @@ Namespace CodePrinting
                 ' True, it can be passed to SyncFiles together with the path computed afterwards.
                 strDetailsPath = PrintHelpers.CreateDetailsPath()
 
-                PrintHelpers.Config.SetValue(EmbeddedStringTable.GetString(9423), PrintHelpers.CreateDetailsPath())
+                PrintHelpers.Config.WriteSetting(EmbeddedStringTable.GetString(9423), PrintHelpers.CreateDetailsPath())
 
                 Dim bResult As Boolean? = CurrentExportWindow.ShowDialog()
 
@@ -484,7 +484,7 @@ Namespace CodePrinting
                 ' SyncFiles.
                 If CurrentExportWindow.DialogResult.HasValue And CurrentExportWindow.DialogResult.Value Then
 
-                    PrintHelpers.Config.SetValue(EmbeddedStringTable.GetString(9526), "")
+                    PrintHelpers.Config.WriteSetting(EmbeddedStringTable.GetString(9526), "")
 
                 Else
 
@@ -623,7 +623,7 @@ Namespace CodePrinting
 
                 PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9707), "")
 
-                PrintHelpers.Config.Refresh()
+                PrintHelpers.Config.ReloadIfChanged()
 
                 ' One marker is removed from the button's Parameter and the rest is split on a
                 ' separator. Only a result of exactly two parts (UBound 1) is acted on, options
@@ -752,7 +752,7 @@ Namespace CodePrinting
 
                 ' This runs on success and on failure, so a status bar changed during the
                 ' operation is always put back.
-                PrintHelpers.Document.RestoreStatusBar()
+                PrintHelpers.Document.RestoreUiCulture()
 
                 ' Setting cancel in Finally tells the command bar to skip its built-in action for
                 ' this control, even when the handling above failed.

@@ -67,6 +67,10 @@ Module PrintHelpers
     Friend IsCancelled As Boolean
     Friend LastTicks As Long
     Friend IsBusy As Boolean
+    ''' <summary>
+    ''' Set while code, not the user, changes the options window's controls, so their handlers ignore it.
+    ''' </summary>
+    Friend IsUpdating As Boolean
 
     Friend Const EncodedPathKey As String = "1C2D260A010000222D3A0F06565859456665595D5B544B5A"
     Friend Const EncodedNameKey As String = "1C2D260A010000222D3A0F0656585945667332381D02000B01002969625159475C55"
@@ -104,6 +108,7 @@ Module PrintHelpers
     Friend IsRunning As Boolean = False
     Friend FontCache As New BelveNex.PrintPreview.clsFonts()
     Friend State As New KeywordIndex()
+    Friend CharClass As New ReservedWords()
     Friend SettingsDocument As New System.Xml.XmlDocument()
     Friend LastError As String = ""
     ' Placeholder: the real key bytes are supplied with the deployment.
@@ -1019,10 +1024,10 @@ Module PrintHelpers
     End Structure
 
     Friend Structure PageFlags
-        Friend Enabled As Boolean
-        Friend ShowTotal As Boolean
-        Friend OnHeader As Boolean
-        Friend OnFooter As Boolean
+        Friend OutputTOC As Boolean
+        Friend TOCIncludeMethods As Boolean
+        Friend TOCIncludeProperties As Boolean
+        Friend TOCSortMethodsAndProperties As Boolean
     End Structure
 
     Friend Enum FontWeightKind As Integer
@@ -1101,6 +1106,12 @@ Module PrintHelpers
         LineHeader = 3
         LineFooter = 4
         LineBlank = 5
+        ''' <summary>
+        ''' When line numbering starts again; the stored default (1) restarts it with each component.
+        ''' </summary>
+        Never = 0
+        StartOfComponent = 1
+        StartOfProcedure = 2
     End Enum
 
     Friend Structure ProcessingState
@@ -1171,8 +1182,8 @@ Module PrintHelpers
     End Structure
 
     Friend Structure PageState
-        Friend Content As ContentKind
-        Friend Caption As String
+        Friend Alignment As ContentKind
+        Friend ImageFolder As String
         Friend Enabled As Boolean
     End Structure
 
@@ -1205,7 +1216,8 @@ Module PrintHelpers
     Friend Structure PrintOptions
         Friend NewPagePerComponent As Boolean
         Friend NewPagePerDocument As Boolean
-        Friend ThirdOption As Boolean
+        ''' <summary>Documents added to the output keep an even page count, so page numbers run through the whole output.</summary>
+        Friend IsGlobalPageNumbering As Boolean
         Friend FourthOption As Boolean
     End Structure
 
@@ -1229,6 +1241,12 @@ Module PrintHelpers
         FlowStop = 3
         FlowRetry = 4
         FlowDone = 5
+        ''' <summary>
+        ''' Where the index goes; the stored default (2) puts it at the end of each project.
+        ''' </summary>
+        EndOfComponent = 1
+        EndOfProject = 2
+        EndOfOutput = 3
     End Enum
 
     Friend Structure RenderItem
@@ -1266,6 +1284,10 @@ Module PrintHelpers
     Friend Enum PaperSource As Integer
         PaperDefault = 0
         PaperCustom = 1
+        ''' <summary>
+        ''' The orientation stored as 1: landscape.
+        ''' </summary>
+        Landscape2 = 1
     End Enum
 
     Friend Structure IndexState
@@ -1274,9 +1296,9 @@ Module PrintHelpers
     End Structure
 
     Friend Structure TitleState
-        Friend Text As String
-        Friend ShowOnFirstPage As Boolean
-        Friend ShowOnEachPage As Boolean
+        Friend EnabledComponents As String
+        Friend SortComponentsByName As Boolean
+        Friend SortMembersByName As Boolean
     End Structure
 
     Friend Enum TabStop As Integer
@@ -1485,6 +1507,13 @@ Module PrintHelpers
         Code903 = 903
         Code904 = 904
         Code905 = 905
+        ''' <summary>
+        ''' Token kinds the parser names: a string literal, a # directive marker, and any other
+        ''' character or directive word, each printed in the font of its code above.
+        ''' </summary>
+        CodeStringLiteral = 24
+        CodeHashMark = 4
+        CodeOther = 20
     End Enum
 
     Friend Structure ColorSpec

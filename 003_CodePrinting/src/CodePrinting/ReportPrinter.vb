@@ -98,21 +98,21 @@ Class ReportPrinter
             ' print the cover sheet
             PrintHelpers.CurrentPrintSection = PrintHelpers.PrintSection.PRINTING_COVERSHEET
 
-            If PrintHelpers.Config.Current.PrintCoverSheet And Trim(PrintHelpers.Config.Current.CoverSheetFile) <> "" Then
-                If Not PrintHelpers.StartsWithText(PrintHelpers.Config.Current.CoverSheetFile, EmbeddedStringTable.GetString(7254)) Then
+            If PrintHelpers.Config.Coversheet.Enabled And Trim(PrintHelpers.Config.Coversheet.Value) <> "" Then
+                If Not PrintHelpers.StartsWithText(PrintHelpers.Config.Coversheet.Value, EmbeddedStringTable.GetString(7254)) Then
                     Try
 
-                        FileOpen(1, PrintHelpers.Config.Current.CoverSheetFile, OpenMode.Input, OpenAccess.Read, OpenShare.Shared)
-                        sReportText = InputString(1, FileLen(PrintHelpers.Config.Current.CoverSheetFile))
+                        FileOpen(1, PrintHelpers.Config.Coversheet.Value, OpenMode.Input, OpenAccess.Read, OpenShare.Shared)
+                        sReportText = InputString(1, FileLen(PrintHelpers.Config.Coversheet.Value))
 
                         FileClose(1)
-                        If PrintHelpers.Config.Current.CoverSheetFile.EndsWith(".txt") Then
-                            rtfBox.LoadFile(PrintHelpers.Config.Current.CoverSheetFile, RichTextBoxStreamType.PlainText)
-                        ElseIf PrintHelpers.Config.Current.CoverSheetFile.EndsWith(".rtf") Then
-                            rtfBox.LoadFile(PrintHelpers.Config.Current.CoverSheetFile, RichTextBoxStreamType.RichText)
+                        If PrintHelpers.Config.Coversheet.Value.EndsWith(".txt") Then
+                            rtfBox.LoadFile(PrintHelpers.Config.Coversheet.Value, RichTextBoxStreamType.PlainText)
+                        ElseIf PrintHelpers.Config.Coversheet.Value.EndsWith(".rtf") Then
+                            rtfBox.LoadFile(PrintHelpers.Config.Coversheet.Value, RichTextBoxStreamType.RichText)
                         Else
                             Dim msgButton As MsgBoxResult
-                            msgButton = PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(7283)), PrintHelpers.Config.Current.CoverSheetFile), "", MsgBoxStyle.Exclamation)
+                            msgButton = PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(7283)), PrintHelpers.Config.Coversheet.Value), "", MsgBoxStyle.Exclamation)
                         End If
 
                         ' Fill the letter text with the prepared data
@@ -145,7 +145,7 @@ Class ReportPrinter
 
                         PrintHelpers.CurrentPrintSection = PrintHelpers.PrintSection.PRINTING_SOURCE_CODE
                     Catch ex As Exception
-                        PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(7815)), PrintHelpers.Config.Current.CoverSheetFile, ex.ToString), "", MsgBoxStyle.Exclamation)
+                        PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(7815)), PrintHelpers.Config.Coversheet.Value, ex.ToString), "", MsgBoxStyle.Exclamation)
                     End Try
 
                 End If

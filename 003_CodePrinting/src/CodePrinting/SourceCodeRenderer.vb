@@ -271,7 +271,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                 Exit Sub
             End If
 
-            lsParseLine = PrintHelpers.ExpandTabs(line, PrintHelpers.AppSettings.Indent.IndentSpacing)
+            lsParseLine = PrintHelpers.ExpandTabs(line, PrintHelpers.Config.Indent.IndentSpacing)
 
             If Not readingIn Then
                 lsTrimmedLine = lsParseLine.Trim
@@ -334,7 +334,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
             Dim lsLineStatementWithCondition As System.Text.StringBuilder
             Dim lsIfLine As String
 
-            Select Case PrintHelpers.AppSettings.cdb9009ed61b0e07adf0aeb202ed6fa15(dividerKind).c032592ad7e06f793f16782d4074a15fd
+            Select Case PrintHelpers.Config.DividerLineOptions(dividerKind).Kind
                 Case PrintHelpers.HeaderKind.HeaderProject
                     DrawDivider(dividerKind, cfb04da109abaf6637adc9706dddf4cdd)
 
@@ -397,7 +397,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
             ' A leading label is parsed only when line numbers are enabled. If the label does not
             ' parse, TryParse leaves PrintCopies at 0. With no label, PrintCopies is -1. With line
             ' numbers disabled, llPos returns to 0, so the label is tokenized as ordinary text.
-            If PrintHelpers.AppSettings.LineNumberOptions.HasLineNumbers Then
+            If PrintHelpers.Config.LineNumberOptions.HasLineNumbers Then
                 If lsLineStatementWithCondition.Length > 0 Then
                     Integer.TryParse(lsLineStatementWithCondition.ToString(), PrintHelpers.PrintCopies)
                 Else
@@ -580,10 +580,10 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                             ' A configured folder is prefixed to the path. Separator string 24357
                             ' is inserted only if the folder does not already end with it. An
                             ' empty folder leaves the path unchanged.
-                            If PrintHelpers.AppSettings.c4760eb2c95d68db0fd529ab7fb0f8db5.c03caff61b39d640a387dbb0bc351e2a6.EndsWith(EmbeddedStringTable.GetString(24357)) Then
-                                lsImagePath = PrintHelpers.AppSettings.c4760eb2c95d68db0fd529ab7fb0f8db5.c03caff61b39d640a387dbb0bc351e2a6 & lsImagePath
-                            ElseIf PrintHelpers.AppSettings.c4760eb2c95d68db0fd529ab7fb0f8db5.c03caff61b39d640a387dbb0bc351e2a6 <> "" Then
-                                lsImagePath = PrintHelpers.AppSettings.c4760eb2c95d68db0fd529ab7fb0f8db5.c03caff61b39d640a387dbb0bc351e2a6 & EmbeddedStringTable.GetString(24357) & lsImagePath
+                            If PrintHelpers.Config.DesignerImage.ImageFolder.EndsWith(EmbeddedStringTable.GetString(24357)) Then
+                                lsImagePath = PrintHelpers.Config.DesignerImage.ImageFolder & lsImagePath
+                            ElseIf PrintHelpers.Config.DesignerImage.ImageFolder <> "" Then
+                                lsImagePath = PrintHelpers.Config.DesignerImage.ImageFolder & EmbeddedStringTable.GetString(24357) & lsImagePath
                             End If
 
                             lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
@@ -601,7 +601,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
                                     lvImage.Image = System.Drawing.Image.FromFile(lsImagePath)
 
-                                    Select Case PrintHelpers.AppSettings.c4760eb2c95d68db0fd529ab7fb0f8db5.c7129018538148194f3415b3aaf4212c3
+                                    Select Case PrintHelpers.Config.DesignerImage.Alignment
                                         Case PrintHelpers.ContentKind.ContentComment
                                             lvArea.Style.FlowAlign = CType(2, C1.C1Preview.FlowAlignEnum)
                                         Case PrintHelpers.ContentKind.ContentCode
@@ -632,7 +632,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
                         ' A keyword-class token that follows a token with caption 3358 or 24360 is
                         ' styled as an identifier and added to the index.
-                        If PrintHelpers.CharClass.cea5676e0cd9ac7f6d60c247085ba1dcb(lvItem.Caption) And c96c2b9db001fa5b391fb05e5e935782a.Caption <> EmbeddedStringTable.GetString(3358) And c96c2b9db001fa5b391fb05e5e935782a.Caption <> EmbeddedStringTable.GetString(24360) Then
+                        If PrintHelpers.CharClass.IsReservedWord(lvItem.Caption) And c96c2b9db001fa5b391fb05e5e935782a.Caption <> EmbeddedStringTable.GetString(3358) And c96c2b9db001fa5b391fb05e5e935782a.Caption <> EmbeddedStringTable.GetString(24360) Then
                             cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(23, enFonts))
                             lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
 

@@ -45,7 +45,7 @@ Friend Class SourceCodeRenderer2
 
             lineWidth = PrintHelpers _
                 .Config _
-                .DividerLineOptions(indentKind).LineStyle.Thickness
+                .DividerLineOptions(indentKind).Border.LineWidth
 
             ' With colour mode off the configured colour is ignored and black is used; the
             ' configured thickness applies either way.
@@ -54,7 +54,7 @@ Friend Class SourceCodeRenderer2
             Else
                 lineColor = PrintHelpers _
                     .Config _
-                    .DividerLineOptions(indentKind).LineStyle.LineColor
+                    .DividerLineOptions(indentKind).Border.LineColor
             End If
 
             m_Renderer.DrawDividerLine(lineColor, lineWidth)

@@ -163,29 +163,29 @@ Partial Friend Class PrintOptionsWindow
                     If o Is Nothing Then
                         ' sender is typed Object, so Text() is a late-bound call. This needs
                         ' Option Strict Off.
-                        .Left.Text = sender.Text()
-                        .Left.ID = "Custom"
+                        .Left._nameValue = sender.Text()
+                        .Left._pathValue = "Custom"
                     Else
-                        .Left.Text = o.Text
-                        .Left.ID = o.ID
+                        .Left._nameValue = o.Text
+                        .Left._pathValue = o.ID
                     End If
                 ElseIf sender Is cboFooterCenter Then
                     o = cboFooterCenter.SelectedItem
                     If o Is Nothing Then
-                        .Center.Text = sender.Text()
-                        .Center.ID = "Custom"
+                        .Center._nameValue = sender.Text()
+                        .Center._pathValue = "Custom"
                     Else
-                        .Center.Text = o.Text
-                        .Center.ID = o.ID
+                        .Center._nameValue = o.Text
+                        .Center._pathValue = o.ID
                     End If
                 ElseIf sender Is cboFooterRight Then
                     o = cboFooterRight.SelectedItem
                     If o Is Nothing Then
-                        .Right.Text = sender.Text()
-                        .Right.ID = "Custom"
+                        .Right._nameValue = sender.Text()
+                        .Right._pathValue = "Custom"
                     Else
-                        .Right.Text = o.Text
-                        .Right.ID = o.ID
+                        .Right._nameValue = o.Text
+                        .Right._pathValue = o.ID
                     End If
                 End If
             End With
@@ -203,29 +203,29 @@ Partial Friend Class PrintOptionsWindow
                 If sender Is cboHeaderLeft Then
                     o = cboHeaderLeft.SelectedItem
                     If o Is Nothing Then
-                        .Left.Text = sender.Text()
-                        .Left.ID = "Custom"
+                        .Left._nameValue = sender.Text()
+                        .Left._pathValue = "Custom"
                     Else
-                        .Left.Text = o.Text
-                        .Left.ID = o.ID
+                        .Left._nameValue = o.Text
+                        .Left._pathValue = o.ID
                     End If
                 ElseIf sender Is cboHeaderCenter Then
                     o = cboHeaderCenter.SelectedItem
                     If o Is Nothing Then
-                        .Center.Text = sender.Text()
-                        .Center.ID = "Custom"
+                        .Center._nameValue = sender.Text()
+                        .Center._pathValue = "Custom"
                     Else
-                        .Center.Text = o.Text
-                        .Center.ID = o.ID
+                        .Center._nameValue = o.Text
+                        .Center._pathValue = o.ID
                     End If
                 ElseIf sender Is cboHeaderRight Then
                     o = cboHeaderRight.SelectedItem
                     If o Is Nothing Then
-                        .Right.Text = sender.Text()
-                        .Right.ID = "Custom"
+                        .Right._nameValue = sender.Text()
+                        .Right._pathValue = "Custom"
                     Else
-                        .Right.Text = o.Text
-                        .Right.ID = o.ID
+                        .Right._nameValue = o.Text
+                        .Right._pathValue = o.ID
                     End If
                 End If
             End With

@@ -17,10 +17,10 @@ Partial Friend Class PrintOptionsWindow
         Try
             ' IsChecked is nullable; Value throws when it holds no value, and the Catch below
             ' reports that.
-            PrintHelpers.AppSettings.Watermark.OutputWatermark = chkOutputWatermark.IsChecked.Value
-            lblWatermarkFilename.IsEnabled = PrintHelpers.AppSettings.Watermark.OutputWatermark
-            txtWatermarkFilename.IsEnabled = PrintHelpers.AppSettings.Watermark.OutputWatermark
-            btnBrowseWatermarkFilename.IsEnabled = PrintHelpers.AppSettings.Watermark.OutputWatermark
+            PrintHelpers.Config.Watermark.OutputWatermark = chkOutputWatermark.IsChecked.Value
+            lblWatermarkFilename.IsEnabled = PrintHelpers.Config.Watermark.OutputWatermark
+            txtWatermarkFilename.IsEnabled = PrintHelpers.Config.Watermark.OutputWatermark
+            btnBrowseWatermarkFilename.IsEnabled = PrintHelpers.Config.Watermark.OutputWatermark
 
         Catch ex As Exception
             PrintHelpers.ReportException(ex, cFunctionName)
@@ -29,14 +29,14 @@ Partial Friend Class PrintOptionsWindow
     End Sub
 
     Private Sub InitializeComponent2()
-        PrintHelpers.ControlBinder.AddCustomControlToWindow(Me, chkOutputWatermark, lblWatermarkFilename)
+        PrintHelpers.Labels.ApplyToControls(Me, chkOutputWatermark, lblWatermarkFilename)
 
-        lblWatermarkFilename.IsEnabled = PrintHelpers.AppSettings.Watermark.OutputWatermark
-        txtWatermarkFilename.Text = PrintHelpers.AppSettings.Watermark.WatermarkFilename
+        lblWatermarkFilename.IsEnabled = PrintHelpers.Config.Watermark.OutputWatermark
+        txtWatermarkFilename.Text = PrintHelpers.Config.Watermark.WatermarkFilename
 
-        chkOutputWatermark.IsChecked = PrintHelpers.AppSettings.Watermark.OutputWatermark
-        txtWatermarkFilename.IsEnabled = PrintHelpers.AppSettings.Watermark.OutputWatermark
-        btnBrowseWatermarkFilename.IsEnabled = PrintHelpers.AppSettings.Watermark.OutputWatermark
+        chkOutputWatermark.IsChecked = PrintHelpers.Config.Watermark.OutputWatermark
+        txtWatermarkFilename.IsEnabled = PrintHelpers.Config.Watermark.OutputWatermark
+        btnBrowseWatermarkFilename.IsEnabled = PrintHelpers.Config.Watermark.OutputWatermark
 
         AddHandler chkOutputWatermark.Checked, AddressOf chkOutputWatermark_Changed
         AddHandler chkOutputWatermark.Unchecked, AddressOf chkOutputWatermark_Changed
@@ -119,8 +119,8 @@ Partial Friend Class PrintOptionsWindow
 
             _multiDocument = New S1MultiDocument
             _multiDocument.Reserved = False
-            _multiDocument.Printer = PrintHelpers.AppSettings.PrintSettings.PrinterName
-            _printDocument = New S1PrintDocument(PrintHelpers.AppSettings.FontManager, False)
+            _multiDocument.Printer = PrintHelpers.Config.PrintSettings.PrinterName
+            _printDocument = New S1PrintDocument(PrintHelpers.Config.FontManager, False)
             _printSettings = New CodePrintJob
             _printSettings.ApplyPageSetup(_printDocument)
 
@@ -189,7 +189,7 @@ Partial Friend Class PrintOptionsWindow
 
                 PrintHelpers.PrintCopies = 1
                 ' Set before the loop so every sample line uses the current indent spacing.
-                _renderSource.IndentSize = PrintHelpers.AppSettings.Indent.IndentSpacing
+                _renderSource.IndentSize = PrintHelpers.Config.Indent.IndentSpacing
 
                 For xmlCounter = 1 To _itemsCollection.Count
                     PrintHelpers.TotalPages = xmlCounter
@@ -201,7 +201,7 @@ Partial Friend Class PrintOptionsWindow
                     ' for every later line, since the value is not reset inside the loop.
                     If line.IndexOf("Private Function") >= 0 Then
                         multiLine = True
-                        If PrintHelpers.AppSettings.DividerLineOptions(1).Style <> 0 Then
+                        If PrintHelpers.Config.DividerLineOptions(1).Kind <> 0 Then
                             enumSourceCodeBlock = PrintHelpers.HeaderKind.HeaderPage
                         End If
                     Else
@@ -256,10 +256,10 @@ Partial Friend Class PrintOptionsWindow
     End Sub
 
     Private Sub InitializeIndentOptions()
-        PrintHelpers.ControlBinder.AddCustomControlToWindow(Me, chkIndent, lblIndentSize)
+        PrintHelpers.Labels.ApplyToControls(Me, chkIndent, lblIndentSize)
 
-        chkIndent.IsChecked = PrintHelpers.AppSettings.Indent.IndentCode
-        txtIndentSize.Value = PrintHelpers.AppSettings.Indent.IndentSpacing
+        chkIndent.IsChecked = PrintHelpers.Config.Indent.IndentCode
+        txtIndentSize.Value = PrintHelpers.Config.Indent.IndentSpacing
         With txtLineNumberInterval
             .DecimalPlaces = 0
             .Minimum = 1
@@ -282,9 +282,9 @@ Partial Friend Class PrintOptionsWindow
         If (PrintHelpers.IsTocEnabled) Then Return
 
         Try
-            PrintHelpers.AppSettings.Indent.IndentCode = chkIndent.IsChecked.Value
-            lblIndentSize.IsEnabled = PrintHelpers.AppSettings.Indent.IndentCode
-            txtIndentSize.IsEnabled = PrintHelpers.AppSettings.Indent.IndentCode
+            PrintHelpers.Config.Indent.IndentCode = chkIndent.IsChecked.Value
+            lblIndentSize.IsEnabled = PrintHelpers.Config.Indent.IndentCode
+            txtIndentSize.IsEnabled = PrintHelpers.Config.Indent.IndentCode
 
         Catch ex As Exception
             PrintHelpers.ReportException(ex, cFunctionName)
@@ -301,7 +301,7 @@ Partial Friend Class PrintOptionsWindow
         PrintHelpers.IsTocEnabled = True
 
         ' Convert.ToInt32 rounds halves to even, so 2.5 becomes 2 and 3.5 becomes 4.
-        PrintHelpers.AppSettings.Indent.IndentSpacing = Convert.ToInt32(newValue)
+        PrintHelpers.Config.Indent.IndentSpacing = Convert.ToInt32(newValue)
         RebuildPreview()
 
         PrintHelpers.IsTocEnabled = False

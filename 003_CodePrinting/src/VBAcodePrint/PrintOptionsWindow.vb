@@ -13,9 +13,9 @@ Partial Friend Class PrintOptionsWindow
 
         ' The checkbox is set from the stored setting before any handler is attached, so loading
         ' neither writes the setting back nor rebuilds the preview.
-        PrintHelpers.ControlBinder.BindControls(Me, New Object() {chkKeepProcedureCodeLinesTogether})
+        PrintHelpers.Labels.ApplyToControls(Me, New Object() {chkKeepProcedureCodeLinesTogether})
 
-        chkKeepProcedureCodeLinesTogether.IsChecked = PrintHelpers.AppSettings.ProcedureSettings.KeepCodeLinesTogether
+        chkKeepProcedureCodeLinesTogether.IsChecked = PrintHelpers.Config.ProcedureSettings.KeepCodeLinesTogether
 
         ' Checked and Unchecked share one handler, which reads IsChecked, so both directions store
         ' the current state.
@@ -39,7 +39,7 @@ Partial Friend Class PrintOptionsWindow
             Try
                 ' IsChecked is a Nullable(Of Boolean), and .Value throws if it is Nothing; the
                 ' checkbox is two-state in the XAML.
-                PrintHelpers.AppSettings.ProcedureSettings.KeepCodeLinesTogether = chkKeepProcedureCodeLinesTogether.IsChecked.Value
+                PrintHelpers.Config.ProcedureSettings.KeepCodeLinesTogether = chkKeepProcedureCodeLinesTogether.IsChecked.Value
 
                 ' The setting is stored before the flag is raised, so the store is not blocked by
                 ' the guard above.
@@ -57,12 +57,12 @@ Partial Friend Class PrintOptionsWindow
 
     Private Sub LoadOutputIndexState()
 
-        PrintHelpers.ControlBinder.BindControls(Me, New Object() {chkOutputIndex, rbtnIndexEndofComponent, rbtnIndexEndofProject, rbtnIndexEndofOutput})
+        PrintHelpers.Labels.ApplyToControls(Me, New Object() {chkOutputIndex, rbtnIndexEndofComponent, rbtnIndexEndofProject, rbtnIndexEndofOutput})
 
-        chkOutputIndex.IsChecked = PrintHelpers.AppSettings.IndexSettings.OutputIndex
+        chkOutputIndex.IsChecked = PrintHelpers.Config.IndexSettings.OutputIndex
 
         ' A Placement value outside these three cases leaves every placement radio unchecked.
-        Select Case PrintHelpers.AppSettings.IndexSettings.Placement
+        Select Case PrintHelpers.Config.IndexSettings.Placement
             Case PrintHelpers.FlowKind.EndOfComponent
                 rbtnIndexEndofComponent.IsChecked = True
             Case PrintHelpers.FlowKind.EndOfProject
@@ -73,9 +73,9 @@ Partial Friend Class PrintOptionsWindow
 
         ' Only the enabled state follows OutputIndex; the checked radio stays as it is, so
         ' Placement is kept while the index is off.
-        rbtnIndexEndofComponent.IsEnabled = PrintHelpers.AppSettings.IndexSettings.OutputIndex
-        rbtnIndexEndofProject.IsEnabled = PrintHelpers.AppSettings.IndexSettings.OutputIndex
-        rbtnIndexEndofOutput.IsEnabled = PrintHelpers.AppSettings.IndexSettings.OutputIndex
+        rbtnIndexEndofComponent.IsEnabled = PrintHelpers.Config.IndexSettings.OutputIndex
+        rbtnIndexEndofProject.IsEnabled = PrintHelpers.Config.IndexSettings.OutputIndex
+        rbtnIndexEndofOutput.IsEnabled = PrintHelpers.Config.IndexSettings.OutputIndex
 
         ' Handlers are attached after the initial state is set, so loading does not fire them.
         AddHandler chkOutputIndex.Checked, AddressOf chkOutputIndex_Changed
@@ -101,11 +101,11 @@ Partial Friend Class PrintOptionsWindow
 
         If Not PrintHelpers.IsUpdating Then
             Try
-                PrintHelpers.AppSettings.IndexSettings.OutputIndex = chkOutputIndex.IsChecked.Value
+                PrintHelpers.Config.IndexSettings.OutputIndex = chkOutputIndex.IsChecked.Value
 
-                rbtnIndexEndofComponent.IsEnabled = PrintHelpers.AppSettings.IndexSettings.OutputIndex
-                rbtnIndexEndofProject.IsEnabled = PrintHelpers.AppSettings.IndexSettings.OutputIndex
-                rbtnIndexEndofOutput.IsEnabled = PrintHelpers.AppSettings.IndexSettings.OutputIndex
+                rbtnIndexEndofComponent.IsEnabled = PrintHelpers.Config.IndexSettings.OutputIndex
+                rbtnIndexEndofProject.IsEnabled = PrintHelpers.Config.IndexSettings.OutputIndex
+                rbtnIndexEndofOutput.IsEnabled = PrintHelpers.Config.IndexSettings.OutputIndex
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, sProcName)
             End Try
@@ -120,7 +120,7 @@ Partial Friend Class PrintOptionsWindow
 
         If Not PrintHelpers.IsUpdating Then
             Try
-                PrintHelpers.AppSettings.IndexSettings.Placement = PrintHelpers.FlowKind.EndOfOutput
+                PrintHelpers.Config.IndexSettings.Placement = PrintHelpers.FlowKind.EndOfOutput
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, sProcName)
             End Try
@@ -131,7 +131,7 @@ Partial Friend Class PrintOptionsWindow
 
         If Not PrintHelpers.IsUpdating Then
             Try
-                PrintHelpers.AppSettings.IndexSettings.Placement = PrintHelpers.FlowKind.EndOfComponent
+                PrintHelpers.Config.IndexSettings.Placement = PrintHelpers.FlowKind.EndOfComponent
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, sProcName)
             End Try
@@ -142,7 +142,7 @@ Partial Friend Class PrintOptionsWindow
 
         If Not PrintHelpers.IsUpdating Then
             Try
-                PrintHelpers.AppSettings.IndexSettings.Placement = PrintHelpers.FlowKind.EndOfProject
+                PrintHelpers.Config.IndexSettings.Placement = PrintHelpers.FlowKind.EndOfProject
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, sProcName)
             End Try
@@ -157,9 +157,9 @@ Partial Friend Class PrintOptionsWindow
 
         If Not PrintHelpers.IsUpdating Then
             Try
-                PrintHelpers.AppSettings.LineNumberOptions.HasLineNumbers = chkSourceCodeHasLineNumbers.IsChecked.Value
+                PrintHelpers.Config.LineNumberOptions.HasLineNumbers = chkSourceCodeHasLineNumbers.IsChecked.Value
 
-                If PrintHelpers.AppSettings.LineNumberOptions.OutputLineNumbers Then
+                If PrintHelpers.Config.LineNumberOptions.OutputLineNumbers Then
                     pnlOutputLineNumbers.Visibility = System.Windows.Visibility.Visible
                 Else
                     pnlOutputLineNumbers.Visibility = System.Windows.Visibility.Collapsed
@@ -179,9 +179,9 @@ Partial Friend Class PrintOptionsWindow
 
         If Not PrintHelpers.IsUpdating Then
             Try
-                PrintHelpers.AppSettings.LineNumberOptions.OutputLineNumbers = chkOutputLineNumbers.IsChecked.Value
+                PrintHelpers.Config.LineNumberOptions.OutputLineNumbers = chkOutputLineNumbers.IsChecked.Value
 
-                If PrintHelpers.AppSettings.LineNumberOptions.OutputLineNumbers Then
+                If PrintHelpers.Config.LineNumberOptions.OutputLineNumbers Then
                     pnlOutputLineNumbers.Visibility = System.Windows.Visibility.Visible
                 Else
                     pnlOutputLineNumbers.Visibility = System.Windows.Visibility.Collapsed
@@ -201,7 +201,7 @@ Partial Friend Class PrintOptionsWindow
 
         If Not PrintHelpers.IsUpdating Then
             Try
-                PrintHelpers.AppSettings.LineNumberOptions.ResetMode = PrintHelpers.LineKind.Never
+                PrintHelpers.Config.LineNumberOptions.ResetMode = PrintHelpers.LineKind.Never
                 RebuildPreview()
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, sProcName)
@@ -215,7 +215,7 @@ Partial Friend Class PrintOptionsWindow
 
         If Not PrintHelpers.IsUpdating Then
             Try
-                PrintHelpers.AppSettings.LineNumberOptions.ResetMode = PrintHelpers.LineKind.StartOfProcedure
+                PrintHelpers.Config.LineNumberOptions.ResetMode = PrintHelpers.LineKind.StartOfProcedure
                 RebuildPreview()
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, sProcName)
@@ -229,7 +229,7 @@ Partial Friend Class PrintOptionsWindow
 
         If Not PrintHelpers.IsUpdating Then
             Try
-                PrintHelpers.AppSettings.LineNumberOptions.ResetMode = PrintHelpers.LineKind.StartOfComponent
+                PrintHelpers.Config.LineNumberOptions.ResetMode = PrintHelpers.LineKind.StartOfComponent
                 RebuildPreview()
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, sProcName)
@@ -247,7 +247,7 @@ Partial Friend Class PrintOptionsWindow
             PrintHelpers.IsUpdating = True
             ' With DecimalPlaces set to 0 and Increment set to 1, the value is a whole number from
             ' 1 to 100.
-            PrintHelpers.AppSettings.LineNumberOptions.Interval = lValue
+            PrintHelpers.Config.LineNumberOptions.Interval = lValue
             RebuildPreview()
             PrintHelpers.IsUpdating = False
         End If
@@ -255,17 +255,17 @@ Partial Friend Class PrintOptionsWindow
 
     Private Sub LoadLineNumberState()
 
-        PrintHelpers.ControlBinder.BindControls(Me, New Object() {chkOutputLineNumbers, lblLineNumberInterval, grpResetLineNumber, rbtnLineNumbersResetNever, rbtnLineNumbersResetStartOfProcedure, rbtnLineNumbersResetStartOfComponent, chkSourceCodeHasLineNumbers})
+        PrintHelpers.Labels.ApplyToControls(Me, New Object() {chkOutputLineNumbers, lblLineNumberInterval, grpResetLineNumber, rbtnLineNumbersResetNever, rbtnLineNumbersResetStartOfProcedure, rbtnLineNumbersResetStartOfComponent, chkSourceCodeHasLineNumbers})
 
-        chkOutputLineNumbers.IsChecked = PrintHelpers.AppSettings.LineNumberOptions.OutputLineNumbers
+        chkOutputLineNumbers.IsChecked = PrintHelpers.Config.LineNumberOptions.OutputLineNumbers
 
         ' Any other ResetMode shows StartOfComponent, but only in the UI. The stored value is
         ' unchanged until the user picks a radio, because the handlers are not attached yet.
-        If PrintHelpers.AppSettings.LineNumberOptions.ResetMode = PrintHelpers.LineKind.StartOfProcedure Then
+        If PrintHelpers.Config.LineNumberOptions.ResetMode = PrintHelpers.LineKind.StartOfProcedure Then
             rbtnLineNumbersResetStartOfProcedure.IsChecked = True
-        ElseIf PrintHelpers.AppSettings.LineNumberOptions.ResetMode = PrintHelpers.LineKind.StartOfComponent Then
+        ElseIf PrintHelpers.Config.LineNumberOptions.ResetMode = PrintHelpers.LineKind.StartOfComponent Then
             rbtnLineNumbersResetStartOfComponent.IsChecked = True
-        ElseIf PrintHelpers.AppSettings.LineNumberOptions.ResetMode = PrintHelpers.LineKind.Never Then
+        ElseIf PrintHelpers.Config.LineNumberOptions.ResetMode = PrintHelpers.LineKind.Never Then
             rbtnLineNumbersResetNever.IsChecked = True
         Else
             rbtnLineNumbersResetStartOfComponent.IsChecked = True
@@ -280,9 +280,9 @@ Partial Friend Class PrintOptionsWindow
             .Increment = 1
         End With
 
-        txtLineNumberInterval.Value = PrintHelpers.AppSettings.LineNumberOptions.Interval
+        txtLineNumberInterval.Value = PrintHelpers.Config.LineNumberOptions.Interval
 
-        chkSourceCodeHasLineNumbers.IsChecked = PrintHelpers.AppSettings.LineNumberOptions.HasLineNumbers
+        chkSourceCodeHasLineNumbers.IsChecked = PrintHelpers.Config.LineNumberOptions.HasLineNumbers
 
         ' All handlers are attached last, so the assignments above do not write settings or
         ' rebuild the preview during load.

@@ -390,7 +390,7 @@ Partial Class PrintOptionsWindow
     btnDone.IsEnabled = False
 
     Me.Cursor = Cursors.Wait
-    Call PrintHelpers.Config.SaveOptionsToXML(EmbeddedStringTable.GetString(25470), "")
+    Call PrintHelpers.Config.SaveSettingsToFile(EmbeddedStringTable.GetString(25470), "")
 
     Me.Cursor = Cursors.None
     Catch ex As Exception
@@ -422,7 +422,7 @@ Partial Class PrintOptionsWindow
 
           sFilename = .FileName
 
-          Call PrintHelpers.Config.SaveOptionsToXML(EmbeddedStringTable.GetString(25617), sFilename)
+          Call PrintHelpers.Config.SaveSettingsToFile(EmbeddedStringTable.GetString(25617), sFilename)
 
         End If
       End With
@@ -453,7 +453,7 @@ Partial Class PrintOptionsWindow
     Dim bSynced As Boolean = synchronizer.SyncFiles(sBackupFile, PrintHelpers.CreateDetailsPath())
     synchronizer = Nothing
 
-    Dim bReloaded As Boolean = PrintHelpers.Config.ReloadDatabase()
+    Dim bReloaded As Boolean = PrintHelpers.Config.LoadPrintSettings()
 
     Me.Cursor = Cursors.None
     Me.DialogResult = False
@@ -467,7 +467,7 @@ Partial Class PrintOptionsWindow
     ' After a file is loaded, every section's loaded flag is cleared so each section reads the new
     ' values the next time it is expanded.
     If w.DialogResult.HasValue And w.DialogResult.Value Then
-      Call PrintHelpers.Config.ReloadDatabase()
+      Call PrintHelpers.Config.LoadPrintSettings()
       PrintHelpers.IsTocEnabled = True
       _isLoadingOptions = False
       _suppressSelectionEvents = False

@@ -8,24 +8,24 @@ Partial Class PrintOptionsWindow
 #Region "Page 2"
 
     ''' <summary>
-    ''' Fills the connecting-line controls from AppSettings.ConnectingLines, then attaches the
+    ''' Fills the connecting-line controls from Config.ConnectingLines, then attaches the
     ''' handlers. Handlers go on last so that setting the initial values does not run them.
     ''' </summary>
     Private Sub LoadConnectingLinesOptions()
         Dim sMethodName As String = ""
         Try
 
-            PrintHelpers.ControlBinder.SetControlProperties(Me, chkDrawConnectingLines, lblConnectingLinesColor, lblConnectingLinesThickness)
+            PrintHelpers.Labels.ApplyToControls(Me, chkDrawConnectingLines, lblConnectingLinesColor, lblConnectingLinesThickness)
 
-            chkDrawConnectingLines.IsChecked = PrintHelpers.AppSettings.ConnectingLines.bEnabled
+            chkDrawConnectingLines.IsChecked = PrintHelpers.Config.ConnectingLines.Enabled
             ' The thickness, colour and label controls follow the enabled flag, so they can only
             ' be edited while connecting lines are switched on.
-            cboConnectingLinesThickness.IsEnabled = PrintHelpers.AppSettings.ConnectingLines.bEnabled
-            clrConnectingLines.IsEnabled = PrintHelpers.AppSettings.ConnectingLines.bEnabled
-            lblConnectingLinesColor.IsEnabled = PrintHelpers.AppSettings.ConnectingLines.bEnabled
-            lblConnectingLinesThickness.IsEnabled = PrintHelpers.AppSettings.ConnectingLines.bEnabled
+            cboConnectingLinesThickness.IsEnabled = PrintHelpers.Config.ConnectingLines.Enabled
+            clrConnectingLines.IsEnabled = PrintHelpers.Config.ConnectingLines.Enabled
+            lblConnectingLinesColor.IsEnabled = PrintHelpers.Config.ConnectingLines.Enabled
+            lblConnectingLinesThickness.IsEnabled = PrintHelpers.Config.ConnectingLines.Enabled
 
-            clrConnectingLines.Color = PrintHelpers.AppSettings.ConnectingLines.oLineStyle.Color
+            clrConnectingLines.Color = PrintHelpers.Config.ConnectingLines.Border.LineColor
             ' The thickness swatches are drawn in the stored line colour, which is read from
             ' AppSettings rather than from the picker.
             PopulateConnectingLineThicknesses()
@@ -53,7 +53,7 @@ Partial Class PrintOptionsWindow
 
         Dim oThicknessList As New BorderSettingList()
 
-        Dim clrLine As System.Drawing.Color = PrintHelpers.AppSettings.ConnectingLines.oLineStyle.Color
+        Dim clrLine As System.Drawing.Color = PrintHelpers.Config.ConnectingLines.Border.LineColor
         ' Converts the System.Drawing colour to a WPF colour channel by channel, so alpha carries
         ' over (A=128, R=255, G=0, B=0 stays half-transparent red).
         Dim oLineColor = System.Windows.Media.Color.FromArgb(clrLine.A, clrLine.R, clrLine.G, clrLine.B)
@@ -71,7 +71,7 @@ Partial Class PrintOptionsWindow
         ' two runs last owns it.
         Me.DataContext = oThicknessList
         cboConnectingLinesThickness.ItemsSource = oThicknessList.Source
-        cboConnectingLinesThickness.SelectedIndex = PrintHelpers.AppSettings.ConnectingLines.oLineStyle.Thickness
+        cboConnectingLinesThickness.SelectedIndex = PrintHelpers.Config.ConnectingLines.Border.LineWidth
 
     End Sub
 
@@ -86,13 +86,13 @@ Partial Class PrintOptionsWindow
     ''' </summary>
     Private Sub LoadCoversheetOptions()
 
-        PrintHelpers.ControlBinder.SetControlProperties(Me, ChkOutputCoversheet, lblCoversheetFilename)
+        PrintHelpers.Labels.ApplyToControls(Me, ChkOutputCoversheet, lblCoversheetFilename)
 
-        txtCoversheetFilename.Text = PrintHelpers.AppSettings.Coversheet.sFileName
-        ChkOutputCoversheet.IsChecked = PrintHelpers.AppSettings.Coversheet.bEnabled
-        lblCoversheetFilename.IsEnabled = PrintHelpers.AppSettings.Coversheet.bEnabled
-        txtCoversheetFilename.IsEnabled = PrintHelpers.AppSettings.Coversheet.bEnabled
-        btnBrowseCoversheetFilename.IsEnabled = PrintHelpers.AppSettings.Coversheet.bEnabled
+        txtCoversheetFilename.Text = PrintHelpers.Config.Coversheet.Value
+        ChkOutputCoversheet.IsChecked = PrintHelpers.Config.Coversheet.Enabled
+        lblCoversheetFilename.IsEnabled = PrintHelpers.Config.Coversheet.Enabled
+        txtCoversheetFilename.IsEnabled = PrintHelpers.Config.Coversheet.Enabled
+        btnBrowseCoversheetFilename.IsEnabled = PrintHelpers.Config.Coversheet.Enabled
 
         AddHandler ChkOutputCoversheet.Checked, AddressOf chkOutputCoversheet_Changed
         AddHandler ChkOutputCoversheet.Unchecked, AddressOf chkOutputCoversheet_Changed
@@ -113,14 +113,14 @@ Partial Class PrintOptionsWindow
         Try
 
             ' Only Checked and Unchecked are routed here, so IsChecked always has a value.
-            PrintHelpers.AppSettings.Coversheet.bEnabled = ChkOutputCoversheet.IsChecked.Value
+            PrintHelpers.Config.Coversheet.Enabled = ChkOutputCoversheet.IsChecked.Value
             ' The text box is reloaded from the stored name. In this class only the browse dialog
             ' writes sFileName.
-            txtCoversheetFilename.Text = PrintHelpers.AppSettings.Coversheet.sFileName
+            txtCoversheetFilename.Text = PrintHelpers.Config.Coversheet.Value
 
-            lblCoversheetFilename.IsEnabled = PrintHelpers.AppSettings.Coversheet.bEnabled
-            txtCoversheetFilename.IsEnabled = PrintHelpers.AppSettings.Coversheet.bEnabled
-            btnBrowseCoversheetFilename.IsEnabled = PrintHelpers.AppSettings.Coversheet.bEnabled
+            lblCoversheetFilename.IsEnabled = PrintHelpers.Config.Coversheet.Enabled
+            txtCoversheetFilename.IsEnabled = PrintHelpers.Config.Coversheet.Enabled
+            btnBrowseCoversheetFilename.IsEnabled = PrintHelpers.Config.Coversheet.Enabled
 
         Catch ex As Exception
             PrintHelpers.ReportException(ex, sMethodName)
@@ -145,8 +145,8 @@ Partial Class PrintOptionsWindow
 
             With oFileDlg
                 .ReadOnlyChecked = True
-                .Filter = PrintHelpers.ControlBinder.GetResourceValue(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(25843))
-                .Title = PrintHelpers.ControlBinder.GetResourceValue(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(25886))
+                .Filter = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(25843))
+                .Title = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(25886))
                 ' FilterIndex is 1-based, so 2 preselects the second description/pattern pair in
                 ' the filter string.
                 .FilterIndex = 2
@@ -155,7 +155,7 @@ Partial Class PrintOptionsWindow
                 .FileName = ""
 
                 If .ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                    PrintHelpers.AppSettings.Coversheet.sFileName = .FileName
+                    PrintHelpers.Config.Coversheet.Value = .FileName
                     txtCoversheetFilename.Text = .FileName
                 End If
 
@@ -189,12 +189,12 @@ Partial Class PrintOptionsWindow
             Dim item As BorderSetting = If(obj Is Nothing, New BorderSetting(), DirectCast(obj, BorderSetting))
 
             Dim iThickness As Integer = CInt(item.Thickness)
-            PrintHelpers.AppSettings.ConnectingLines.oLineStyle.Thickness = CShort(iThickness)
+            PrintHelpers.Config.ConnectingLines.Border.LineWidth = CShort(iThickness)
             If lstDividerItem.SelectedItem IsNot Nothing Then
                 Dim oDivider As ComboItem = CType(lstDividerItem.SelectedItem, ComboItem)
                 ' ComboItem.Value holds "1" or "3" (see InitializeDividerItems), and that number
                 ' indexes DividerLineOptions.
-                PrintHelpers.AppSettings.DividerLineOptions(CInt(oDivider.Value)).oLineStyle.Thickness = CShort(iThickness)
+                PrintHelpers.Config.DividerLineOptions(CInt(oDivider.Value)).Border.LineWidth = CShort(iThickness)
                 RebuildPreview()
 
             End If
@@ -219,7 +219,7 @@ Partial Class PrintOptionsWindow
 
             If lstDividerItem.SelectedItem IsNot Nothing Then
                 Dim oDivider As ComboItem = CType(lstDividerItem.SelectedItem, ComboItem)
-                PrintHelpers.AppSettings.DividerLineOptions(CInt(oDivider.Value)).oLineStyle.Color = clrNewColor
+                PrintHelpers.Config.DividerLineOptions(CInt(oDivider.Value)).Border.LineColor = clrNewColor
                 RefreshDividerLinePreview()
                 RebuildPreview()
             End If
@@ -258,17 +258,17 @@ Partial Class PrintOptionsWindow
             ' The radio-to-kind mapping here must match ShowDividerKind: HeaderProject means draw
             ' line and HeaderModule means page break.
             If rbtnDividerKindNone.IsChecked.GetValueOrDefault Then
-                PrintHelpers.AppSettings.DividerLineOptions(iDividerCommand).eKind = PrintHelpers.HeaderKind.HeaderPage
+                PrintHelpers.Config.DividerLineOptions(iDividerCommand).Kind = PrintHelpers.HeaderKind.HeaderPage
             ElseIf rbtnDividerKindDrawLine.IsChecked.GetValueOrDefault Then
-                PrintHelpers.AppSettings.DividerLineOptions(iDividerCommand).eKind = PrintHelpers.HeaderKind.HeaderProject
+                PrintHelpers.Config.DividerLineOptions(iDividerCommand).Kind = PrintHelpers.HeaderKind.HeaderProject
             ElseIf rbtnDividerKindPageBreak.IsChecked.GetValueOrDefault Then
-                PrintHelpers.AppSettings.DividerLineOptions(iDividerCommand).eKind = PrintHelpers.HeaderKind.HeaderModule
+                PrintHelpers.Config.DividerLineOptions(iDividerCommand).Kind = PrintHelpers.HeaderKind.HeaderModule
             End If
 
             pnlDividerLine.Visibility = Visibility.Visible
 
             RefreshDividerLinePreview()
-            clrDividerLineColor.Color = PrintHelpers.AppSettings.DividerLineOptions(iDividerCommand).oLineStyle.Color
+            clrDividerLineColor.Color = PrintHelpers.Config.DividerLineOptions(iDividerCommand).Border.LineColor
             RebuildPreview()
 
         Catch ex As Exception
@@ -287,12 +287,12 @@ Partial Class PrintOptionsWindow
 
         Try
 
-            PrintHelpers.ControlBinder.SetControlProperties(Me, lblDividerItem, lblDividerKind, rbtnDividerKindNone, rbtnDividerKindPageBreak, rbtnDividerKindDrawLine, lblDivideLineThickeness, lblDividerLineColor)
+            PrintHelpers.Labels.ApplyToControls(Me, lblDividerItem, lblDividerKind, rbtnDividerKindNone, rbtnDividerKindPageBreak, rbtnDividerKindDrawLine, lblDivideLineThickeness, lblDividerLineColor)
 
             With lstDividerItem
                 .Items.Clear()
-                .Items.Add(New ComboItem(PrintHelpers.ControlBinder.GetResourceValue(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(25939)), CStr(1)))
-                .Items.Add(New ComboItem(PrintHelpers.ControlBinder.GetResourceValue(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(25964)), CStr(3)))
+                .Items.Add(New ComboItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(25939)), CStr(1)))
+                .Items.Add(New ComboItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(25964)), CStr(3)))
                 .SelectedIndex = 0
             End With
 
@@ -336,17 +336,17 @@ Partial Class PrintOptionsWindow
             _hasChanges = True
             pnlDividerLine.Visibility = Visibility.Collapsed
 
-            Dim oDividerState As PrintHelpers.HeaderState = PrintHelpers.AppSettings.DividerLineOptions(eDividerCommand)
-            If oDividerState.eKind = PrintHelpers.HeaderKind.HeaderProject Then
+            Dim oDividerState As PrintHelpers.HeaderState = PrintHelpers.Config.DividerLineOptions(eDividerCommand)
+            If oDividerState.Kind = PrintHelpers.HeaderKind.HeaderProject Then
                 rbtnDividerKindDrawLine.IsChecked = True
                 rbtnDividerKindPageBreak.IsChecked = False
                 rbtnDividerKindNone.IsChecked = False
                 pnlDividerLine.Visibility = Visibility.Visible
                 ' Entries hold thicknesses 1 to 6 at indices 0 to 5, so thickness 3 selects index
                 ' 2.
-                cboDividerLineThickness.SelectedIndex = oDividerState.oLineStyle.Thickness - 1
-                clrDividerLineColor.Color = oDividerState.oLineStyle.Color
-            ElseIf oDividerState.eKind = PrintHelpers.HeaderKind.HeaderModule Then
+                cboDividerLineThickness.SelectedIndex = oDividerState.Border.LineWidth - 1
+                clrDividerLineColor.Color = oDividerState.Border.LineColor
+            ElseIf oDividerState.Kind = PrintHelpers.HeaderKind.HeaderModule Then
                 rbtnDividerKindDrawLine.IsChecked = False
                 rbtnDividerKindPageBreak.IsChecked = True
                 rbtnDividerKindNone.IsChecked = False
@@ -374,7 +374,7 @@ Partial Class PrintOptionsWindow
         Dim oDivider As ComboItem = CType(lstDividerItem.SelectedItem, ComboItem)
         If oDivider IsNot Nothing Then
 
-            Dim clrLine As System.Drawing.Color = PrintHelpers.AppSettings.DividerLineOptions(CInt(oDivider.Value)).oLineStyle.Color
+            Dim clrLine As System.Drawing.Color = PrintHelpers.Config.DividerLineOptions(CInt(oDivider.Value)).Border.LineColor
             Dim oLineColor = System.Windows.Media.Color.FromArgb(clrLine.A, clrLine.R, clrLine.G, clrLine.B)
 
             Dim oThicknessList As New BorderSettingList()
@@ -389,7 +389,7 @@ Partial Class PrintOptionsWindow
 
             Me.DataContext = oThicknessList
             cboDividerLineThickness.ItemsSource = oThicknessList.Source
-            cboDividerLineThickness.SelectedIndex = PrintHelpers.AppSettings.DividerLineOptions(CInt(oDivider.Value)).oLineStyle.Thickness - 1
+            cboDividerLineThickness.SelectedIndex = PrintHelpers.Config.DividerLineOptions(CInt(oDivider.Value)).Border.LineWidth - 1
 
         End If
 

@@ -9,7 +9,7 @@ Partial Friend Class PrintOptionsWindow
     Private Sub InitializeHeaderFooterOptions()
         Const cThisMethod As String = ""
         Try
-            PrintHelpers.ControlBinder.SetFormFont(Me, grpHeader, grpFooter, lblHeaderLeft, lblHeaderCenter, lblHeaderRight, _
+            PrintHelpers.Labels.ApplyToControls(Me, grpHeader, grpFooter, lblHeaderLeft, lblHeaderCenter, lblHeaderRight, _
                         lblFooterLeft, lblFooterCenter, lblFooterRight)
             Dim headerRefs As PrintHelpers.ProjectRefs
             Dim footerRefs As PrintHelpers.SourceRefs
@@ -20,21 +20,21 @@ Partial Friend Class PrintOptionsWindow
                 ' Each item pairs a display label from GetLabel with a stored value. The third and
                 ' fourth items use different keys for label and value. The others use the same key
                 ' for both.
-                .Items.Add(New clsListItem(PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16417)), EmbeddedStringTable.GetString(16417)))
-                .Items.Add(New clsListItem(PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16543)), EmbeddedStringTable.GetString(16543)))
-                .Items.Add(New clsListItem(PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22575)), EmbeddedStringTable.GetString(26258)))
+                .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16417)), EmbeddedStringTable.GetString(16417)))
+                .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16543)), EmbeddedStringTable.GetString(16543)))
+                .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22575)), EmbeddedStringTable.GetString(26258)))
                 Dim iFourthItemIndex As Integer = _
-                    .Items.Add(New clsListItem(PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16285)), EmbeddedStringTable.GetString(26345)))
-                .Items.Add(New clsListItem(PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16807)), EmbeddedStringTable.GetString(16807)))
-                .Items.Add(New clsListItem(PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22100)), EmbeddedStringTable.GetString(22100)))
-                .Items.Add(New clsListItem(PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22145)), EmbeddedStringTable.GetString(22145)))
-                .Items.Add(New clsListItem(PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22198)), EmbeddedStringTable.GetString(22198)))
+                    .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16285)), EmbeddedStringTable.GetString(26345)))
+                .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16807)), EmbeddedStringTable.GetString(16807)))
+                .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22100)), EmbeddedStringTable.GetString(22100)))
+                .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22145)), EmbeddedStringTable.GetString(22145)))
+                .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22198)), EmbeddedStringTable.GetString(22198)))
                 Dim iNinthItemIndex As Integer = _
-                    .Items.Add(New clsListItem(PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22252)), EmbeddedStringTable.GetString(22252)))
+                    .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22252)), EmbeddedStringTable.GetString(22252)))
                 Dim iTenthItemIndex As Integer = _
-                    .Items.Add(New clsListItem(PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16681)), EmbeddedStringTable.GetString(16681)))
+                    .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16681)), EmbeddedStringTable.GetString(16681)))
                 Dim iEleventhItemIndex As Integer = _
-                    .Items.Add(New clsListItem(PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16150)), EmbeddedStringTable.GetString(16150)))
+                    .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16150)), EmbeddedStringTable.GetString(16150)))
             End With
 
             With cboHeaderCenter
@@ -96,15 +96,15 @@ Partial Friend Class PrintOptionsWindow
             ' Text is set only after items and sorting are in place, so a saved value can match an
             ' existing item. This happens before the handlers below are attached, so loading does
             ' not fire HeaderTextChanged or FooterTextChanged.
-            headerRefs = PrintHelpers.AppSettings.HeaderFooter.Header
-            cboHeaderLeft.Text = headerRefs.Left.PageSetupText
-            cboHeaderCenter.Text = headerRefs.Center.PageSetupText
-            cboHeaderRight.Text = headerRefs.Right.PageSetupText
+            headerRefs = PrintHelpers.Config.HeaderFooter.Header
+            cboHeaderLeft.Text = headerRefs.Left._nameValue
+            cboHeaderCenter.Text = headerRefs.Center._nameValue
+            cboHeaderRight.Text = headerRefs.Right._nameValue
 
-            footerRefs = PrintHelpers.AppSettings.HeaderFooter.Footer
-            cboFooterLeft.Text = footerRefs.Left.PageSetupText
-            cboFooterCenter.Text = footerRefs.Center.PageSetupText
-            cboFooterRight.Text = footerRefs.Right.PageSetupText
+            footerRefs = PrintHelpers.Config.HeaderFooter.Footer
+            cboFooterLeft.Text = footerRefs.Left._nameValue
+            cboFooterCenter.Text = footerRefs.Center._nameValue
+            cboFooterRight.Text = footerRefs.Right._nameValue
 
             ' SelectionChanged covers picking from the list, and the routed TextChanged below
             ' covers typing. A single pick can raise both, so the handlers may run more than once
@@ -134,8 +134,8 @@ Partial Friend Class PrintOptionsWindow
     Private Sub InitializeComponentTypeOptions()
         Const cThisMethod As String = ""
         Try
-            PrintHelpers.ControlBinder.SetFormFont(Me, lblComponentTypestHeader, chkSortComponentsByName, chkSortMembersByName)
-            Dim arr() As String = PrintHelpers.AppSettings.ExportSettings.EnabledComponents.Split(";"c)
+            PrintHelpers.Labels.ApplyToControls(Me, lblComponentTypestHeader, chkSortComponentsByName, chkSortMembersByName)
+            Dim arr() As String = PrintHelpers.Config.ExportSettings.EnabledComponents.Split(";"c)
             Dim h As Collections.Hashtable = New Collections.Hashtable
 
             With ComponentTypes
@@ -147,8 +147,8 @@ Partial Friend Class PrintOptionsWindow
 
             lstComponentTypes.ItemsSource = ComponentTypes
 
-            chkSortComponentsByName.IsChecked = PrintHelpers.AppSettings.ExportSettings.SortComponentsByName
-            chkSortMembersByName.IsChecked = PrintHelpers.AppSettings.ExportSettings.SortMembersByName
+            chkSortComponentsByName.IsChecked = PrintHelpers.Config.ExportSettings.SortComponentsByName
+            chkSortMembersByName.IsChecked = PrintHelpers.Config.ExportSettings.SortMembersByName
 
             AddHandler chkSortComponentsByName.Checked, AddressOf chkSortComponentsByName_Changed
             AddHandler chkSortComponentsByName.Unchecked, AddressOf chkSortComponentsByName_Changed
@@ -204,11 +204,11 @@ Partial Friend Class PrintOptionsWindow
     ''' The setting is written on each toggle, not deferred.
     ''' </summary>
     Private Sub chkSortComponentsByName_Changed(sender As Object, e As RoutedEventArgs) Handles chkSortComponentsByName.Checked
-        PrintHelpers.AppSettings.ExportSettings.SortComponentsByName = chkSortComponentsByName.IsChecked.Value
+        PrintHelpers.Config.ExportSettings.SortComponentsByName = chkSortComponentsByName.IsChecked.Value
     End Sub
 
     Private Sub chkSortMembersByName_Changed(sender As Object, e As RoutedEventArgs) Handles chkSortMembersByName.Checked
-        PrintHelpers.AppSettings.ExportSettings.SortMembersByName = chkSortMembersByName.IsChecked.Value
+        PrintHelpers.Config.ExportSettings.SortMembersByName = chkSortMembersByName.IsChecked.Value
 
     End Sub
 
@@ -231,7 +231,7 @@ Partial Friend Class PrintOptionsWindow
             End If
         Next
 
-        PrintHelpers.AppSettings.ExportSettings.EnabledComponents = s
+        PrintHelpers.Config.ExportSettings.EnabledComponents = s
     End Sub
 
     ''' <summary>
@@ -239,15 +239,15 @@ Partial Friend Class PrintOptionsWindow
     ''' settings back. The three sub-options are enabled only when OutputTOC is set.
     ''' </summary>
     Private Sub InitializeTocOptions()
-        PrintHelpers.ControlBinder.SetFormFont(Me, chkOutputTOC, chkTocIncludeMethods, chkTocIncludeProperties, chkTOCSortMethodsAndProperties)
+        PrintHelpers.Labels.ApplyToControls(Me, chkOutputTOC, chkTocIncludeMethods, chkTocIncludeProperties, chkTOCSortMethodsAndProperties)
 
-        chkOutputTOC.IsChecked = PrintHelpers.AppSettings.TableOfContents.OutputTOC
-        chkTocIncludeMethods.IsChecked = PrintHelpers.AppSettings.TableOfContents.TOCIncludeMethods
-        chkTocIncludeProperties.IsChecked = PrintHelpers.AppSettings.TableOfContents.TOCIncludeProperties
-        chkTOCSortMethodsAndProperties.IsChecked = PrintHelpers.AppSettings.TableOfContents.TOCSortMethodsAndProperties
-        chkTocIncludeMethods.IsEnabled = PrintHelpers.AppSettings.TableOfContents.OutputTOC
-        chkTocIncludeProperties.IsEnabled = PrintHelpers.AppSettings.TableOfContents.OutputTOC
-        chkTOCSortMethodsAndProperties.IsEnabled = PrintHelpers.AppSettings.TableOfContents.OutputTOC
+        chkOutputTOC.IsChecked = PrintHelpers.Config.TableOfContents.OutputTOC
+        chkTocIncludeMethods.IsChecked = PrintHelpers.Config.TableOfContents.TOCIncludeMethods
+        chkTocIncludeProperties.IsChecked = PrintHelpers.Config.TableOfContents.TOCIncludeProperties
+        chkTOCSortMethodsAndProperties.IsChecked = PrintHelpers.Config.TableOfContents.TOCSortMethodsAndProperties
+        chkTocIncludeMethods.IsEnabled = PrintHelpers.Config.TableOfContents.OutputTOC
+        chkTocIncludeProperties.IsEnabled = PrintHelpers.Config.TableOfContents.OutputTOC
+        chkTOCSortMethodsAndProperties.IsEnabled = PrintHelpers.Config.TableOfContents.OutputTOC
 
         AddHandler chkOutputTOC.Checked, AddressOf chkOutputTOC_Changed
         AddHandler chkOutputTOC.Unchecked, AddressOf chkOutputTOC_Changed
@@ -270,12 +270,12 @@ Partial Friend Class PrintOptionsWindow
         ' toggles but neither the setting nor the dependent boxes change.
         If Not (PrintHelpers.IsTocEnabled = True) Then
             Try
-                PrintHelpers.AppSettings.TableOfContents.OutputTOC = chkOutputTOC.IsChecked.Value
+                PrintHelpers.Config.TableOfContents.OutputTOC = chkOutputTOC.IsChecked.Value
 
                 ' The dependent boxes follow the value just stored, not the checkbox directly.
-                chkTocIncludeMethods.IsEnabled = PrintHelpers.AppSettings.TableOfContents.OutputTOC
-                chkTocIncludeProperties.IsEnabled = PrintHelpers.AppSettings.TableOfContents.OutputTOC
-                chkTOCSortMethodsAndProperties.IsEnabled = PrintHelpers.AppSettings.TableOfContents.OutputTOC
+                chkTocIncludeMethods.IsEnabled = PrintHelpers.Config.TableOfContents.OutputTOC
+                chkTocIncludeProperties.IsEnabled = PrintHelpers.Config.TableOfContents.OutputTOC
+                chkTOCSortMethodsAndProperties.IsEnabled = PrintHelpers.Config.TableOfContents.OutputTOC
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, cThisMethod)
             End Try
@@ -286,7 +286,7 @@ Partial Friend Class PrintOptionsWindow
         Const cThisMethod As String = ""
         If Not (PrintHelpers.IsTocEnabled = True) Then
             Try
-                PrintHelpers.AppSettings.TableOfContents.TOCIncludeMethods = chkTocIncludeMethods.IsChecked.Value
+                PrintHelpers.Config.TableOfContents.TOCIncludeMethods = chkTocIncludeMethods.IsChecked.Value
 
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, cThisMethod)
@@ -299,7 +299,7 @@ Partial Friend Class PrintOptionsWindow
         Const cThisMethod As String = ""
         If Not (PrintHelpers.IsTocEnabled = True) Then
             Try
-                PrintHelpers.AppSettings.TableOfContents.TOCIncludeProperties = chkTocIncludeProperties.IsChecked.Value
+                PrintHelpers.Config.TableOfContents.TOCIncludeProperties = chkTocIncludeProperties.IsChecked.Value
 
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, cThisMethod)
@@ -311,7 +311,7 @@ Partial Friend Class PrintOptionsWindow
         Const cThisMethod As String = ""
         If Not (PrintHelpers.IsTocEnabled = True) Then
             Try
-                PrintHelpers.AppSettings.TableOfContents.TOCSortMethodsAndProperties = chkTOCSortMethodsAndProperties.IsChecked.Value
+                PrintHelpers.Config.TableOfContents.TOCSortMethodsAndProperties = chkTOCSortMethodsAndProperties.IsChecked.Value
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, cThisMethod)
             End Try
@@ -331,18 +331,18 @@ Partial Friend Class PrintOptionsWindow
             Dim ofd As New Windows.Forms.OpenFileDialog
             With ofd
                 .ReadOnlyChecked = True
-                .Filter = PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(26461))
+                .Filter = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(26461))
                 ' FilterIndex is 1-based, so 2 preselects the second description/pattern pair in
                 ' Filter.
                 .FilterIndex = 2
-                .Title = PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(26502))
+                .Title = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(26502))
                 .FileName = ""
                 ' Puts the process current directory back after the dialog closes, so browsing
                 ' does not shift relative paths elsewhere.
                 .RestoreDirectory = True
 
                 If .ShowDialog = Windows.Forms.DialogResult.OK Then
-                    PrintHelpers.AppSettings.Watermark.WatermarkFilename = .FileName
+                    PrintHelpers.Config.Watermark.WatermarkFilename = .FileName
                     txtWatermarkFilename.Text = .FileName
                 End If
             End With

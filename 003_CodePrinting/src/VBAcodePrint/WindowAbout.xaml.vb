@@ -67,7 +67,7 @@ Partial Friend Class AboutWindow
     Friend Sub New()
         ' Read before the check runs; the registered branch shows this ProductKey setting in
         ' txtRegisteredUserName.
-        Dim GetRegisteredUserName As String = PrintHelpers.AppSettings.Default.ProductKey
+        Dim GetRegisteredUserName As String = PrintHelpers.Config.Registration._titleText
         InitializeComponent()
         ' Call to InitializeComponent necessary for WPF
         DesignSystemTools()
@@ -95,7 +95,7 @@ Partial Friend Class AboutWindow
     End Sub
 
     Private Sub DesignSystemTools()
-        PrintHelpers.ControlBinder.AddStringsToControl(Me, New Object() {grpProductRegistrationDetails, lblRegisteredUserName, lblPurchaseDate, txtWarning, btnClose})
+        PrintHelpers.Labels.ApplyToControls(Me, New Object() {grpProductRegistrationDetails, lblRegisteredUserName, lblPurchaseDate, txtWarning, btnClose})
     End Sub
     Private Sub btnClose_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         Me.Close()
@@ -235,10 +235,10 @@ Partial Friend Class AboutWindow
         ' display on. An empty registration key skips the check.
         PrintHelpers.IsDebugMode = False
 
-        strKey = Trim$(PrintHelpers.AppSettings.Default.ProductKey)
-        strEncodedHTML = Trim$(PrintHelpers.AppSettings.Default.RegistrationKey)
-        Dim strPurchaseDate As String = Trim$(PrintHelpers.AppSettings.Default.PurchaseDate)
-        Dim strRegisteredUserName As String = Trim$(PrintHelpers.AppSettings.Default.RegisteredUserName)
+        strKey = Trim$(PrintHelpers.Config.Registration._titleText)
+        strEncodedHTML = Trim$(PrintHelpers.Config.Registration._authorText)
+        Dim strPurchaseDate As String = Trim$(PrintHelpers.Config.Registration._dateText)
+        Dim strRegisteredUserName As String = Trim$(PrintHelpers.Config.Registration._titleText)
 
 
         If strEncodedHTML <> "" Then

@@ -14,20 +14,20 @@ Partial Friend Class PrintOptionsWindow
         Const ThisMethod As String = ""
 
         Try
-            PrintHelpers.ControlBinder.ApplyLabels(Me, New Object() {btnAlternativeLineColorDefault, chkUseAlternativeLineColors, lblAlternativeLineBackgroundColor, lblTransparency, txtAlternativeLineColorAlphaBlend})
+            PrintHelpers.Labels.ApplyToControls(Me, New Object() {btnAlternativeLineColorDefault, chkUseAlternativeLineColors, lblAlternativeLineBackgroundColor, lblTransparency, txtAlternativeLineColorAlphaBlend})
 
             ' Values are set before any handler is attached (below), so loading them neither
             ' writes back to settings nor rebuilds the preview.
-            clrAlternativeLineColor.Color = PrintHelpers.AppSettings.AlternativeLineSettings.Color
-            txtAlternativeLineColorAlphaBlend.Value = PrintHelpers.AppSettings.AlternativeLineSettings.AlphaBlend
-            chkUseAlternativeLineColors.IsChecked = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
+            clrAlternativeLineColor.Color = PrintHelpers.Config.AlternativeLineSettings.Color
+            txtAlternativeLineColorAlphaBlend.Value = PrintHelpers.Config.AlternativeLineSettings.AlphaBlend
+            chkUseAlternativeLineColors.IsChecked = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
 
-            clrAlternativeLineColor.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
-            txtAlternativeLineColorAlphaBlend.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
-            btnAlternativeLineColorDefault.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
-            lblAlternativeLineBackgroundColor.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
-            lblAlternativeLineBackgroundColor.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
-            lblTransparency.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
+            clrAlternativeLineColor.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
+            txtAlternativeLineColorAlphaBlend.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
+            btnAlternativeLineColorDefault.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
+            lblAlternativeLineBackgroundColor.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
+            lblAlternativeLineBackgroundColor.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
+            lblTransparency.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
 
             ' Attach only after the controls hold their stored values. Attaching earlier would
             ' make the assignments above run the change handlers.
@@ -49,28 +49,28 @@ Partial Friend Class PrintOptionsWindow
     ''' reaches the caller.
     ''' </summary>
     Private Sub LoadBitmapOptions()
-        PrintHelpers.ControlBinder.ApplyLabels(Me, New Object() {chkOutputBitmaps, txtBitmapsFolderName, rbtnBitmapsAlignmentLeft, rbtnBitmapsAlignmentCenter, rbtnBitmapsAlignmentRight})
+        PrintHelpers.Labels.ApplyToControls(Me, New Object() {chkOutputBitmaps, txtBitmapsFolderName, rbtnBitmapsAlignmentLeft, rbtnBitmapsAlignmentCenter, rbtnBitmapsAlignmentRight})
 
-        txtBitmapsFolderName.Text = PrintHelpers.AppSettings.Bitmaps.FolderName
-        chkOutputBitmaps.IsChecked = PrintHelpers.AppSettings.Bitmaps.Show
+        txtBitmapsFolderName.Text = PrintHelpers.Config.DesignerImage.ImageFolder
+        chkOutputBitmaps.IsChecked = PrintHelpers.Config.DesignerImage.Enabled
 
         ' Alignment is stored as a ContentKind: Left is ContentCode, Center is ContentComment, and
         ' any other value shows as Right. The three alignment handlers write the same mapping
         ' back.
-        If PrintHelpers.AppSettings.Bitmaps.Alignment = PrintHelpers.ContentKind.ContentCode Then
+        If PrintHelpers.Config.DesignerImage.Alignment = PrintHelpers.ContentKind.ContentCode Then
             rbtnBitmapsAlignmentLeft.IsChecked = True
-        ElseIf PrintHelpers.AppSettings.Bitmaps.Alignment = PrintHelpers.ContentKind.ContentComment Then
+        ElseIf PrintHelpers.Config.DesignerImage.Alignment = PrintHelpers.ContentKind.ContentComment Then
             rbtnBitmapsAlignmentCenter.IsChecked = True
         Else
             rbtnBitmapsAlignmentRight.IsChecked = True
         End If
 
-        lblBitmapsFoldername.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
-        rbtnBitmapsAlignmentLeft.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
-        rbtnBitmapsAlignmentCenter.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
-        rbtnBitmapsAlignmentRight.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
-        btnBrowseBitmaps.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
-        txtBitmapsFolderName.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
+        lblBitmapsFoldername.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
+        rbtnBitmapsAlignmentLeft.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
+        rbtnBitmapsAlignmentCenter.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
+        rbtnBitmapsAlignmentRight.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
+        btnBrowseBitmaps.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
+        txtBitmapsFolderName.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
 
         ' Each radio button raises both Checked and Unchecked. Each handler acts only when its own
         ' button is checked.
@@ -105,7 +105,7 @@ Partial Friend Class PrintOptionsWindow
 
         Try
 
-            PrintHelpers.AppSettings.AlternativeLineSettings.Color = c
+            PrintHelpers.Config.AlternativeLineSettings.Color = c
             ' Set the guard around the rebuild so that control events it triggers do not store
             ' values or rebuild again.
             PrintHelpers.IsTocEnabled = True
@@ -129,8 +129,8 @@ Partial Friend Class PrintOptionsWindow
             Dim s As Decimal = txtAlternativeLineColorAlphaBlend.Value
 
             ' An unchanged value returns early, so the preview is not rebuilt for nothing.
-            If PrintHelpers.AppSettings.AlternativeLineSettings.AlphaBlend = s Then Exit Sub
-            PrintHelpers.AppSettings.AlternativeLineSettings.AlphaBlend = s
+            If PrintHelpers.Config.AlternativeLineSettings.AlphaBlend = s Then Exit Sub
+            PrintHelpers.Config.AlternativeLineSettings.AlphaBlend = s
 
             PrintHelpers.IsTocEnabled = True
             RebuildPreview()
@@ -152,10 +152,10 @@ Partial Friend Class PrintOptionsWindow
         Dim strChosenBitmapPath As String = ""
 
         With New System.Windows.Forms.FolderBrowserDialog
-            .Description = PrintHelpers.ControlBinder.GetLabel(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(25743))
+            .Description = PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(25743))
             ' Only an existing folder can be chosen.
             .ShowNewFolderButton = False
-            .SelectedPath = PrintHelpers.AppSettings.Bitmaps.FolderName
+            .SelectedPath = PrintHelpers.Config.DesignerImage.ImageFolder
             If .ShowDialog() <> System.Windows.Forms.DialogResult.None Then
                 strChosenBitmapPath = .SelectedPath
             End If
@@ -164,7 +164,7 @@ Partial Friend Class PrintOptionsWindow
         ' An empty selection leaves both the text box and the stored folder as they were.
         If Not strChosenBitmapPath = "" Then
             txtBitmapsFolderName.Text = strChosenBitmapPath
-            PrintHelpers.AppSettings.Bitmaps.FolderName = strChosenBitmapPath
+            PrintHelpers.Config.DesignerImage.ImageFolder = strChosenBitmapPath
         End If
     End Sub
 
@@ -182,19 +182,19 @@ Partial Friend Class PrintOptionsWindow
         If PrintHelpers.IsTocEnabled Then Exit Sub
 
         Try
-            PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors = chkUseAlternativeLineColors.IsChecked.Value
+            PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors = chkUseAlternativeLineColors.IsChecked.Value
 
             ' The guard stays set across the Focus and RebuildPreview calls below, so events they
             ' raise are ignored.
             PrintHelpers.IsTocEnabled = True
-            clrAlternativeLineColor.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
-            txtAlternativeLineColorAlphaBlend.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
-            btnAlternativeLineColorDefault.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
+            clrAlternativeLineColor.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
+            txtAlternativeLineColorAlphaBlend.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
+            btnAlternativeLineColorDefault.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
 
-            lblAlternativeLineBackgroundColor.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
-            lblAlternativeLineBackgroundColor.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
-            lblAlternativeLineBackgroundColor.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
-            lblTransparency.IsEnabled = PrintHelpers.AppSettings.AlternativeLineSettings.UseAlternativeLineColors
+            lblAlternativeLineBackgroundColor.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
+            lblAlternativeLineBackgroundColor.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
+            lblAlternativeLineBackgroundColor.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
+            lblTransparency.IsEnabled = PrintHelpers.Config.AlternativeLineSettings.UseAlternativeLineColors
 
             clrAlternativeLineColor.Focus()
             RebuildPreview()
@@ -214,14 +214,14 @@ Partial Friend Class PrintOptionsWindow
 
         Try
 
-            PrintHelpers.AppSettings.Bitmaps.Show = chkOutputBitmaps.IsChecked.Value
+            PrintHelpers.Config.DesignerImage.Enabled = chkOutputBitmaps.IsChecked.Value
 
-            btnBrowseBitmaps.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
-            lblBitmapsFoldername.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
-            rbtnBitmapsAlignmentCenter.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
-            rbtnBitmapsAlignmentLeft.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
-            rbtnBitmapsAlignmentRight.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
-            txtBitmapsFolderName.IsEnabled = PrintHelpers.AppSettings.Bitmaps.Show
+            btnBrowseBitmaps.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
+            lblBitmapsFoldername.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
+            rbtnBitmapsAlignmentCenter.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
+            rbtnBitmapsAlignmentLeft.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
+            rbtnBitmapsAlignmentRight.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
+            txtBitmapsFolderName.IsEnabled = PrintHelpers.Config.DesignerImage.Enabled
         Catch ex As Exception
             PrintHelpers.ReportException(ex, ThisMethod)
         End Try
@@ -239,7 +239,7 @@ Partial Friend Class PrintOptionsWindow
 
         Try
             ' GetValueOrDefault treats a null IsChecked as False.
-            If rbtnBitmapsAlignmentCenter.IsChecked.GetValueOrDefault Then PrintHelpers.AppSettings.Bitmaps.Alignment = PrintHelpers.ContentKind.ContentComment
+            If rbtnBitmapsAlignmentCenter.IsChecked.GetValueOrDefault Then PrintHelpers.Config.DesignerImage.Alignment = PrintHelpers.ContentKind.ContentComment
         Catch ex As Exception
             PrintHelpers.ReportException(ex, ThisMethod)
         End Try
@@ -251,7 +251,7 @@ Partial Friend Class PrintOptionsWindow
         If PrintHelpers.IsTocEnabled Then Exit Sub
 
         Try
-            If rbtnBitmapsAlignmentLeft.IsChecked.GetValueOrDefault Then PrintHelpers.AppSettings.Bitmaps.Alignment = PrintHelpers.ContentKind.ContentCode
+            If rbtnBitmapsAlignmentLeft.IsChecked.GetValueOrDefault Then PrintHelpers.Config.DesignerImage.Alignment = PrintHelpers.ContentKind.ContentCode
         Catch ex As Exception
             PrintHelpers.ReportException(ex, ThisMethod)
         End Try
@@ -263,7 +263,7 @@ Partial Friend Class PrintOptionsWindow
         If PrintHelpers.IsTocEnabled Then Exit Sub
 
         Try
-            If rbtnBitmapsAlignmentRight.IsChecked.GetValueOrDefault Then PrintHelpers.AppSettings.Bitmaps.Alignment = PrintHelpers.ContentKind.ContentText
+            If rbtnBitmapsAlignmentRight.IsChecked.GetValueOrDefault Then PrintHelpers.Config.DesignerImage.Alignment = PrintHelpers.ContentKind.ContentText
         Catch ex As Exception
             PrintHelpers.ReportException(ex, ThisMethod)
         End Try
@@ -281,13 +281,13 @@ Partial Friend Class PrintOptionsWindow
 
         Try
 
-            PrintHelpers.AppSettings.ConnectingLines.Show = chkDrawConnectingLines.IsChecked.Value
+            PrintHelpers.Config.ConnectingLines.Enabled = chkDrawConnectingLines.IsChecked.Value
             PrintHelpers.IsTocEnabled = True
 
-            cboConnectingLinesThickness.IsEnabled = PrintHelpers.AppSettings.ConnectingLines.Show
-            clrConnectingLines.IsEnabled = PrintHelpers.AppSettings.ConnectingLines.Show
-            lblConnectingLinesColor.IsEnabled = PrintHelpers.AppSettings.ConnectingLines.Show
-            lblConnectingLinesThickness.IsEnabled = PrintHelpers.AppSettings.ConnectingLines.Show
+            cboConnectingLinesThickness.IsEnabled = PrintHelpers.Config.ConnectingLines.Enabled
+            clrConnectingLines.IsEnabled = PrintHelpers.Config.ConnectingLines.Enabled
+            lblConnectingLinesColor.IsEnabled = PrintHelpers.Config.ConnectingLines.Enabled
+            lblConnectingLinesThickness.IsEnabled = PrintHelpers.Config.ConnectingLines.Enabled
 
             RebuildPreview()
             PrintHelpers.IsTocEnabled = False
@@ -305,7 +305,7 @@ Partial Friend Class PrintOptionsWindow
         If PrintHelpers.IsTocEnabled Then Exit Sub
 
         Try
-            PrintHelpers.AppSettings.ConnectingLines.Line.Color = c
+            PrintHelpers.Config.ConnectingLines.Border.LineColor = c
             ' Set the guard before refilling the thickness list, so SelectionChanged events from
             ' the combo box are ignored by ConnectingLineThickness_Changed.
             PrintHelpers.IsTocEnabled = True
@@ -335,7 +335,7 @@ Partial Friend Class PrintOptionsWindow
             ' CInt rounds a fractional thickness, for example 1.5 becomes 2. CShort throws
             ' OverflowException outside -32768 to 32767, and the Catch below reports it.
             Dim s As Integer = CInt(cbo.Thickness)
-            PrintHelpers.AppSettings.ConnectingLines.Line.Thickness = CShort(s)
+            PrintHelpers.Config.ConnectingLines.Border.LineWidth = CShort(s)
             RebuildPreview()
             PrintHelpers.IsTocEnabled = False
         Catch ex As Exception
