@@ -268,7 +268,7 @@ Partial Class CodePrintJob
             If m_winSolutionExplorer Is Nothing Then
                 m_winSolutionExplorer = New VBAcodePrint.SolutionExplorerWindow
             End If
-            s1ExplorerControlRenderTree = New SourceCodeRenderer(m_winSolutionExplorer, _sourceRenderer, _componentRenderer, _renderArea2)
+            _lineRenderer = New SourceCodeRenderer(m_winSolutionExplorer, _sourceRenderer, _componentRenderer, _renderArea2)
 
         Catch ex As Exception
             ReportException(ex, message)

@@ -140,7 +140,7 @@ Partial Friend Class CodePrintJob
                     ' This is a 1-based counter, so after the 3rd of 10 procedures the progress
                     ' shows 3 of 10.
                     lLngProjectID = 1
-                    LineRenderer.CodeLines = _codeLines
+                    _lineRenderer.Lines = _codeLines
                     lLngProjectID = 1
 
                     With m_winSolutionExplorer
@@ -237,7 +237,7 @@ Partial Friend Class CodePrintJob
             ApplyFontStyle(enFonts.SourceCode)
 
             _codeLines = GetProcedureList(active_vbcomponent, "")
-            LineRenderer.CodeLines = _codeLines
+            _lineRenderer.Lines = _codeLines
 
             ' The cursor is reset after the Try, so it is restored even when an exception is
             ' caught.
@@ -266,7 +266,7 @@ Partial Friend Class CodePrintJob
                 l_bol_is_CodeLine = PrintHelpers.EndsWithText(lJoinedLine, EmbeddedStringTable.GetString(5036))
 
                 ' Each raw line is rendered with its own line number.
-                LineRenderer.RenderLine(CInt(l_lng_lineNumber), l_str_line, "", l_bol_Raise_IfWhileForNextEtc_or_SelectCase_Error, True, False, False, False, False, _exportOptions, True, False)
+                _lineRenderer.ProcessLine(CInt(l_lng_lineNumber), l_str_line, "", l_bol_Raise_IfWhileForNextEtc_or_SelectCase_Error, True, False, False, False, False, _exportOptions, True, False)
 
                 If PrintHelpers.IsPrintingActive Then
                     Exit For

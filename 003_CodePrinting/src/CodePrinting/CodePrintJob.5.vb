@@ -93,7 +93,7 @@ Partial Friend Class CodePrintJob
                         p_sProcedureCode = Left(p_sProcedureCode, Len(p_sProcedureCode) - 1)
                     Next
 
-                    LineRenderer.RenderLine(CInt(iCounter), l_sLine, p_sProcedureCode, p_bError, True, False, False, False, False, _exportOptions, True, False)
+                    _lineRenderer.ProcessLine(CInt(iCounter), l_sLine, p_sProcedureCode, p_bError, True, False, False, False, False, _exportOptions, True, False)
 
                     l_iCounter += 1
                     m_winSolutionExplorer.GoToLineAndSelect(procInfo.CustomerName, CInt(iCounter), p_iLastLine, l_TreeNode)
@@ -136,7 +136,7 @@ Partial Friend Class CodePrintJob
                     Next
 
                     p_bIsProcLine = iCounter = p_iProcStartLine
-                    LineRenderer.RenderLine(CInt(iCounter), l_sLine, p_sProcedureCode, p_bError, True, False, False, False, False, _exportOptions, True, False)
+                    _lineRenderer.ProcessLine(CInt(iCounter), l_sLine, p_sProcedureCode, p_bError, True, False, False, False, False, _exportOptions, True, False)
 
                     strTmp = Trim(l_sLine)
                     strTmp2 = EmbeddedStringTable.GetString(5036)
@@ -182,7 +182,7 @@ Partial Friend Class CodePrintJob
                             bPrintCode = False
                         End If
 
-                        LineRenderer.RenderLine(CInt(iCounter), l_sLine, "", p_bError, True, False, False, False, False, _exportOptions, True, False)
+                        _lineRenderer.ProcessLine(CInt(iCounter), l_sLine, "", p_bError, True, False, False, False, False, _exportOptions, True, False)
 
                         strTmp2 = EmbeddedStringTable.GetString(5036)
                         p_bError = PrintHelpers.EndsWithText(l_sLine, strTmp2)
@@ -215,7 +215,7 @@ Partial Friend Class CodePrintJob
                             Next
 
                             p_bIsProcLine = iCounter = p_iProcStartLine
-                            LineRenderer.RenderLine(CInt(iCounter), l_sLine, p_sProcedureCode, p_bError, True, False, False, False, False, _exportOptions, True, False)
+                            _lineRenderer.ProcessLine(CInt(iCounter), l_sLine, p_sProcedureCode, p_bError, True, False, False, False, False, _exportOptions, True, False)
 
                             strTmp2 = EmbeddedStringTable.GetString(5036)
                             p_bLastLine = Not PrintHelpers.EndsWithText(l_sLine, strTmp2)

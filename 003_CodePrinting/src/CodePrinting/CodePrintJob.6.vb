@@ -179,11 +179,11 @@ Namespace CodePrinting
 
          ApplyFontStyle(BelveNex.PrintPreview.enFonts.PrintPreviewText_12_Bold)
 
-         ' LineRenderer reads the procedure list from CodeLines, so it must be set before any line
+         ' The line renderer reads the procedure list from Lines, so it must be set before any line
          ' is printed.
          _codeLines = GetProcedureList(oVBComponent, "")
 
-         LineRenderer.CodeLines = _codeLines
+         _lineRenderer.Lines = _codeLines
 
          PrintComponent(oVBProject, oVBComponent, oPrintRequest.License)
 
@@ -289,7 +289,7 @@ Namespace CodePrinting
 
       _codeLines = GetProcedureList(poVBComponent, "")
 
-      LineRenderer.CodeLines = _codeLines
+      _lineRenderer.Lines = _codeLines
 
       System.Windows.Input.Mouse.OverrideCursor = System.Windows.Input.Cursors.Wait
 
@@ -325,7 +325,7 @@ Namespace CodePrinting
 
        bContinue = PrintHelpers.EndsWithText(sJoinedLine, EmbeddedStringTable.GetString(5036))
 
-       LineRenderer.PrintCode(CInt(lLine), sCodeLine, "", bLineState, _
+       _lineRenderer.ProcessLine(CInt(lLine), sCodeLine, "", bLineState, _
        True, False, False, False, False, _exportOptions, True, lNextLine = lEndLine)
 
        ' The cancel flag is checked after each line is rendered. Lines already rendered are still

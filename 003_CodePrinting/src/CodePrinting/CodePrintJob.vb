@@ -44,6 +44,7 @@ Friend Partial Class CodePrintJob
     Private _bodyRenderArea As S1RenderArea
     Private _emptyRenderArea As S1RenderArea
     Private _sourceRenderer As S1RenderSourceCode
+    Private _lineRenderer As SourceCodeRenderer
     Private _emptyRender As C1.C1Preview.RenderEmpty
 
     Private WithEvents m_S1MultiDocument As S1MultiDocument

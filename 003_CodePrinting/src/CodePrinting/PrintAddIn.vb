@@ -222,6 +222,30 @@ Namespace CodePrinting
 
         End Function
 
+        ''' <summary>
+        ''' True when the settings file that the options were loaded from exists and can be read.
+        ''' </summary>
+        Private Function CheckFileOpen() As Boolean
+            Try
+                Using settings As IO.FileStream = IO.File.OpenRead(PrintHelpers.CreateDetailsPath())
+                    Return True
+                End Using
+            Catch ex As IO.IOException
+                Return False
+            Catch ex As UnauthorizedAccessException
+                Return False
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' True when the objects the add-in works with were all created: the editor, the options,
+        ''' the labels, the culture switcher and the log.
+        ''' </summary>
+        Private Function VariableConstructorSucessful() As Boolean
+            Return PrintHelpers.VbeInstance IsNot Nothing AndAlso PrintHelpers.Config IsNot Nothing AndAlso
+                   PrintHelpers.Labels IsNot Nothing AndAlso PrintHelpers.Document IsNot Nothing AndAlso PrintHelpers.Log IsNot Nothing
+        End Function
+
         Friend Sub Initialize()
 
             Dim strMessagePart1 As String = ""

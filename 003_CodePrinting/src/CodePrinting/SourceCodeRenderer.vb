@@ -251,6 +251,9 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
             Dim lbRetainConnection As Boolean
             Dim lbInsertCommentCharToAlignFlowAlignChar As Boolean
             Dim lvIndentInfo As IndentInfo = Nothing
+            ' The style of the token being written, and the token written before it.
+            Dim cfc7f6a07ce5d926516c1fe38f392dd06 As C1.C1Preview.Style
+            Dim c96c2b9db001fa5b391fb05e5e935782a As PrintHelpers.OutlineEntry
             Dim lbInsertDummyCommentIntoComments As Boolean = True
             Dim lvRenderObject As C1.C1Preview.RenderObject = Nothing
             Dim lvParts() As String
@@ -336,7 +339,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
             Select Case PrintHelpers.Config.DividerLineOptions(dividerKind).Kind
                 Case PrintHelpers.HeaderKind.HeaderProject
-                    DrawDivider(dividerKind, cfb04da109abaf6637adc9706dddf4cdd)
+                    DrawDivider(dividerKind, blockLineNumber)
 
                 Case PrintHelpers.HeaderKind.HeaderModule
                     With sourceRender
@@ -452,15 +455,15 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                     lvIndentInfo = indenter.ParseNextStatement(m_Lines, blockLineNumber, displayLine, lvStatements, showComments, modifyIndent, multilineIf)
 
                     If lvIndentInfo IsNot Nothing Then
-                        sourceRender.CurrentIndentLevel += lvIndentInfo.c771f39c2184f1efab0f4a51c21c7f483
+                        sourceRender.CurrentIndentLevel += lvIndentInfo.IndentBefore
 
                         ' The connection type defaults to 1. Only the first flag that is set
                         ' applies, checked in the order 2, 4, 3.
-                        If lvIndentInfo.c4f55dc71012c0281757d5904e2dd1aed Then
+                        If lvIndentInfo.IsOpening Then
                             sourceRender.CurrentLineConnectionType = CType(2, LineConnectionType)
-                        ElseIf lvIndentInfo.c9a6b10aebc0ed9124790ee846bd76178 Then
+                        ElseIf lvIndentInfo.IsContinuing Then
                             sourceRender.CurrentLineConnectionType = CType(4, LineConnectionType)
-                        ElseIf lvIndentInfo.ccc3652a6128052a9de07ce8b41087eb1 Then
+                        ElseIf lvIndentInfo.IsClosing Then
                             sourceRender.CurrentLineConnectionType = CType(3, LineConnectionType)
                         End If
 
@@ -513,11 +516,11 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                         WriteHeader()
 
                         If lvIndentInfo IsNot Nothing Then
-                            If lvIndentInfo.c4f55dc71012c0281757d5904e2dd1aed Or lvIndentInfo.c9a6b10aebc0ed9124790ee846bd76178 Then
+                            If lvIndentInfo.IsOpening Or lvIndentInfo.IsContinuing Then
                                 ' The extra indent is applied only after the line's text has been
                                 ' emitted. The Code23 keywords in strings 1635, 24363 and 24376
                                 ' set this amount to 0 earlier in the same line, which cancels it.
-                                sourceRender.CurrentIndentLevel += lvIndentInfo.c15728e8fb825fa92e90bd5e437deedde
+                                sourceRender.CurrentIndentLevel += lvIndentInfo.IndentAfter
                             End If
                         End If
 
@@ -616,7 +619,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                             End If
                         End If
 
-                    Case PrintHelpers.RenderCode.cf17bf1951eaf4adc33695150c31a7e84
+                    Case PrintHelpers.RenderCode.Code06
                         cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(28, enFonts))
                         lvParts = lvItem.Caption.Split(" "c)
                         For i = 0 To lvParts.Length - 1
@@ -640,7 +643,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                             Select Case lsKeyword
                                 Case EmbeddedStringTable.GetString(1635), EmbeddedStringTable.GetString(24363), EmbeddedStringTable.GetString(24376)
                                     If lvIndentInfo IsNot Nothing Then
-                                        lvIndentInfo.c15728e8fb825fa92e90bd5e437deedde = 0
+                                        lvIndentInfo.IndentAfter = 0
                                     End If
                             End Select
                         Else
@@ -660,7 +663,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                         cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(29, enFonts))
                         lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
 
-                    Case PrintHelpers.RenderCode.c3d3376936dc7a9f3e243693310551323
+                    Case PrintHelpers.RenderCode.Code07
                         cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(29, enFonts))
                         lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
 
@@ -673,6 +676,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                 End Select
 
                 procName = EmbeddedStringTable.GetString(24299)
+                c96c2b9db001fa5b391fb05e5e935782a = lvItem
                 lvItem = GetItemResult(lvStatements, llIndex)
             Loop
 

@@ -61,6 +61,24 @@ Friend Class IndentInfo
     Friend IsClosed As Boolean
     Friend StartLineNo As Integer
     Friend EndLineNo As Integer
+    Private m_IndentAfter As Integer?
+
+    ''' <summary>The indent change before the line is written: one step back for a closing or continuing line.</summary>
+    Friend ReadOnly Property IndentBefore As Integer
+        Get
+            Return If(IsClosing OrElse IsContinuing, -1, 0)
+        End Get
+    End Property
+
+    ''' <summary>The indent change after the line: one step in after an opening or continuing line, unless set.</summary>
+    Friend Property IndentAfter As Integer
+        Get
+            Return If(m_IndentAfter, If(IsOpening OrElse IsContinuing, 1, 0))
+        End Get
+        Set(ByVal value As Integer)
+            m_IndentAfter = value
+        End Set
+    End Property
 End Class
 
 End Namespace

@@ -8,6 +8,10 @@ Namespace VBAcodePrint
 Partial Friend Class PrintOptionsWindow
     Inherits System.Windows.Window
 
+    Private Delegate Sub RefreshCallback()
+    ''' <summary>The renderer of the sample code in the preview.</summary>
+    Private _sourceRenderer As SourceCodeRenderer
+
     Private Sub chkOutputWatermark_Changed(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim cFunctionName As String = "chkOutputWatermark_Changed"
 
