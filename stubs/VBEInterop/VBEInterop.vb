@@ -489,6 +489,13 @@ Namespace BelveNexTools.Interop.VBAExtensibility
 
     ''' <summary>The editor: its projects, the active project, component and code pane, and its command bars.</summary>
     Public Class VBE
+        ''' <summary>The editor's own bars: the standard toolbar, the menu bar with its Tools menu, and the code window's context menu.</summary>
+        Public Sub New()
+            CommandBars.Add("Standard")
+            CommandBars.Add("Menu Bar").Controls.Add(Office.MsoControlType.msoControlPopup).Caption = "&Tools"
+            CommandBars.Add("Code Window")
+        End Sub
+
         Public Property ActiveVBProject As VBProject
         Public Property SelectedVBComponent As VBComponent
         Public Property ActiveCodePane As CodePane

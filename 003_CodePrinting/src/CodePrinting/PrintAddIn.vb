@@ -121,7 +121,7 @@ Namespace CodePrinting
         ''' <summary>
         ''' Config is refreshed before each action, so the action works from refreshed settings.
         ''' </summary>
-        Private Sub cbcExport_Click(ByVal Ctrl As CommandBarButton, ByRef CancelDefault As Boolean)
+        Private Sub cbcExport_Click(ByVal Ctrl As CommandBarButton, ByRef CancelDefault As Boolean) Handles cbcExport.Click
             PrintHelpers.Config.ReloadIfChanged()
             ProcessExportCode()
         End Sub
@@ -135,21 +135,21 @@ Namespace CodePrinting
         ''' Unlike the other handlers, this one does not refresh Config and does not catch errors
         ''' from opening the help path.
         ''' </summary>
-        Private Sub HelpMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean)
+        Private Sub HelpMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean) Handles cbcHelp.Click
             SetupShowCurrentProjectSettings()
         End Sub
 
-        Private Sub OptionsMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean)
+        Private Sub OptionsMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean) Handles cbcOptions.Click
             PrintHelpers.Config.ReloadIfChanged()
             DisplayOptionsForSolutionsAndProjects()
         End Sub
 
-        Private Sub PreviewMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean)
+        Private Sub PreviewMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean) Handles cbcPreview.Click
             PrintHelpers.Config.ReloadIfChanged()
             ProcessPriviewCode()
         End Sub
 
-        Private Sub PrintMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean)
+        Private Sub PrintMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean) Handles cbcPrint.Click
             PrintHelpers.Config.ReloadIfChanged()
             ProcessPrintCode()
         End Sub
@@ -637,7 +637,45 @@ Namespace CodePrinting
         ''' <param name="control"></param>
         ''' <param name="cancel"></param>
         ''' <remarks></remarks>
-        Private Sub ProcessMenu(ByVal control As CommandBarButton, ByRef cancel As Boolean)
+        Private Sub ProcessMenu(ByVal control As CommandBarButton, ByRef cancel As Boolean) Handles _
+            _AboutButton.Click, _
+            _ContextMenuExportAllProjectsButton.Click, _
+            _ContextMenuExportCurrentComponentButton.Click, _
+            _ContextMenuExportCurrentProcedureButton.Click, _
+            _ContextMenuExportCurrentProjectButton.Click, _
+            _ContextMenuExportCurrentSelectionButton.Click, _
+            _ContextMenuPreviewAllProjectsButton.Click, _
+            _ContextMenuPreviewCurrentComponentButton.Click, _
+            _ContextMenuPreviewCurrentProcedureButton.Click, _
+            _ContextMenuPreviewCurrentProjectButton.Click, _
+            _ContextMenuPreviewCurrentSelectionButton.Click, _
+            _ContextMenuPrintAllProjectsButton.Click, _
+            _ContextMenuPrintCurrentComponentButton.Click, _
+            _ContextMenuPrintCurrentProcedureButton.Click, _
+            _ContextMenuPrintCurrentProjectButton.Click, _
+            _ContextMenuPrintCurrentSelectionButton.Click, _
+            _CustomSelectionButton.Click, _
+            _ExportAllProjectsButton.Click, _
+            _ExportCurrentComponentButton.Click, _
+            _ExportCurrentProcedureButton.Click, _
+            _ExportCurrentProjectButton.Click, _
+            _ExportCurrentSelectionButton.Click, _
+            _ExportProjectDetailsButton.Click, _
+            _HelpButton.Click, _
+            _OptionsButton.Click, _
+            _PreviewAllProjectsButton.Click, _
+            _PreviewCurrentComponentButton.Click, _
+            _PreviewCurrentProcedureButton.Click, _
+            _PreviewCurrentProjectButton.Click, _
+            _PreviewCurrentSelectionButton.Click, _
+            _PreviewProjectDetailsButton.Click, _
+            _PrintAllProjectsButton.Click, _
+            _PrintCurrentComponentButton.Click, _
+            _PrintCurrentProcedureButton.Click, _
+            _PrintCurrentProjectButton.Click, _
+            _PrintCurrentSelectionButton.Click, _
+            _PrintProjectDetailsButton.Click, _
+            _RegisterButton.Click
 
             Dim strMessagePart1 As String = ""
             Dim bSuccess As Boolean = True
@@ -870,11 +908,12 @@ Namespace CodePrinting
                     End With
 
                     Try
-                        ' ListIndex is one-based over the five items added above, so a WhatToPrint
-                        ' of 3 selects the third item and 0 means no selection. A value the box
-                        ' rejects raises an error, which is ignored so the box keeps its current
-                        ' state.
-                        cbcPrintWhat.ListIndex = PrintHelpers.Config.Toolbar.WhatToPrint
+                        ' ListIndex is one-based over the five items added above, which follow the
+                        ' choices from CurrentSelection (0) to AllProjects (4), so a WhatToPrint
+                        ' of 3 selects the fourth item. A value the box rejects raises an error,
+                        ' which is ignored so the box keeps its current state.
+                        cbcPrintWhat.ListIndex = PrintHelpers.Config.Toolbar.WhatToPrint + 1
+                        PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.Config.Toolbar.WhatToPrint
                     Catch ex As Exception
                         'leave as is
                     End Try
@@ -918,6 +957,9 @@ Namespace CodePrinting
                     ' Show menu bar
                     addInBar.Visible = True
 
+                    strMessagePart1 = EmbeddedStringTable.GetString(10700)
+                    BuildMenus()
+
                 Else
 
                     bSuccess = False
@@ -935,6 +977,86 @@ Namespace CodePrinting
             Return bSuccess
 
         End Function
+
+        ''' <summary>
+        ''' The toolbar's "print what" choice is what the next print, preview or export takes, and
+        ''' it is kept in the settings.
+        ''' </summary>
+        Private Sub cbcPrintWhat_Change(ByVal Ctrl As CommandBarComboBox) Handles cbcPrintWhat.Change
+            PrintHelpers.Config.Toolbar.WhatToPrint = CType(Ctrl.ListIndex - 1, PrintHelpers.enProcessingWhat)
+            PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.Config.Toolbar.WhatToPrint
+        End Sub
+
+        ''' <summary>
+        ''' The Parameter of a menu button: the operation, then the scope, as ProcessMenu reads them.
+        ''' </summary>
+        Private Shared Function MenuParameter(ByVal operation As Integer, ByVal scope As Integer) As String
+            Return EmbeddedStringTable.GetString(operation) & EmbeddedStringTable.GetString(9743) & EmbeddedStringTable.GetString(scope)
+        End Function
+
+        ''' <summary>
+        ''' Adds Selection, Procedure, Component, Project and All Projects buttons for one operation
+        ''' (print, preview or export) to a menu.
+        ''' </summary>
+        Private Function AddScopeItems(ByVal menu As CommandBarControl, ByVal operation As Integer, ByVal faceId As Integer) As CommandBarButton()
+            Dim scopes() As Integer = {9746, 1774, 9765, 9784, 9799}
+            Return scopes.Select(Function(scope, i) AddSubMenuItem(menu, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(scope)), MenuParameter(operation, scope), faceId, i = 4)).ToArray()
+        End Function
+
+        ''' <summary>
+        ''' Builds the add-in's menu under the editor's Tools menu and in the code window's context
+        ''' menu. Every button's click goes to ProcessMenu.
+        ''' </summary>
+        Private Sub BuildMenus()
+            Dim toolsMenu As CommandBarPopup = CType(VbeHost.CommandBars(csVBE_MENU_BAR_MENU_BAR).Controls(csVBE_MENU_BAR_MENU_TOOLS), CommandBarPopup)
+            printPopup = CType(AddMenuItem(toolsMenu, csVBE_APPLICATION_NAME, True), CommandBarPopup)
+
+            printControl = AddMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9108)), False)
+            Dim items() As CommandBarButton = AddScopeItems(printControl, 9108, 986)
+            _PrintCurrentSelectionButton = items(0) : _PrintCurrentProcedureButton = items(1) : _PrintCurrentComponentButton = items(2)
+            _PrintCurrentProjectButton = items(3) : _PrintAllProjectsButton = items(4)
+            _PrintProjectDetailsButton = AddSubMenuItem(printControl, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9822)), MenuParameter(9108, 9822), 986, True)
+
+            previewControl = AddMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9646)), False)
+            items = AddScopeItems(previewControl, 9646, 1446)
+            _PreviewCurrentSelectionButton = items(0) : _PreviewCurrentProcedureButton = items(1) : _PreviewCurrentComponentButton = items(2)
+            _PreviewCurrentProjectButton = items(3) : _PreviewAllProjectsButton = items(4)
+            _PreviewProjectDetailsButton = AddSubMenuItem(previewControl, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9822)), MenuParameter(9646, 9822), 1446, True)
+
+            exportControl = AddMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9095)), False)
+            items = AddScopeItems(exportControl, 9095, 2670)
+            _ExportCurrentSelectionButton = items(0) : _ExportCurrentProcedureButton = items(1) : _ExportCurrentComponentButton = items(2)
+            _ExportCurrentProjectButton = items(3) : _ExportAllProjectsButton = items(4)
+            _ExportProjectDetailsButton = AddSubMenuItem(exportControl, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9822)), MenuParameter(9095, 9822), 2670, True)
+
+            _CustomSelectionButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9851)), MenuParameter(9851, 9746), 0, True)
+            _OptionsButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9882)), MenuParameter(9882, 9746), 837, True)
+            _RegisterButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9897)), MenuParameter(9897, 9746), 0, False)
+            _HelpButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9914)), MenuParameter(9914, 9746), 983, True)
+            _AboutButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9923)), MenuParameter(9923, 9746), 0, False)
+
+            ' The code window's context menu gets the print, preview and export menus, named as
+            ' CleanUpAllControlsAndMenus finds them again.
+            menuControl = VbeHost.CommandBars(csVBE_MENU_BAR_MENU_CODE_WINDOW).Controls.Add(MsoControlType.msoControlPopup, , , , True)
+            menuControl.Caption = csVBE_APPLICATION_NAME
+            menuControl.BeginGroup = True
+            contextMenuPopup = CType(menuControl, CommandBarPopup)
+
+            menuPrintControl = AddMenuItem(contextMenuPopup, EmbeddedStringTable.GetString(11774), False)
+            items = AddScopeItems(menuPrintControl, 9108, 986)
+            _ContextMenuPrintCurrentSelectionButton = items(0) : _ContextMenuPrintCurrentProcedureButton = items(1) : _ContextMenuPrintCurrentComponentButton = items(2)
+            _ContextMenuPrintCurrentProjectButton = items(3) : _ContextMenuPrintAllProjectsButton = items(4)
+
+            menuPreviewControl = AddMenuItem(contextMenuPopup, EmbeddedStringTable.GetString(11847), False)
+            items = AddScopeItems(menuPreviewControl, 9646, 1446)
+            _ContextMenuPreviewCurrentSelectionButton = items(0) : _ContextMenuPreviewCurrentProcedureButton = items(1) : _ContextMenuPreviewCurrentComponentButton = items(2)
+            _ContextMenuPreviewCurrentProjectButton = items(3) : _ContextMenuPreviewAllProjectsButton = items(4)
+
+            Dim menuExportControl As CommandBarControl = AddMenuItem(contextMenuPopup, EmbeddedStringTable.GetString(11916), False)
+            items = AddScopeItems(menuExportControl, 9095, 2670)
+            _ContextMenuExportCurrentSelectionButton = items(0) : _ContextMenuExportCurrentProcedureButton = items(1) : _ContextMenuExportCurrentComponentButton = items(2)
+            _ContextMenuExportCurrentProjectButton = items(3) : _ContextMenuExportAllProjectsButton = items(4)
+        End Sub
 
         ''' <summary>
         ''' Removes the click handlers of the button
