@@ -123,7 +123,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                 End If
 
                 ' check whether to print the startpage
-                If PrintHelpers.Config.IndexSettings.OutputIndex Then
+                If PrintHelpers.Config.Coversheet.Enabled OrElse PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.ProjectDetails Then
                     ' print the startpage cover ...
 
                     _secondDocument = New S1PrintDocument(PrintHelpers.Config.FontManager, False)
@@ -133,7 +133,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
                 End If
 
-                If PrintHelpers.Config.IndexSettings.OutputIndex Then
+                If PrintHelpers.Config.TableOfContents.OutputTOC Then
 
                     _thirdDocument = New S1PrintDocument(PrintHelpers.Config.FontManager, False)
                     Call ApplyPageSetup(_thirdDocument)
@@ -370,6 +370,11 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                             End Try
                         End If
 
+                    Case PrintHelpers.enProcessingWhat.ProjectDetails
+                        ' The project's details are its cover sheet alone, built below; no
+                        ' source code is rendered.
+                        PrintHelpers.CurrentPrintSection = PrintHelpers.PrintSection.PRINTING_PROJECT_DETAILS
+
                     Case PrintHelpers.enProcessingWhat.CustomSelection
                         ' Unlike the other cases, this one has no local Try. An exception here
                         ' goes straight to the outer Catch.
@@ -425,11 +430,11 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
                             If Not PrintHelpers.IsPrintingActive Then
 
-                                If PrintHelpers.Config.IndexSettings.OutputIndex Then
+                                If PrintHelpers.Config.TableOfContents.OutputTOC Then
 
                                     ' CurrentSelection is left out of this list, so a job on
                                     ' selected lines gets no table of contents even when
-                                    ' TableOfContents.OutputIndex is set.
+                                    ' TableOfContents.OutputTOC is set.
                                     If PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CurrentProcedure _
                                         Or PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CurrentComponent _
                                         Or PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.CurrentProject _
@@ -462,7 +467,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
                         ' The cover page is built last, after the source code and the table of
                         ' contents have been added.
-                        If PrintHelpers.Config.IndexSettings.OutputIndex Then
+                        If PrintHelpers.Config.Coversheet.Enabled OrElse PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.enProcessingWhat.ProjectDetails Then
                             ' prepare the startpage cover print
                             Dim clsCoverSheet As ReportPrinter = New ReportPrinter
 
