@@ -68,6 +68,15 @@ Namespace C1.C1Preview
         End Function
     End Class
 
+    ''' <summary>A list whose Add gives back the index of the item added.</summary>
+    Public Class IndexedCollection(Of T)
+        Inherits Collection(Of T)
+        Public Overloads Function Add(ByVal item As T) As Integer
+            MyBase.Add(item)
+            Return Count - 1
+        End Function
+    End Class
+
     Public Class PageColumnDefs
         Inherits Collection(Of Object)
         Public Overloads Function Add() As Object
@@ -129,11 +138,7 @@ Namespace C1.C1Preview
     End Class
 
     Public Class C1AnchorCollection
-        Inherits Collection(Of C1Anchor)
-        Public Overloads Function Add(ByVal a As C1Anchor) As Integer
-            MyBase.Add(a)
-            Return Count - 1
-        End Function
+        Inherits IndexedCollection(Of C1Anchor)
     End Class
 
     Public MustInherit Class C1LinkTarget
@@ -168,11 +173,7 @@ Namespace C1.C1Preview
     End Class
 
     Public Class OutlineNodeCollection
-        Inherits Collection(Of OutlineNode)
-        Public Overloads Function Add(ByVal n As OutlineNode) As Integer
-            MyBase.Add(n)
-            Return Count - 1
-        End Function
+        Inherits IndexedCollection(Of OutlineNode)
     End Class
 
     Public Class RenderTocItem
@@ -210,11 +211,7 @@ Namespace C1.C1Preview
     End Class
 
     Public Class IndexEntryOccurrenceCollection
-        Inherits Collection(Of IndexEntryOccurrence)
-        Public Overloads Function Add(ByVal o As IndexEntryOccurrence) As Integer
-            MyBase.Add(o)
-            Return Count - 1
-        End Function
+        Inherits IndexedCollection(Of IndexEntryOccurrence)
     End Class
 
     Public Class IndexEntry
@@ -231,11 +228,7 @@ Namespace C1.C1Preview
     End Class
 
     Public Class IndexEntryCollection
-        Inherits Collection(Of IndexEntry)
-        Public Overloads Function Add(ByVal e As IndexEntry) As Integer
-            MyBase.Add(e)
-            Return Count - 1
-        End Function
+        Inherits IndexedCollection(Of IndexEntry)
     End Class
 
     ''' <summary>An alphabetical index: its entries, sorted, one line each.</summary>

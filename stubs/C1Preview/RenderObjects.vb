@@ -95,17 +95,12 @@ Namespace C1.C1Preview
     End Class
 
     Public Class RenderObjectCollection
-        Inherits Collection(Of RenderObject)
+        Inherits IndexedCollection(Of RenderObject)
         Private ReadOnly m_Owner As RenderObject
 
         Friend Sub New(ByVal owner As RenderObject)
             m_Owner = owner
         End Sub
-
-        Public Overloads Function Add(ByVal ro As RenderObject) As Integer
-            MyBase.Add(ro)
-            Return Count - 1
-        End Function
 
         Protected Overrides Sub InsertItem(ByVal index As Integer, ByVal item As RenderObject)
             item.m_Parent = m_Owner
@@ -175,12 +170,7 @@ Namespace C1.C1Preview
     End Class
 
     Public Class ParagraphObjectCollection
-        Inherits Collection(Of ParagraphObject)
-
-        Public Overloads Function Add(ByVal po As ParagraphObject) As Integer
-            MyBase.Add(po)
-            Return Count - 1
-        End Function
+        Inherits IndexedCollection(Of ParagraphObject)
     End Class
 
     Public Class RenderParagraph

@@ -134,12 +134,15 @@ Namespace C1.C1Preview
         Inherits TableVector
     End Class
 
-    Public MustInherit Class TableVectorCollection
-        Protected ReadOnly m_Table As RenderTable
-        Protected ReadOnly m_Items As New List(Of TableVector)
+    ''' <summary>The rows or the columns of a table: each comes into being when addressed.</summary>
+    Public Class TableVectorCollection(Of T As {TableVector, New})
+        Private ReadOnly m_Table As RenderTable
+        Private ReadOnly m_Rows As Boolean
+        Private ReadOnly m_Items As New List(Of T)
 
-        Friend Sub New(ByVal table As RenderTable)
+        Friend Sub New(ByVal table As RenderTable, ByVal rows As Boolean)
             m_Table = table
+            m_Rows = rows
         End Sub
 
         Public ReadOnly Property Count As Integer
@@ -148,81 +151,46 @@ Namespace C1.C1Preview
             End Get
         End Property
 
-        Protected MustOverride Function NewVector() As TableVector
-        Protected MustOverride Sub ShiftCells(ByVal index As Integer, ByVal count As Integer)
-
         Friend Sub EnsureCount(ByVal n As Integer)
             While m_Items.Count < n
-                m_Items.Add(NewVector())
+                m_Items.Add(New T)
             End While
         End Sub
 
-        Protected Function GetVector(ByVal index As Integer) As TableVector
-            EnsureCount(index + 1)
-            Return m_Items(index)
-        End Function
+        Default Public ReadOnly Property Item(ByVal index As Integer) As T
+            Get
+                EnsureCount(index + 1)
+                Return m_Items(index)
+            End Get
+        End Property
 
         ''' <summary>Inserts count empty vectors at index; the cells after it move along.</summary>
         Public Sub Insert(ByVal index As Integer, ByVal count As Integer)
             EnsureCount(index)
             For i As Integer = 1 To count
-                m_Items.Insert(index, NewVector())
+                m_Items.Insert(index, New T)
             Next
-            ShiftCells(index, count)
-        End Sub
-
-        Protected Sub MoveCells(ByVal index As Integer, ByVal count As Integer, ByVal rows As Boolean)
             Dim cells As List(Of TableCell) = m_Table.m_Cells.Values.ToList()
             m_Table.m_Cells.Clear()
             For Each cell As TableCell In cells
-                If rows AndAlso cell.Row >= index Then cell.Row += count
-                If Not rows AndAlso cell.Col >= index Then cell.Col += count
+                If m_Rows AndAlso cell.Row >= index Then cell.Row += count
+                If Not m_Rows AndAlso cell.Col >= index Then cell.Col += count
                 m_Table.m_Cells(RenderTable.Key(cell.Row, cell.Col)) = cell
             Next
         End Sub
     End Class
 
     Public Class TableRowCollection
-        Inherits TableVectorCollection
-
+        Inherits TableVectorCollection(Of TableRow)
         Friend Sub New(ByVal table As RenderTable)
-            MyBase.New(table)
-        End Sub
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As TableRow
-            Get
-                Return CType(GetVector(index), TableRow)
-            End Get
-        End Property
-
-        Protected Overrides Function NewVector() As TableVector
-            Return New TableRow
-        End Function
-
-        Protected Overrides Sub ShiftCells(ByVal index As Integer, ByVal count As Integer)
-            MoveCells(index, count, True)
+            MyBase.New(table, True)
         End Sub
     End Class
 
     Public Class TableColCollection
-        Inherits TableVectorCollection
-
+        Inherits TableVectorCollection(Of TableCol)
         Friend Sub New(ByVal table As RenderTable)
-            MyBase.New(table)
-        End Sub
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As TableCol
-            Get
-                Return CType(GetVector(index), TableCol)
-            End Get
-        End Property
-
-        Protected Overrides Function NewVector() As TableVector
-            Return New TableCol
-        End Function
-
-        Protected Overrides Sub ShiftCells(ByVal index As Integer, ByVal count As Integer)
-            MoveCells(index, count, False)
+            MyBase.New(table, False)
         End Sub
     End Class
 
