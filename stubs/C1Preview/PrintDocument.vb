@@ -77,7 +77,7 @@ Namespace C1.C1Preview
         End Sub
 
         Private Sub AddFragments(ByVal ro As RenderObject, ByVal parent As RenderFragment, ByVal page As Integer, ByVal firstLine As Integer, ByVal lineCount As Integer)
-            If parent Is Nothing Then ro.m_Fragments.Clear()
+            ro.m_Fragments.Clear()
             Dim perLine As Double = LineInches / Unit.InchesPer(ResolvedUnit)
             Dim width As Double = PageLayout.PageSettings.Width.ConvertUnit(ResolvedUnit)
             Dim bounds As New RectangleD(0, firstLine * perLine, width, Math.Max(1, lineCount) * perLine)
@@ -85,15 +85,11 @@ Namespace C1.C1Preview
                 Dim table As RenderTable = CType(ro, RenderTable)
                 Dim fragment As New RenderTableFragment(table, parent, page, bounds)
                 For Each cell As TableCell In table.m_Cells.Values
-                    If cell.RenderObject IsNot Nothing Then
-                        cell.RenderObject.m_Fragments.Clear()
-                        AddFragments(cell.RenderObject, fragment, page, firstLine + cell.Row, 1)
-                    End If
+                    If cell.RenderObject IsNot Nothing Then AddFragments(cell.RenderObject, fragment, page, firstLine + cell.Row, 1)
                 Next
             Else
                 Dim fragment As New RenderFragment(ro, parent, page, bounds)
                 For Each child As RenderObject In ro.Children
-                    child.m_Fragments.Clear()
                     AddFragments(child, fragment, page, firstLine, lineCount)
                 Next
             End If
