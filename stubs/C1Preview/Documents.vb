@@ -123,13 +123,6 @@ Namespace C1.C1Preview
         End Sub
     End Class
 
-    Public Class LayoutChangeNoBreak
-        Inherits LayoutChangeBase
-        Public Sub New(ByVal pl As PageLayout)
-            MyBase.New(pl)
-        End Sub
-    End Class
-
     Public Class C1Anchor
         Public ReadOnly Property Name As String
         Public Sub New(ByVal name As String)
@@ -276,10 +269,6 @@ Namespace C1.C1Preview
 
         Public Function IndexOfName(ByVal key As String) As Integer
             Return m_Items.FindIndex(Function(i) String.Equals(i.Name, key, StringComparison.OrdinalIgnoreCase))
-        End Function
-
-        Public Function IndexOf(ByVal key As String) As Integer
-            Return IndexOfName(key)
         End Function
     End Class
 

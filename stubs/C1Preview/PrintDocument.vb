@@ -158,7 +158,6 @@ Namespace C1.C1Preview
         Public ReadOnly Property Outlines As New OutlineNodeCollection
         Public Property Cancel As Boolean
         Public Property DoEvents As Boolean
-        Public ReadOnly Property Storage As StorageType
 
         Public ReadOnly Property BusyState As BusyStateEnum
             Get
@@ -171,8 +170,8 @@ Namespace C1.C1Preview
             RaiseEvent BusyStateChanged(Me, EventArgs.Empty)
         End Sub
 
+        ''' <summary>The stand-in keeps its pages in memory, whatever the storage asked for.</summary>
         Public Sub SetStorage(ByVal t As StorageType)
-            _Storage = t
         End Sub
 
         ''' <summary>Generates each document in turn, reporting the fraction done; Cancel stops it.</summary>

@@ -244,7 +244,8 @@ Namespace C1.C1Preview
         Protected Overridable Sub DrawShape(ByVal g As Graphics, ByVal drawBoundsPx As Rectangle, ByVal shapeParams As ShapeParams, ByVal pdp As PageDrawParams)
         End Sub
 
-        ''' <summary>Draws the shape of the given fragment; the preview pane calls it while painting.</summary>
+        ''' <summary>Draws the shape of the given fragment. Nothing calls it: the stand-in's preview pane and
+        ''' Print draw each page's text only, not its shapes.</summary>
         Friend Sub Draw(ByVal g As Graphics, ByVal bounds As Rectangle, ByVal fragment As RenderFragment)
             DrawShape(g, bounds, New ShapeParams(fragment), New PageDrawParams)
         End Sub

@@ -189,10 +189,6 @@ Namespace C1.C1Preview
         Public Function ToRectangle() As Rectangle
             Return New Rectangle(CInt(X), CInt(Y), CInt(Width), CInt(Height))
         End Function
-
-        Public Function ToRectangleF() As RectangleF
-            Return New RectangleF(CSng(X), CSng(Y), CSng(Width), CSng(Height))
-        End Function
     End Structure
 
     Public Class LineDef

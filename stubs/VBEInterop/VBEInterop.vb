@@ -96,24 +96,6 @@ Namespace BelveNexTools.Interop.Office
             m_List.Clear()
             ListIndex = 0
         End Sub
-
-        Public ReadOnly Property ListCount As Integer
-            Get
-                Return m_List.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property List(ByVal Index As Integer) As String
-            Get
-                Return m_List(Index - 1)
-            End Get
-        End Property
-
-        ''' <summary>The host's choice of an item (1-based): sets ListIndex and raises Change.</summary>
-        Public Sub Choose(ByVal index As Integer)
-            ListIndex = index
-            RaiseEvent Change(Me)
-        End Sub
     End Class
 
     Public Class CommandBarPopup

@@ -28,7 +28,8 @@ Namespace PrintPreview
             Assert.Same(second, multi.Items(0).Document)
             Assert.Equal(1, second.PageCount)
             Assert.Equal(2, first.PageCount)
-            ' EnsureEvenPages appends the two empty objects that pad the document to an even page.
+            ' EnsureEvenPages appends the two empty objects whose script pads the document to an even
+            ' page count; the stand-in runs no script, so it adds no page.
             Assert.Equal(3, second.Body.Children.Count)
         End Sub
 
@@ -101,13 +102,15 @@ Namespace PrintPreview
             Dim grid As New S1RenderGrid(doc)
 
             grid.ColumnHeadings("Name", "!Lines")
-            grid.FillCells("Module1|42")
+            grid.FillCells("Module1|42" & vbLf & "Helper|3")
 
             Assert.Equal("Name", TextOf(grid.Cells(0, 0).RenderObject))
             Assert.Equal(90.0, grid.Cells(0, 1).RenderObject.Style.TextAngle)
             Assert.Equal("Lines", TextOf(grid.Cells(0, 1).RenderObject))
             Assert.Equal("Module1", TextOf(grid.Cells(1, 0).RenderObject))
             Assert.Equal("42", TextOf(grid.Cells(1, 1).RenderObject))
+            Assert.Equal("Helper", TextOf(grid.Cells(2, 0).RenderObject))
+            Assert.Equal("3", TextOf(grid.Cells(2, 1).RenderObject))
         End Sub
 
     End Class

@@ -287,8 +287,8 @@ Public Class S1RenderGrid
     End Sub
 
     ''' <summary>
-    ''' Starts at row Rows.Count, past the existing rows. Cells left of the current column index are
-    ''' skipped.
+    ''' Starts at row Rows.Count, past the existing rows. In the first row, cells left of the current
+    ''' column index are skipped; the rows after it start at the first column.
     ''' </summary>
     Public Sub FillCells(ByVal Data As String)
         Dim item As String()
@@ -306,7 +306,7 @@ Public Class S1RenderGrid
         For i = cRow To cRow + item.Length - 1
             arrCell = item(i - cRow).Split("|")
 
-            minCellIndex = mCurrentColumnIndex
+            minCellIndex = If(i = cRow, mCurrentColumnIndex, 0)
 
             For j = minCellIndex To arrCell.Length - 1
                 rt = New RenderText(arrCell(j), TextStyle)
