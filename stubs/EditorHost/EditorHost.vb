@@ -50,12 +50,12 @@ Module EditorHost
         End Try
     End Function
 
-    ''' <summary>The first button on the add-in's bars whose caption or tooltip holds the name.</summary>
+    ''' <summary>The first button on the add-in's bars whose caption, tooltip or description holds the name.</summary>
     Private Function FindButton(ByVal editor As VBE, ByVal name As String) As CommandBarButton
         For Each bar As CommandBar In editor.CommandBars
             For Each control As CommandBarControl In bar.Controls
                 Dim button As CommandBarButton = TryCast(control, CommandBarButton)
-                If button IsNot Nothing AndAlso (button.Caption & " " & button.TooltipText).IndexOf(name, StringComparison.OrdinalIgnoreCase) >= 0 Then Return button
+                If button IsNot Nothing AndAlso (button.Caption & " " & button.TooltipText & " " & button.DescriptionText).IndexOf(name, StringComparison.OrdinalIgnoreCase) >= 0 Then Return button
             Next
         Next
         Throw New ArgumentException("The add-in made no button named " & name)

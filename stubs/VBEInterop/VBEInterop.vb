@@ -328,6 +328,12 @@ Namespace BelveNexTools.Interop.VBAExtensibility
             End Get
         End Property
 
+        ''' <summary>ProcOfLine under the accessor name that the editor's object model gives it (a
+        ''' property with parameters), which the add-in finds by reflection.</summary>
+        Public Function get_ProcOfLine(ByVal Line As Integer, ByRef ProcKind As vbext_ProcKind) As String
+            Return ProcOfLine(Line, ProcKind)
+        End Function
+
         ''' <summary>The procedure holding the line, or "" in the declarations.</summary>
         Public Function ProcOfLine(ByVal Line As Integer, ByRef ProcKind As vbext_ProcKind) As String
             For Each p As Proc In m_Procs
@@ -420,8 +426,9 @@ Namespace BelveNexTools.Interop.VBAExtensibility
             For Each line As String In IO.File.ReadAllLines(FileName)
                 Dim m As Match = Regex.Match(line, "^Attribute VB_Name = ""(.*)""")
                 If m.Success Then component.Name = m.Groups(1).Value
-                ' The export header (VERSION, BEGIN...END, Attribute lines) is not part of the code.
-                If header AndAlso (line.StartsWith("Attribute ") OrElse line.StartsWith("VERSION ") OrElse line.Trim() = "BEGIN" OrElse line.StartsWith("  ") OrElse line.Trim() = "END" OrElse line.StartsWith("MultiUse")) Then Continue For
+                ' The export header (VERSION, the class's BEGIN...END or the form's designer block
+                ' Begin {GUID} Name...End, Attribute lines) is not part of the code.
+                If header AndAlso Regex.IsMatch(line, "^(Attribute |VERSION |Begin\b|End\s*$|\s+\S|MultiUse)", RegexOptions.IgnoreCase) Then Continue For
                 header = False
                 code.Add(line)
             Next

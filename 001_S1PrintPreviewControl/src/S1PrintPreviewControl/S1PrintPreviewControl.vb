@@ -25,6 +25,11 @@ Partial Public Class S1PrintPreviewControl
     ''' </summary>
     Private SelectedRenderObject As RenderObject = Nothing
     Private SelectionPen As System.Drawing.Pen = Nothing
+    ''' <summary>
+    ''' Set by ShowDocument; the pane's next paint, once the window that holds the control shows
+    ''' the pages, raises PreviewReady.
+    ''' </summary>
+    Private PreviewPending As Boolean
 
     ''' <summary>
     ''' The Save dialog's filter; its order gives the FilterIndex that Save reads: 1 is PDF, 2 is RTF.
@@ -107,6 +112,7 @@ Partial Public Class S1PrintPreviewControl
     <System.ComponentModel.Description("Prints the dpocument in the preview.")> _
     Public Sub Print(ByVal ShowPrintSetupDialog As Boolean, ByVal PrinterName As String)
         Dim myPrinterSettings As System.Drawing.Printing.PrinterSettings
+        Dim myPageSettings As System.Drawing.Printing.PageSettings
         Dim IsPrinterInstalled As Boolean
         Dim VeiwNewDocument As S1MultiDocument
         Try
@@ -117,10 +123,13 @@ Partial Public Class S1PrintPreviewControl
             myPrinterSettings = New System.Drawing.Printing.PrinterSettings
 
             myPrinterSettings.PrinterName = PrinterName
-            myPrinterSettings.DefaultPageSettings.Color = ColorMode
-            myPrinterSettings.DefaultPageSettings.Landscape = Landscape
+            ' Each read of DefaultPageSettings gives a new object, so the page settings are built
+            ' once and handed on with the printer settings.
+            myPageSettings = New System.Drawing.Printing.PageSettings(myPrinterSettings)
+            myPageSettings.Color = ColorMode
+            myPageSettings.Landscape = Landscape
             For Each size As System.Drawing.Printing.PaperSize In myPrinterSettings.PaperSizes
-                If size.Kind = PaperKInd Then myPrinterSettings.DefaultPageSettings.PaperSize = size
+                If size.Kind = PaperKInd Then myPageSettings.PaperSize = size
             Next
 
             ' IsValid is False when the name matches no installed printer.
@@ -139,9 +148,9 @@ Partial Public Class S1PrintPreviewControl
                 End If
             ElseIf ShowPrintSetupDialog Then
                 ' A known printer is always printed to through the settings holding its name.
-                VeiwNewDocument.Print(myPrinterSettings, Nothing, True)
+                VeiwNewDocument.Print(myPrinterSettings, myPageSettings, True)
             Else
-                VeiwNewDocument.Print(myPrinterSettings, True)
+                VeiwNewDocument.Print(myPrinterSettings, myPageSettings, True)
             End If
         Catch ex As Exception
         Finally
@@ -298,6 +307,7 @@ Partial Public Class S1PrintPreviewControl
                 .PreviewPane.AntiAliased = True
                 .PreviewPane.CompatibilityOptions.UseGdiPlusTextRendering = True
                 AddHandler .PreviewPane.Paint, AddressOf S1PrintPreviewControl_Paint
+                AddHandler .PreviewPane.Paint, AddressOf RaisePreviewReady
             End With
 
             ' The outline view sits nested inside the navigation panel, so the search is
@@ -404,9 +414,15 @@ Partial Public Class S1PrintPreviewControl
         AddHandler PrintPreviewControl.ToolBars.File.Save.Click, AddressOf Save_Clicked
         PrintPreviewControl.ToolBars.File.Print.Tag = Nothing
         PrintPreviewControl.ToolBars.File.Save.Tag = Nothing
-        RaiseEvent PreviewReady()
+        PreviewPending = True
     End Sub
     'END OF SHOWDOCUMENT
+
+    Private Sub RaisePreviewReady(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
+        If Not PreviewPending Then Exit Sub
+        PreviewPending = False
+        RaiseEvent PreviewReady()
+    End Sub
 
 #Region "<< Properties >>"
     Public ReadOnly Property PreviewPane() As C1.Win.C1Preview.C1PreviewPane

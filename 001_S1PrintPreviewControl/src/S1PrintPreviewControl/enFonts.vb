@@ -128,6 +128,17 @@ Public Enum enFONTS
     TOKEN_COLUMN_HEADER = 192
 
     ''' <summary>
+    ''' Fonts that the source-code renderer asks for by number: the indent that starts a line (3),
+    ''' a directive's # marker (4), an identifier (22), a number or string literal (24) and text
+    ''' printed word by word (28).
+    ''' </summary>
+    TOKEN_CODE_INDENT = 3
+    TOKEN_DIRECTIVE_MARKER = 4
+    TOKEN_CODE_IDENTIFIER = 22
+    TOKEN_CODE_LITERAL = 24
+    TOKEN_WORD_WRAPPED_TEXT = 28
+
+    ''' <summary>
     ''' Fonts that the add-in asks for by name take 210 to 216.
     ''' </summary>
     en_Code_Comment = 210

@@ -64,23 +64,17 @@ Public Class TreeNode
         End Get
     End Property
 
-    ''' <summary>The depth below the tree's root: 0 for the root's children.</summary>
+    ''' <summary>The depth below the tree's top node, which is at level 0.</summary>
     Public ReadOnly Property Level As Integer
         Get
-            Dim depth As Integer = -1
-            Dim node As TreeNode = m_Parent
-            While node IsNot Nothing
-                depth += 1
-                node = node.m_Parent
-            End While
-            Return Math.Max(0, depth)
+            Return If(m_Parent Is Nothing, 0, m_Parent.Level + 1)
         End Get
     End Property
 
-    ''' <summary>The texts from the root's child down to this node, joined by backslashes.</summary>
+    ''' <summary>The texts from the top node down to this node, joined by backslashes.</summary>
     Public ReadOnly Property FullPath As String
         Get
-            If m_Parent Is Nothing OrElse m_Parent.m_Parent Is Nothing Then Return Text
+            If m_Parent Is Nothing Then Return Text
             Return m_Parent.FullPath & "\" & Text
         End Get
     End Property
@@ -203,7 +197,9 @@ Public Class TreeNode
 End Class
 
 ''' <summary>
-''' A WPF tree of check boxes over TreeNode items; its top nodes are the children of RootNode.
+''' A WPF tree of check boxes over TreeNode items. Its top node is RootNode, whose text and tag
+''' the tree's owner sets; Nodes are the top node's children. A node's IsExpanded and IsSelected
+''' are those of its item.
 ''' </summary>
 Public Class wpfTreeview
     Inherits TreeView
@@ -213,8 +209,12 @@ Public Class wpfTreeview
         Dim check As New FrameworkElementFactory(GetType(CheckBox))
         check.SetBinding(CheckBox.IsCheckedProperty, New Binding("IsChecked"))
         check.SetBinding(CheckBox.ContentProperty, New Binding("Text"))
-        ItemTemplate = New HierarchicalDataTemplate(GetType(TreeNode)) With {.ItemsSource = New Binding("Children"), .VisualTree = check}
-        ItemsSource = RootNode.Children
+        Dim container As New Style(GetType(TreeViewItem))
+        container.Setters.Add(New Setter(TreeViewItem.IsExpandedProperty, New Binding("IsExpanded") With {.Mode = BindingMode.TwoWay}))
+        container.Setters.Add(New Setter(TreeViewItem.IsSelectedProperty, New Binding("IsSelected") With {.Mode = BindingMode.TwoWay}))
+        ItemContainerStyle = container
+        ItemTemplate = New HierarchicalDataTemplate(GetType(TreeNode)) With {.ItemsSource = New Binding("Children"), .VisualTree = check, .ItemContainerStyle = container}
+        ItemsSource = New TreeNode() {RootNode}
     End Sub
 
     Public ReadOnly Property RootNode As TreeNode
@@ -226,9 +226,7 @@ Public Class wpfTreeview
     End Property
 
     Public Sub UnCheckAllNodes()
-        For Each node As TreeNode In Nodes
-            node.SetIsChecked(False, True, False)
-        Next
+        RootNode.SetIsChecked(False, True, False)
     End Sub
 
     ''' <summary>Replaces the target's children with copies of the source's (and their descendants when deep).</summary>

@@ -55,6 +55,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                 _isCancelled = True
 
                 m_winSolutionExplorer = p_winSolutionExplorer
+                m_winSolutionExplorer.CodeProcessor = Me
 
                 ' _isLicenseChecked is True only when the explorer window was not visible when the
                 ' job started. The hide and close steps at the end use it, so a window the user

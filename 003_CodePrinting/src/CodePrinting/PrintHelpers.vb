@@ -1107,11 +1107,13 @@ Module PrintHelpers
         LineFooter = 4
         LineBlank = 5
         ''' <summary>
-        ''' When line numbering starts again; the stored default (1) restarts it with each component.
+        ''' When line numbering starts again, as the print job tests it: at each component's start
+        ''' for LineCode or LineHeader, and at each procedure's start for LineHeader. The stored
+        ''' default (1) restarts it with each component.
         ''' </summary>
-        Never = 0
-        StartOfComponent = 1
-        StartOfProcedure = 2
+        Never = LineNone
+        StartOfComponent = LineCode
+        StartOfProcedure = LineHeader
     End Enum
 
     Friend Structure ProcessingState
@@ -1242,11 +1244,13 @@ Module PrintHelpers
         FlowRetry = 4
         FlowDone = 5
         ''' <summary>
-        ''' Where the index goes; the stored default (2) puts it at the end of each project.
+        ''' Where the index goes, as the print job tests it: after each component, after each
+        ''' project (FlowStop) or at the end of the output (FlowRetry). The stored default (2) puts
+        ''' it after each component.
         ''' </summary>
-        EndOfComponent = 1
-        EndOfProject = 2
-        EndOfOutput = 3
+        EndOfComponent = FlowSkip
+        EndOfProject = FlowStop
+        EndOfOutput = FlowRetry
     End Enum
 
     Friend Structure RenderItem
