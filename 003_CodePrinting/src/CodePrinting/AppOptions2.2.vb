@@ -19,9 +19,6 @@ Partial Friend Class AppOptions2
     Friend ShowGrid As Boolean
     ''' <summary>The paper sizes the chosen printer offers, as the options window lists them.</summary>
     Friend AvailablePaperSizes As New Collection
-    ''' <summary>The picture and caption shown while a job runs; empty for none.</summary>
-    Friend SplashPicture As String = ""
-    Friend SplashCaption As String = ""
     Friend Style As New WindowStyle
 
     Friend Class WindowStyle
@@ -35,16 +32,6 @@ Partial Friend Class AppOptions2
             Return PrintHelpers.Log IsNot Nothing AndAlso PrintHelpers.Log.IsEnabled
         End Get
     End Property
-
-    Friend Sub SetSplashPicture(ByVal picture As String, ByVal caption As String)
-        SplashPicture = picture
-        SplashCaption = caption
-    End Sub
-
-    ''' <summary>Writes a setting of the options' own section.</summary>
-    Friend Sub WriteSetting(ByVal attributeName As String, ByVal value As Object)
-        WriteSetting(OptionsTypeName, attributeName, value)
-    End Sub
 
 End Class
 End Namespace

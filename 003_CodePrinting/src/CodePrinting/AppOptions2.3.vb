@@ -81,6 +81,9 @@ Namespace CodePrinting
 
                 End If
 
+                ' ReloadIfChanged reloads only a file written after this load.
+                PrintHelpers.Config.ExpiryDate = Now
+
                 sectionName = EmbeddedStringTable.GetString(15037)
 
                 With Registration
@@ -327,6 +330,7 @@ Namespace CodePrinting
                     .Interval = CDec(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16891), 1, 1, 100))
                     .OutputLineNumbers = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(15567), True, -1, -1))
                     .ResetMode = CType(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(16908), PrintHelpers.LineKind.LineCode, 0, 5), PrintHelpers.LineKind)
+                    .HasLineNumbers = CBool(ReadConfigValue(sectionName, EmbeddedStringTable.GetString(19148), False, -1, -1))
                 End With
 
                 With PrintHelpers.Config.PageSetup

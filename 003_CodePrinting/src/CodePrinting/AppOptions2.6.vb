@@ -266,6 +266,8 @@ Partial Friend Class AppOptions2
                     ' in the log.
                     log_writer.WriteToFile(String.Format(EmbeddedStringTable.GetString(19199), file_path))
                     PrintHelpers.SettingsDocument.Save(file_path)
+                    ' What was just written is what Config holds, so ReloadIfChanged leaves it.
+                    PrintHelpers.Config.ExpiryDate = Now
                 End If
             End If
 

@@ -120,9 +120,11 @@ Namespace CodePrinting
 
         ''' <summary>
         ''' Config is refreshed before each action, so the action works from refreshed settings.
+        ''' The toolbar's buttons print what its "print what" box shows.
         ''' </summary>
         Private Sub cbcExport_Click(ByVal Ctrl As CommandBarButton, ByRef CancelDefault As Boolean) Handles cbcExport.Click
             PrintHelpers.Config.ReloadIfChanged()
+            PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.Config.Toolbar.WhatToPrint
             ProcessExportCode()
         End Sub
 
@@ -146,11 +148,13 @@ Namespace CodePrinting
 
         Private Sub PreviewMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean) Handles cbcPreview.Click
             PrintHelpers.Config.ReloadIfChanged()
+            PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.Config.Toolbar.WhatToPrint
             ProcessPriviewCode()
         End Sub
 
         Private Sub PrintMenuItem_Click(ByVal Ctrl As Object, ByRef CancelDefault As Boolean) Handles cbcPrint.Click
             PrintHelpers.Config.ReloadIfChanged()
+            PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.Config.Toolbar.WhatToPrint
             ProcessPrintCode()
         End Sub
 
@@ -226,15 +230,27 @@ Namespace CodePrinting
         ''' True when the settings file that the options were loaded from exists and can be read.
         ''' </summary>
         Private Function CheckFileOpen() As Boolean
+
+            Dim strMessagePart1 As String = ""
+            Dim bSuccess As Boolean = True
+
             Try
-                Using settings As IO.FileStream = IO.File.OpenRead(PrintHelpers.CreateDetailsPath())
-                    Return True
-                End Using
-            Catch ex As IO.IOException
-                Return False
-            Catch ex As UnauthorizedAccessException
-                Return False
+
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), "CheckFileOpen", "")
+
+                strMessagePart1 = PrintHelpers.CreateDetailsPath()
+                Dim settings As IO.FileStream = IO.File.OpenRead(strMessagePart1)
+                settings.Close()
+
+            Catch ex As Exception
+
+                PrintHelpers.ReportException(ex, strMessagePart1)
+                bSuccess = False
+
             End Try
+
+            Return bSuccess
+
         End Function
 
         ''' <summary>
@@ -242,8 +258,31 @@ Namespace CodePrinting
         ''' the labels, the culture switcher and the log.
         ''' </summary>
         Private Function VariableConstructorSucessful() As Boolean
-            Return PrintHelpers.VbeInstance IsNot Nothing AndAlso PrintHelpers.Config IsNot Nothing AndAlso
-                   PrintHelpers.Labels IsNot Nothing AndAlso PrintHelpers.Document IsNot Nothing AndAlso PrintHelpers.Log IsNot Nothing
+
+            Dim strMessagePart1 As String = ""
+            Dim bSuccess As Boolean = False
+
+            Try
+
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), "VariableConstructorSucessful", "")
+
+                If Not PrintHelpers.VbeInstance Is Nothing Then
+                    If Not PrintHelpers.Config Is Nothing Then
+                        If Not PrintHelpers.Labels Is Nothing Then
+                            bSuccess = Not PrintHelpers.Document Is Nothing
+                        End If
+                    End If
+                End If
+
+            Catch ex As Exception
+
+                PrintHelpers.ReportException(ex, strMessagePart1)
+                bSuccess = False
+
+            End Try
+
+            Return bSuccess
+
         End Function
 
         Friend Sub Initialize()
@@ -255,7 +294,7 @@ Namespace CodePrinting
 
                 PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9014), "")
 
-                PrintHelpers.Config.WriteSetting(EmbeddedStringTable.GetString(9037), "")
+                PrintHelpers.Config.SaveSettingsToFile(EmbeddedStringTable.GetString(9037), "")
 
                 ' Context menus are removed first, then main menu buttons, then the toolbar. Each
                 ' step swallows its own errors, so a failure in one does not skip the next. One
@@ -404,7 +443,7 @@ Namespace CodePrinting
                     DeleteMenuItem(cbcOptions)
                     DeleteMenuItem(cbcPreview)
                     DeleteMenuItem(cbcPrint)
-                    DeleteMenuItem(CType(CObj(cbcPrintWhat), CommandBarButton))
+                    If Not cbcPrintWhat Is Nothing Then cbcPrintWhat.Delete()
 
                     'Delete the toolbar after all of its items
                     addInBar.Delete()
@@ -500,7 +539,7 @@ Namespace CodePrinting
                 ' True, it can be passed to SyncFiles together with the path computed afterwards.
                 strDetailsPath = PrintHelpers.CreateDetailsPath()
 
-                PrintHelpers.Config.WriteSetting(EmbeddedStringTable.GetString(9423), PrintHelpers.CreateDetailsPath())
+                PrintHelpers.Config.SaveSettingsToFile(EmbeddedStringTable.GetString(9423), PrintHelpers.CreateDetailsPath())
 
                 Dim bResult As Boolean? = CurrentExportWindow.ShowDialog()
 
@@ -508,7 +547,7 @@ Namespace CodePrinting
                 ' SyncFiles.
                 If CurrentExportWindow.DialogResult.HasValue And CurrentExportWindow.DialogResult.Value Then
 
-                    PrintHelpers.Config.WriteSetting(EmbeddedStringTable.GetString(9526), "")
+                    PrintHelpers.Config.SaveSettingsToFile(EmbeddedStringTable.GetString(9526), "")
 
                 Else
 
@@ -979,12 +1018,13 @@ Namespace CodePrinting
         End Function
 
         ''' <summary>
-        ''' The toolbar's "print what" choice is what the next print, preview or export takes, and
-        ''' it is kept in the settings.
+        ''' The toolbar's "print what" choice is what its next print, preview or export takes, and
+        ''' it is kept in the settings file.
         ''' </summary>
         Private Sub cbcPrintWhat_Change(ByVal Ctrl As CommandBarComboBox) Handles cbcPrintWhat.Change
             PrintHelpers.Config.Toolbar.WhatToPrint = CType(Ctrl.ListIndex - 1, PrintHelpers.enProcessingWhat)
             PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.Config.Toolbar.WhatToPrint
+            PrintHelpers.Config.SaveSettingsToFile("", "")
         End Sub
 
         ''' <summary>
@@ -995,12 +1035,40 @@ Namespace CodePrinting
         End Function
 
         ''' <summary>
+        ''' The Parameter of a menu button that is no scope: the operation and an empty scope, which
+        ''' leaves the scope as it was.
+        ''' </summary>
+        Private Shared Function MenuParameter(ByVal operation As Integer) As String
+            Return EmbeddedStringTable.GetString(operation) & EmbeddedStringTable.GetString(9743)
+        End Function
+
+        ''' <summary>
         ''' Adds Selection, Procedure, Component, Project and All Projects buttons for one operation
         ''' (print, preview or export) to a menu.
         ''' </summary>
         Private Function AddScopeItems(ByVal menu As CommandBarControl, ByVal operation As Integer, ByVal faceId As Integer) As CommandBarButton()
+
+            Dim strMessagePart1 As String = ""
             Dim scopes() As Integer = {9746, 1774, 9765, 9784, 9799}
-            Return scopes.Select(Function(scope, i) AddSubMenuItem(menu, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(scope)), MenuParameter(operation, scope), faceId, i = 4)).ToArray()
+            Dim items(4) As CommandBarButton
+
+            Try
+
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), "AddScopeItems", "")
+
+                ' All Projects, the last, begins a group of its own.
+                For i As Integer = 0 To 4
+                    items(i) = AddSubMenuItem(menu, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(scopes(i))), MenuParameter(operation, scopes(i)), faceId, i = 4)
+                Next
+
+            Catch ex As Exception
+
+                PrintHelpers.ReportException(ex, strMessagePart1)
+
+            End Try
+
+            Return items
+
         End Function
 
         ''' <summary>
@@ -1008,54 +1076,88 @@ Namespace CodePrinting
         ''' menu. Every button's click goes to ProcessMenu.
         ''' </summary>
         Private Sub BuildMenus()
-            Dim toolsMenu As CommandBarPopup = CType(VbeHost.CommandBars(csVBE_MENU_BAR_MENU_BAR).Controls(csVBE_MENU_BAR_MENU_TOOLS), CommandBarPopup)
-            printPopup = CType(AddMenuItem(toolsMenu, csVBE_APPLICATION_NAME, True), CommandBarPopup)
 
-            printControl = AddMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9108)), False)
-            Dim items() As CommandBarButton = AddScopeItems(printControl, 9108, 986)
-            _PrintCurrentSelectionButton = items(0) : _PrintCurrentProcedureButton = items(1) : _PrintCurrentComponentButton = items(2)
-            _PrintCurrentProjectButton = items(3) : _PrintAllProjectsButton = items(4)
-            _PrintProjectDetailsButton = AddSubMenuItem(printControl, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9822)), MenuParameter(9108, 9822), 986, True)
+            Dim strMessagePart1 As String = ""
+            Dim items() As CommandBarButton
 
-            previewControl = AddMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9646)), False)
-            items = AddScopeItems(previewControl, 9646, 1446)
-            _PreviewCurrentSelectionButton = items(0) : _PreviewCurrentProcedureButton = items(1) : _PreviewCurrentComponentButton = items(2)
-            _PreviewCurrentProjectButton = items(3) : _PreviewAllProjectsButton = items(4)
-            _PreviewProjectDetailsButton = AddSubMenuItem(previewControl, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9822)), MenuParameter(9646, 9822), 1446, True)
+            Try
 
-            exportControl = AddMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9095)), False)
-            items = AddScopeItems(exportControl, 9095, 2670)
-            _ExportCurrentSelectionButton = items(0) : _ExportCurrentProcedureButton = items(1) : _ExportCurrentComponentButton = items(2)
-            _ExportCurrentProjectButton = items(3) : _ExportAllProjectsButton = items(4)
-            _ExportProjectDetailsButton = AddSubMenuItem(exportControl, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9822)), MenuParameter(9095, 9822), 2670, True)
+                PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), "BuildMenus", "")
 
-            _CustomSelectionButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9851)), MenuParameter(9851, 9746), 0, True)
-            _OptionsButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9882)), MenuParameter(9882, 9746), 837, True)
-            _RegisterButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9897)), MenuParameter(9897, 9746), 0, False)
-            _HelpButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9914)), MenuParameter(9914, 9746), 983, True)
-            _AboutButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9923)), MenuParameter(9923, 9746), 0, False)
+                Dim toolsMenu As CommandBarPopup = CType(VbeHost.CommandBars(csVBE_MENU_BAR_MENU_BAR).Controls(csVBE_MENU_BAR_MENU_TOOLS), CommandBarPopup)
+                printPopup = CType(AddMenuItem(toolsMenu, csVBE_APPLICATION_NAME, True), CommandBarPopup)
 
-            ' The code window's context menu gets the print, preview and export menus, named as
-            ' CleanUpAllControlsAndMenus finds them again.
-            menuControl = VbeHost.CommandBars(csVBE_MENU_BAR_MENU_CODE_WINDOW).Controls.Add(MsoControlType.msoControlPopup, , , , True)
-            menuControl.Caption = csVBE_APPLICATION_NAME
-            menuControl.BeginGroup = True
-            contextMenuPopup = CType(menuControl, CommandBarPopup)
+                printControl = AddMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9108)), False)
+                items = AddScopeItems(printControl, 9108, 986)
+                _PrintCurrentSelectionButton = items(0)
+                _PrintCurrentProcedureButton = items(1)
+                _PrintCurrentComponentButton = items(2)
+                _PrintCurrentProjectButton = items(3)
+                _PrintAllProjectsButton = items(4)
+                _PrintProjectDetailsButton = AddSubMenuItem(printControl, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9822)), MenuParameter(9108, 9822), 986, True)
 
-            menuPrintControl = AddMenuItem(contextMenuPopup, EmbeddedStringTable.GetString(11774), False)
-            items = AddScopeItems(menuPrintControl, 9108, 986)
-            _ContextMenuPrintCurrentSelectionButton = items(0) : _ContextMenuPrintCurrentProcedureButton = items(1) : _ContextMenuPrintCurrentComponentButton = items(2)
-            _ContextMenuPrintCurrentProjectButton = items(3) : _ContextMenuPrintAllProjectsButton = items(4)
+                previewControl = AddMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9646)), False)
+                items = AddScopeItems(previewControl, 9646, 1446)
+                _PreviewCurrentSelectionButton = items(0)
+                _PreviewCurrentProcedureButton = items(1)
+                _PreviewCurrentComponentButton = items(2)
+                _PreviewCurrentProjectButton = items(3)
+                _PreviewAllProjectsButton = items(4)
+                _PreviewProjectDetailsButton = AddSubMenuItem(previewControl, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9822)), MenuParameter(9646, 9822), 1446, True)
 
-            menuPreviewControl = AddMenuItem(contextMenuPopup, EmbeddedStringTable.GetString(11847), False)
-            items = AddScopeItems(menuPreviewControl, 9646, 1446)
-            _ContextMenuPreviewCurrentSelectionButton = items(0) : _ContextMenuPreviewCurrentProcedureButton = items(1) : _ContextMenuPreviewCurrentComponentButton = items(2)
-            _ContextMenuPreviewCurrentProjectButton = items(3) : _ContextMenuPreviewAllProjectsButton = items(4)
+                exportControl = AddMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9095)), False)
+                items = AddScopeItems(exportControl, 9095, 2670)
+                _ExportCurrentSelectionButton = items(0)
+                _ExportCurrentProcedureButton = items(1)
+                _ExportCurrentComponentButton = items(2)
+                _ExportCurrentProjectButton = items(3)
+                _ExportAllProjectsButton = items(4)
+                _ExportProjectDetailsButton = AddSubMenuItem(exportControl, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9822)), MenuParameter(9095, 9822), 2670, True)
 
-            Dim menuExportControl As CommandBarControl = AddMenuItem(contextMenuPopup, EmbeddedStringTable.GetString(11916), False)
-            items = AddScopeItems(menuExportControl, 9095, 2670)
-            _ContextMenuExportCurrentSelectionButton = items(0) : _ContextMenuExportCurrentProcedureButton = items(1) : _ContextMenuExportCurrentComponentButton = items(2)
-            _ContextMenuExportCurrentProjectButton = items(3) : _ContextMenuExportAllProjectsButton = items(4)
+                ' These items are no scope, so they leave the scope as it was.
+                _CustomSelectionButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9851)), MenuParameter(9851), 0, True)
+                _OptionsButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9882)), MenuParameter(9882), 837, True)
+                _RegisterButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9897)), MenuParameter(9897), 0, False)
+                _HelpButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9914)), MenuParameter(9914), 983, True)
+                _AboutButton = AddSubMenuItem(printPopup, PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(9923)), MenuParameter(9923), 0, False)
+
+                ' The code window's context menu gets the print, preview and export menus, named as
+                ' CleanUpAllControlsAndMenus finds them again.
+                menuControl = VbeHost.CommandBars(csVBE_MENU_BAR_MENU_CODE_WINDOW).Controls.Add(MsoControlType.msoControlPopup, , , , True)
+                menuControl.Caption = csVBE_APPLICATION_NAME
+                menuControl.BeginGroup = True
+                contextMenuPopup = CType(menuControl, CommandBarPopup)
+
+                menuPrintControl = AddMenuItem(contextMenuPopup, EmbeddedStringTable.GetString(11774), False)
+                items = AddScopeItems(menuPrintControl, 9108, 986)
+                _ContextMenuPrintCurrentSelectionButton = items(0)
+                _ContextMenuPrintCurrentProcedureButton = items(1)
+                _ContextMenuPrintCurrentComponentButton = items(2)
+                _ContextMenuPrintCurrentProjectButton = items(3)
+                _ContextMenuPrintAllProjectsButton = items(4)
+
+                menuPreviewControl = AddMenuItem(contextMenuPopup, EmbeddedStringTable.GetString(11847), False)
+                items = AddScopeItems(menuPreviewControl, 9646, 1446)
+                _ContextMenuPreviewCurrentSelectionButton = items(0)
+                _ContextMenuPreviewCurrentProcedureButton = items(1)
+                _ContextMenuPreviewCurrentComponentButton = items(2)
+                _ContextMenuPreviewCurrentProjectButton = items(3)
+                _ContextMenuPreviewAllProjectsButton = items(4)
+
+                Dim menuExportControl As CommandBarControl = AddMenuItem(contextMenuPopup, EmbeddedStringTable.GetString(11916), False)
+                items = AddScopeItems(menuExportControl, 9095, 2670)
+                _ContextMenuExportCurrentSelectionButton = items(0)
+                _ContextMenuExportCurrentProcedureButton = items(1)
+                _ContextMenuExportCurrentComponentButton = items(2)
+                _ContextMenuExportCurrentProjectButton = items(3)
+                _ContextMenuExportAllProjectsButton = items(4)
+
+            Catch ex As Exception
+
+                PrintHelpers.ReportException(ex, strMessagePart1)
+
+            End Try
+
         End Sub
 
         ''' <summary>

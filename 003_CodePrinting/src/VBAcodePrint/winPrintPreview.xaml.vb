@@ -199,7 +199,7 @@ Partial Friend Class winPrintPreview
 				m_S1PrintPreviewControl.Document = Nothing
 
 				PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(29632))
-				PrintHelpers.Config.SetSplashPicture("", "")
+				PrintHelpers.Config.SaveSettingsToFile("", "")
 				PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(29695))
 			Else
 				' In this file IsCancelled is set only by OnPreviewReady. Until the preview has

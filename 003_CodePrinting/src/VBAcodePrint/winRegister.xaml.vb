@@ -148,7 +148,7 @@ Partial Friend Class RegisterWindow
                 End With
 
                 PrintHelpers.IsDebugMode = True
-                PrintHelpers.Config.WriteSetting(EmbeddedStringTable.GetString(30010), "")
+                PrintHelpers.Config.SaveSettingsToFile(EmbeddedStringTable.GetString(30010), "")
                 PrintHelpers.ShowMessage(EmbeddedStringTable.GetString(30065), EmbeddedStringTable.GetString(30074), MsgBoxStyle.Information)
                 Close()
             Case PrintHelpers.ErrorKind.ErrorSix007
@@ -178,7 +178,7 @@ Partial Friend Class RegisterWindow
                         End With
 
                         PrintHelpers.IsDebugMode = True
-                        PrintHelpers.Config.WriteSetting(EmbeddedStringTable.GetString(30121), "")
+                        PrintHelpers.Config.SaveSettingsToFile(EmbeddedStringTable.GetString(30121), "")
 
                         PrintHelpers.ShowMessage(EmbeddedStringTable.GetString(30065), _
                                EmbeddedStringTable.GetString(30074), MsgBoxStyle.Information)

@@ -3,14 +3,14 @@ Namespace BelveNex.PrintPreview
 ''' <summary>
 ''' Where the fonts and colours of a printout come from: clsFonts.ColorUsing picks the custom
 ''' collection for CUSTOM_FONTS_AND_COLORS and the editor collection for the printer and text-editor
-''' modes.
+''' modes. BySuppliedColor and ColorMode, as the options name it, are the custom mode.
 ''' </summary>
 Public Enum enColorUsing
     CUSTOM_FONTS_AND_COLORS = 1
     PRINTER_FONTS_AND_COLORS = 2
     TEXT_EDITOR_FONTS_AND_COLORS = 3
-    BySuppliedColor = 4
-    ColorMode = 5
+    BySuppliedColor = CUSTOM_FONTS_AND_COLORS
+    ColorMode = CUSTOM_FONTS_AND_COLORS
 End Enum
 
 ''' <summary>
