@@ -76,7 +76,7 @@ Friend Class LicenseChecker
         Dim issued As String = ""
         Dim startDate As Date
         Dim days As Long
-        If status <> PrintHelpers.ErrorKind.Unregistered AndAlso m_Validator.TryReadLicense(registrationKey, key, My.Application.Info.AssemblyName, 0, startDate, days) Then
+        If status <> PrintHelpers.ErrorKind.Unregistered AndAlso m_Validator.TryReadLicense(registrationKey, key, key, 0, startDate, days) Then
             issued = startDate.ToShortDateString()
         End If
         Dim attemptsMade As Short = 0
@@ -87,13 +87,18 @@ Friend Class LicenseChecker
     End Sub
 
     ''' <summary>
-    ''' Checks a registration number against the product release: reports the result and, when it
-    ''' is accepted, the release as the registered title.
+    ''' Checks a registration number against the product release: reports the number's version,
+    ''' the number, whose version the print job compares with its own, the result and, when it is
+    ''' accepted, the release as the registered title.
     ''' </summary>
     Friend Sub CheckRegInfo(ByVal registrationNumber As String, ByVal productRelease As String)
-        Dim kind As PrintHelpers.ErrorKind = Check(productRelease, registrationNumber)
+        Dim number As String = Trim(If(registrationNumber, ""))
+        Dim version As Short = KeyVersion(number)
+        Dim kind As PrintHelpers.ErrorKind = Check(productRelease, number)
         Dim code As PrintHelpers.ErrorCode = CType(kind, PrintHelpers.ErrorCode)
         Dim title As String = If(kind = PrintHelpers.ErrorKind.Unregistered, "", Trim(productRelease))
+        RaiseEvent CheckRegistration(version)
+        RaiseEvent PassWord(number)
         RaiseEvent RegistrationError(code)
         RaiseEvent RegisteredUserRequested(title)
     End Sub

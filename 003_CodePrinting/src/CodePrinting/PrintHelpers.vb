@@ -1381,7 +1381,6 @@ Module PrintHelpers
         About = 10
         ToolTips = 11
         Dialogs = 12
-        ErrorSendingMessage = 13
     End Enum
 
     Friend Structure FontState

@@ -80,7 +80,7 @@ Class ErrorReportWindow
 
             Dim result As Boolean = ShellExecute(subject)
         Catch ex As Exception
-            PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.ErrorSendingMessage, My.Resources.error_sending_message), ex.Message), "", MsgBoxStyle.Critical)
+            PrintHelpers.ShowMessage(String.Format(My.Resources.error_sending_message, ex.Message), "", MsgBoxStyle.Critical)
 
         End Try
 
