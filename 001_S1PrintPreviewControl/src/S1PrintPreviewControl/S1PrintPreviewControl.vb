@@ -146,10 +146,8 @@ Partial Public Class S1PrintPreviewControl
                         VeiwNewDocument.Print(Nothing, True)
                     End If
                 End If
-            ElseIf ShowPrintSetupDialog Then
-                ' A known printer is always printed to through the settings holding its name.
-                VeiwNewDocument.Print(myPrinterSettings, myPageSettings, True)
             Else
+                ' A known printer is always printed to through the settings holding its name.
                 VeiwNewDocument.Print(myPrinterSettings, myPageSettings, True)
             End If
         Catch ex As Exception

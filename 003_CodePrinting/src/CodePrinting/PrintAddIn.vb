@@ -239,8 +239,8 @@ Namespace CodePrinting
                 PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), "CheckFileOpen", "")
 
                 strMessagePart1 = PrintHelpers.CreateDetailsPath()
-                Dim settings As IO.FileStream = IO.File.OpenRead(strMessagePart1)
-                settings.Close()
+                Using settings As IO.FileStream = IO.File.OpenRead(strMessagePart1)
+                End Using
 
             Catch ex As Exception
 
@@ -266,13 +266,8 @@ Namespace CodePrinting
 
                 PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), "VariableConstructorSucessful", "")
 
-                If Not PrintHelpers.VbeInstance Is Nothing Then
-                    If Not PrintHelpers.Config Is Nothing Then
-                        If Not PrintHelpers.Labels Is Nothing Then
-                            bSuccess = Not PrintHelpers.Document Is Nothing
-                        End If
-                    End If
-                End If
+                bSuccess = PrintHelpers.VbeInstance IsNot Nothing AndAlso PrintHelpers.Config IsNot Nothing AndAlso
+                           PrintHelpers.Labels IsNot Nothing AndAlso PrintHelpers.Document IsNot Nothing
 
             Catch ex As Exception
 
@@ -952,7 +947,6 @@ Namespace CodePrinting
                         ' of 3 selects the fourth item. A value the box rejects raises an error,
                         ' which is ignored so the box keeps its current state.
                         cbcPrintWhat.ListIndex = PrintHelpers.Config.Toolbar.WhatToPrint + 1
-                        PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.Config.Toolbar.WhatToPrint
                     Catch ex As Exception
                         'leave as is
                     End Try
@@ -1023,7 +1017,6 @@ Namespace CodePrinting
         ''' </summary>
         Private Sub cbcPrintWhat_Change(ByVal Ctrl As CommandBarComboBox) Handles cbcPrintWhat.Change
             PrintHelpers.Config.Toolbar.WhatToPrint = CType(Ctrl.ListIndex - 1, PrintHelpers.enProcessingWhat)
-            PrintHelpers.Config.ProcedureSettings.ProcessingWhat = PrintHelpers.Config.Toolbar.WhatToPrint
             PrintHelpers.Config.SaveSettingsToFile("", "")
         End Sub
 
