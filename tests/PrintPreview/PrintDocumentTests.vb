@@ -34,6 +34,15 @@ Namespace PrintPreview
         End Sub
 
         <Fact>
+        Public Sub APrinterNameSetOnTheMultiDocumentIsKept()
+            Dim multi As New S1MultiDocument()
+
+            multi.Printer = "Office Laser"
+
+            Assert.Equal("Office Laser", multi.Printer)
+        End Sub
+
+        <Fact>
         Public Sub ParagraphsAreLaidIntoTheAreaWithTheirStyleAndPadding()
             Dim doc As New S1PrintDocument()
             Dim area As New S1RenderArea(doc)
@@ -46,6 +55,18 @@ Namespace PrintPreview
             Assert.Equal("Public Sub Run()", TextOf(ro))
             Assert.True(ro.Style.FontBold)
             Assert.Equal(0.5, ro.Style.Padding.Left.ConvertUnit(UnitTypeEnum.Inch))
+        End Sub
+
+        <Fact>
+        Public Sub ALineIsARuleOfItsColourAndThickness()
+            Dim doc As New S1PrintDocument()
+            Dim area As New S1RenderArea(doc)
+
+            area.RenderLine(Color.Navy, New Unit(2, UnitTypeEnum.Point), New Unit(1, UnitTypeEnum.Point), New Unit(1, UnitTypeEnum.Point))
+
+            Dim rule As LineDef = doc.Body.Children(0).Style.Borders.Top
+            Assert.Equal(Color.Navy, rule.Color)
+            Assert.Equal(2.0, rule.Width.ConvertUnit(UnitTypeEnum.Point))
         End Sub
 
         <Fact>
@@ -111,6 +132,26 @@ Namespace PrintPreview
             Assert.Equal("42", TextOf(grid.Cells(1, 1).RenderObject))
             Assert.Equal("Helper", TextOf(grid.Cells(2, 0).RenderObject))
             Assert.Equal("3", TextOf(grid.Cells(2, 1).RenderObject))
+        End Sub
+
+        <Fact>
+        Public Sub AnInsertedRowIsAddedAtTheEndAndTakesTheNextCells()
+            Dim doc As New S1PrintDocument()
+            Dim empty As New S1RenderGrid(doc)
+            Dim grid As New S1RenderGrid(doc)
+            grid.ColumnHeadings("Name", "Lines")
+            grid.FillCells("Module1|42")
+
+            empty.InsertRow()
+            empty.AppendCellText("Sheet1")
+            grid.InsertRow()
+            grid.AppendCellText("Helper", "3")
+
+            Assert.Equal("Sheet1", TextOf(empty.Cells(0, 0).RenderObject))
+            Assert.Equal(3, grid.Rows.Count)
+            Assert.Equal("Module1", TextOf(grid.Cells(1, 0).RenderObject))
+            Assert.Equal("Helper", TextOf(grid.Cells(2, 0).RenderObject))
+            Assert.Same(grid.Rows(2), grid.CurrentRow)
         End Sub
 
     End Class

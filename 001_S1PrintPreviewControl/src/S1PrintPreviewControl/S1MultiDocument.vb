@@ -39,6 +39,7 @@ Public Class S1MultiDocument
     Dim m_roLineNumber As C1.C1Preview.RenderObject
     Dim m_Landscape As Boolean
     Dim m_Reserved As Boolean
+    Dim m_Printer As String
     Public Property roLineNumber() As C1.C1Preview.RenderObject
         Get
             Return m_roLineNumber
@@ -122,13 +123,12 @@ Public Class S1MultiDocument
     <Description("Get/set the name of the current printer.")> _
     Public Property Printer() As String
         Get
-            ' A fresh PrinterSettings reports the default printer.
-            Return (New System.Drawing.Printing.PrinterSettings).PrinterName
+            ' Until a name is set, a fresh PrinterSettings reports the default printer.
+            If m_Printer Is Nothing Then Return (New System.Drawing.Printing.PrinterSettings).PrinterName
+            Return m_Printer
         End Get
         Set(ByVal value As String)
-            With New System.Drawing.Printing.PrinterSettings
-                .PrinterName = value
-            End With
+            m_Printer = value
         End Set
     End Property
     <Description("Returns a list of installed printers.")> _

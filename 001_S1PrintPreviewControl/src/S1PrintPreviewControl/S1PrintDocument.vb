@@ -126,6 +126,8 @@ Public Class S1PrintDocument
 
         Dim EnumFonts As IDictionaryEnumerator = Fonts.Keys.GetEnumerator
         Dim enFont As enFONTS = enFONTS.TOKEN_C_C___USER_KEYWORDS
+        ' The key of the entry being built, named in the error report.
+        Dim fontKey As String = enFont.ToString
         Dim tmpFont As clsFont
         Dim fontStyle As C1.C1Preview.Style
 
@@ -139,6 +141,7 @@ Public Class S1PrintDocument
             Me.Style.Children.Clear()
 
             While EnumFonts.MoveNext
+                fontKey = CStr(EnumFonts.Key)
                 tmpFont = Fonts.Item(EnumFonts.Key)
                 fontStyle = Me.Style.Children.Add()
                 With fontStyle
@@ -175,7 +178,7 @@ Public Class S1PrintDocument
             End While
 
         Catch ex As Exception
-            Call ShowError(ex, enFont.ToString)
+            Call ShowError(ex, fontKey)
 
         End Try
 
@@ -255,7 +258,7 @@ Public Class S1PrintDocument
             ' An unknown name gives a color with all components zero, which is fully transparent.
             result = System.Drawing.Color.FromName(trimmed)
         Else
-            If Value.StartsWith("") Then
+            If Value.StartsWith("#") Then
                 result = ColorTranslator.FromHtml(trimmed)
             Else
                 result = Color.WhiteSmoke

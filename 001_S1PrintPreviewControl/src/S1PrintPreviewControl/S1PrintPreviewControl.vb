@@ -41,6 +41,7 @@ Partial Public Class S1PrintPreviewControl
     Private LandscapeValue As Boolean
     Private PaperKindValue As System.Drawing.Printing.PaperKind = System.Drawing.Printing.PaperKind.Custom
     Private StatusBarVisibleValue As Boolean
+    Private PagesTabHidden As Boolean
 
 #Region "S1PrintPreview public objects "
 #Region "<<Events>>"
@@ -117,7 +118,7 @@ Partial Public Class S1PrintPreviewControl
         Dim VeiwNewDocument As S1MultiDocument
         Try
             ' Any exception, including a shown document that is not an S1MultiDocument, is caught
-            ' below and ends the method without a message.
+            ' below, reported, and ends the method.
             VeiwNewDocument = CType(Me.PrintPreviewControl.Document, S1MultiDocument)
 
             myPrinterSettings = New System.Drawing.Printing.PrinterSettings
@@ -151,6 +152,7 @@ Partial Public Class S1PrintPreviewControl
                 VeiwNewDocument.Print(myPrinterSettings, myPageSettings, True)
             End If
         Catch ex As Exception
+            ShowException(ex, My.Resources.PrintAction)
         Finally
         End Try
     End Sub
@@ -263,18 +265,20 @@ Partial Public Class S1PrintPreviewControl
             End If
         Catch ex As Exception
             Me.PrintPreviewControl.PreviewPane.Cursor = Cursors.Default
+            ShowException(ex, My.Resources.SaveAction)
         End Try
     End Sub
 
 
     Public Sub HideOPagesTab()
-        ' Removing a tab shifts the remaining tabs down by one, so the index each of these methods
-        ' hits depends on which tab was removed earlier.
+        ' Removing a tab shifts the remaining tabs down by one: once the pages tab at index 0 is
+        ' gone, the outline tab is at index 0.
         Me.PrintPreviewControl.NavigationPanel.Controls.RemoveAt(0)
+        PagesTabHidden = True
     End Sub
 
     Public Sub HideOutlineTab()
-        Me.PrintPreviewControl.NavigationPanel.Controls.RemoveAt(1)
+        Me.PrintPreviewControl.NavigationPanel.Controls.RemoveAt(If(PagesTabHidden, 0, 1))
     End Sub
 
 #End Region
@@ -404,6 +408,8 @@ Partial Public Class S1PrintPreviewControl
         ' The document is set before the toolbar handlers are hooked.
         PrintPreviewControl.Document = doc
         MultiDocument = TryCast(doc, S1MultiDocument)
+        ' An outline item marked in the previous document is not marked in this one.
+        SelectedRenderObject = Nothing
         ' Remove before Add keeps exactly one handler per button however often ShowDocument is
         ' called; removing a handler that is not attached does nothing.
         RemoveHandler PrintPreviewControl.ToolBars.File.Print.Click, AddressOf Print_Clicked

@@ -129,6 +129,7 @@ Public Class S1RenderArea
             .Style.Padding.Left = PaddingLeft
             .Style.Padding.Top = PaddingTop
             .Style.Padding.Bottom = PaddingBottom
+            .Style.Borders.Top = New LineDef(Thickness, color)
         End With
         Me.Children.Add(r)
         Return r

@@ -148,6 +148,8 @@ Partial Public Class S1RenderGrid
     For nc = 0 To strb.Length - 1
       Dim str As String = strb(nc)
       Dim s As Style = S1RenderDivider.GetStyle(S1RenderDivider.GetColumn(S1RenderArea.GetColumns(Me, 981, "ϡ"c), nc, 977, 983), ChrW(17), 92)
+      ' Top unless the format holds a vertical code.
+      s.TextAlignVert = AlignVertEnum.Top
       ' The width is reassigned for every column, so width characters from the previous entry
       ' never carry over.
       columnWidth = My.MyApplication.ResolveString(GetType(BasPrintPreviewMain), 626138004, ColumnFormat, 8)
@@ -180,7 +182,6 @@ Partial Public Class S1RenderGrid
         End Select
       Next
 
-      s.TextAlignVert = AlignVertEnum.Top
       ' Set the column's width
       If Not columnWidth.EndsWith(My.MyApplication.ResolveString(GetType(PrintTraceWriter), 626138896, ColumnFormat, 2)) Then
         columnWidth = columnWidth & My.MyApplication.ResolveString(GetType(BasPrintPreviewMain.LineConnectionType), 626138901, Nothing, 7)
@@ -323,14 +324,13 @@ Partial Public Class S1RenderGrid
   Public Sub InsertRow()
     Dim nRowCount As Integer
 
-    ' On an empty table this index is -1.
-    nRowCount = S1RenderDivider.CountVectors(clsFonts.GetTableRows(Me, 200, 174), "δ"c, 920) - 1     ' -1 because this is zero based
-    ' The insert goes before the current last row. The cursor row then becomes the new row count,
-    ' one past the last index. Example: with 3 rows the insert is at index 2, the count becomes 4
-    ' and m_currentRow becomes 4.
+    ' The row count is the index just past the last row.
+    nRowCount = S1RenderDivider.CountVectors(clsFonts.GetTableRows(Me, 200, 174), "δ"c, 920)
+    ' The insert goes after the last row, and the cursor row becomes the new row. Example: with 3
+    ' rows the insert is at index 3, the count becomes 4 and m_currentRow becomes 3.
     PrintTraceWriter.InsertTableVector(clsFonts.GetTableRows(Me, 521, 623), nRowCount, 1, 101, ChrW(29))
     clsFonts.GetTableRows(Me, 784, 886).Item(nRowCount).SplitBehavior = SplitBehaviorEnum.SplitIfNeeded
-    m_currentRow = MyBase.Rows.Count
+    m_currentRow = nRowCount
     m_state.ColumnIndex = 0
   End Sub
 

@@ -84,6 +84,12 @@ Namespace My.Resources
             End Get
         End Property
 
+        Friend ReadOnly Property PrintAction() As String
+            Get
+                Return ResourceManager.GetString("PrintAction")
+            End Get
+        End Property
+
         Friend ReadOnly Property SaveTitle() As String
             Get
                 Return ResourceManager.GetString("SaveTitle")

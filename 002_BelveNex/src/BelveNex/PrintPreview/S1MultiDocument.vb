@@ -13,6 +13,7 @@ Public Class S1MultiDocument
     Dim m_SilentPreview As Boolean
     Dim m_ProductVersion As String
     Dim m_ShowProgress As Boolean
+    Dim m_Printer As String
 
     Sub New()
         MyBase.New()
@@ -162,17 +163,16 @@ Public Class S1MultiDocument
 
     <System.ComponentModel.Description("Get/set the name of the current printer.")> Public Property Printer() As String
         Get
-            ' A new PrinterSettings reports the system default printer.
-            Dim ps As New System.Drawing.Printing.PrinterSettings
-            Return ps.PrinterName
+            ' Until a name is set, a new PrinterSettings reports the system default printer.
+            If m_Printer Is Nothing Then
+                Dim ps As New System.Drawing.Printing.PrinterSettings
+                Return ps.PrinterName
+            End If
+            Return m_Printer
         End Get
 
         Set(ByVal Value As String)
-            Dim ps As New System.Drawing.Printing.PrinterSettings
-
-            With ps
-                .PrinterName = Value
-            End With
+            m_Printer = Value
         End Set
     End Property
 

@@ -450,14 +450,23 @@ Public Class S1PrintDocument
                 Background = "Transparent"
             End If
 
-            strStyle = String.Format("{0}, {1}, {2}", Foreground, Background, Bold).ToUpper(_englishCulture)
+            ' The colours are named as AddStyle and SetStyles store them, where a White background
+            ' counts as Transparent.
+            Dim backColor As Color = TranslateColor(Background)
+            If backColor = Color.White Then backColor = Color.Transparent
+            strStyle = String.Format("{0}, {1}, {2}", TranslateColor(Foreground).Name, backColor.Name, Bold).ToUpper(_englishCulture)
             strStyle = strStyle.Replace("#", "ZDATA")
 
             sSource = String.Format("Style Parms: {0}", strStyle)
 
-            If _StyleCollection.Contains(strStyle) Then
-                objStyle = _StyleCollection.Item(strStyle)
-            End If
+            ' The stored keys also hold the font name and size, so the first style whose colours
+            ' and weight match is taken.
+            For Each candidate As C1.C1Preview.Style In _StyleCollection
+                If String.Format("{0}, {1}, {2}", candidate.TextColor.Name, candidate.BackColor.Name, candidate.FontBold).ToUpper(_englishCulture) = strStyle Then
+                    objStyle = candidate
+                    Exit For
+                End If
+            Next
 
         Catch ex As System.Exception
             ShowException(ex, sSource)
@@ -482,7 +491,11 @@ Public Class S1PrintDocument
                 objFontItem.Background = Color.Transparent.Name
             End If
 
-            strStyle = String.Format("{0}, {1}, {2}, {3}, {4}", objFontItem.Name, objFontItem.Size, objFontItem.Foreground, objFontItem.Background, objFontItem.Bold).ToUpper(_englishCulture)
+            ' The colours are named as AddStyle stores them, where a White background counts as
+            ' Transparent, so an item with a hex or White colour finds the style it added.
+            Dim backColor As Color = TranslateColor(objFontItem.Background)
+            If backColor = Color.White Then backColor = Color.Transparent
+            strStyle = String.Format("{0}, {1}, {2}, {3}, {4}", objFontItem.Name, objFontItem.Size, TranslateColor(objFontItem.Foreground).Name, backColor.Name, objFontItem.Bold).ToUpper(_englishCulture)
             strStyle = strStyle.Replace("#", "ZDATA")
 
             sSource = String.Format("Font Item Parms: {0}", strStyle)
@@ -606,7 +619,7 @@ Public Class S1PrintDocument
                                    ByVal StartNewPage As Boolean)
 
         PageLayout.PageHeader = GetLineNumerFont(HeaderText, getStyle(enFonts.TOKEN_Page_Header))
-        PageLayout.PageFooter = GetHeaderFont(FooterText, getStyle(enFonts.TOKEN_Page_Header))
+        PageLayout.PageFooter = GetHeaderFont(FooterText, getStyle(enFonts.TOKEN_Page_Footer))
         ' Columns are added on each call and never cleared, so repeated calls add more columns.
         ' Zero or less adds none.
         For i As Integer = 1 To Columns

@@ -334,6 +334,7 @@ Public Class S1RenderArea
         Dim Table As New C1.C1Preview.RenderTable
         Table.Style.Padding.Top = PaddingTop
         Table.Style.Padding.Bottom = PaddingBottom
+        Table.Style.Borders.Top = New C1.C1Preview.LineDef(Thickness, color)
         m_S1PrintDocument.Body.Children.Add(Table)
 
     End Sub

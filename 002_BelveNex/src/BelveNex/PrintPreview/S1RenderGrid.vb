@@ -169,6 +169,8 @@ Public Class S1RenderGrid
             field = v(i)
 
             Dim s = Cols(i).Style
+            ' Top unless the format holds a vertical code.
+            s.TextAlignVert = AlignVertEnum.Top
 
             ' Width.
             w = ""
@@ -198,7 +200,6 @@ Public Class S1RenderGrid
                 End Select
             Next
 
-            s.TextAlignVert = AlignVertEnum.Top
             ' "40" becomes "40pt"; "40pt" is left as is.
             If Not w.EndsWith("pt") Then
                 w &= "pt"
@@ -336,14 +337,14 @@ Public Class S1RenderGrid
     Public Sub InsertRow()
         Dim appendIndex As Integer
 
-        appendIndex = Rows.Count - 1
+        appendIndex = Rows.Count
 
-        ' The new row goes before the last existing row.
+        ' The new row goes after the last existing row.
         Rows.Insert(appendIndex, 1)
         Rows(appendIndex).SplitBehavior = SplitBehaviorEnum.SplitIfLarge
 
-        ' The current row becomes Rows.Count, one past the last row, and the column resets to 0.
-        mCurrentRowIndex = Rows.Count
+        ' The current row becomes the new row, and the column resets to 0.
+        mCurrentRowIndex = appendIndex
         mCurrentColumnIndex = 0
     End Sub
 

@@ -788,7 +788,7 @@ Public Class S1RenderSourceCode
 
             ' Prepare line if not Already done so
             If mSourceCodeTable Is Nothing Then
-                SetupNextLine()
+                Initialise()
             End If
 
             extnetOfExistingLine = CalcRenderedLineWidth()
@@ -1215,8 +1215,9 @@ Public Class S1RenderSourceCode
             ' The finished table must be added to the body before the field is replaced.
             ' Afterwards a fresh empty table is ready for further lines.
             mS1PrintDocument.Body.Children.Add(mSourceCodeTable)
-            ' Start a new line table
+            ' Start a new line table; its rows start again, so no connecting line stays open.
             mSourceCodeTable = CreateLineTable(True)
+            mConnectionLineRowIndexes.Clear()
 
 
             SetupNextLine()

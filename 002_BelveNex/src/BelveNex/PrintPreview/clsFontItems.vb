@@ -51,7 +51,7 @@ Public Class clsFontItems
     ' This function returns a true or false status.  Its true if the object is in
     ' the clsFonts collection, false if it is not.
     Public Function Contains(ByVal Font As clsFontItem) As Boolean
-        Return Dictionary.Contains(System.Enum.GetName(GetType(enFonts), Font.FontFor).ToUpper(BasPrintPreviewMain._englishCulture))
+        Return Dictionary.Contains(Font.FontFor.ToUpper(BasPrintPreviewMain._englishCulture))
     End Function
 
     ' This function returns a true or false status.  Its true if the object is in
