@@ -77,6 +77,7 @@ Namespace CodePrinting
                     ClearReadOnly(settingsPath)
                     File.Copy(PrintHelpers.CreateSourcePath(), settingsPath, True)
 
+                    PrintHelpers.SettingsDocument = New System.Xml.XmlDocument()
                     PrintHelpers.SettingsDocument.Load(settingsPath)
 
                 End If

@@ -18,7 +18,8 @@ Partial Friend Class AppOptions2
             ReDim Preserve parts(UBound(parts) - 1)
             nodeName = JoinWithSeparator(parts, EmbeddedStringTable.GetString(9743))
         Else
-            nodeName = path
+            ' A name with no separator is a section of its own, so its parent is the root element.
+            nodeName = "/*"
         End If
 
         parentElement = PrintHelpers.SettingsDocument.SelectSingleNode(nodeName)

@@ -415,6 +415,7 @@ Partial Friend Class AppOptions2
                 ClearReadOnly(AppPath)
 
                 File.Copy(PrintHelpers.CreateSourcePath(), AppPath, True)
+                PrintHelpers.SettingsDocument = New System.Xml.XmlDocument()
                 PrintHelpers.SettingsDocument.Load(AppPath)
 
             End If

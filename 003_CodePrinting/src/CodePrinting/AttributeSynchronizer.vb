@@ -34,8 +34,8 @@ Friend Class AttributeSynchronizer
                         If (Me.ObjDoc Is Nothing) Then
                             Console.WriteLine(String.Format(EmbeddedStringTable.GetString(19491), EmbeddedStringTable.GetString(19254), Node, XPath))
                         Else
-                            ' The path holds element names only, so every same-named sibling is
-                            ' compared with the first match in ObjDoc.
+                            ' Each step of the path holds the element's position among its
+                            ' same-named siblings, so a sibling is compared with its counterpart.
                             Dim SelectedNode As System.Xml.XmlNode = Me.SelectNode(Me.ObjDoc, XPath)
                             If (SelectedNode Is Nothing) Then
                                 Console.WriteLine(String.Format(EmbeddedStringTable.GetString(19608), EmbeddedStringTable.GetString(19254), SelectedNode, XPath))
@@ -151,15 +151,22 @@ Friend Class AttributeSynchronizer
         Return Not IsNotChanged
     End Function
     ''' <summary>
-    ''' Prefixes each ancestor's name until the document node is reached, then cuts sXPath at the
-    ''' last separator. Without a separator, Substring(0, -1) throws.
+    ''' Prefixes each ancestor's name and its position among its same-named siblings, e.g.
+    ''' "Font[2]", until the document node is reached, then cuts sXPath at the last separator.
+    ''' Without a separator, Substring(0, -1) throws.
     ''' </summary>
     Private Sub BuildXPath(ByVal Doc As System.Xml.XmlDocument, ByVal Node As System.Xml.XmlNode, ByRef sXPath As String)
         If (Node.NodeType = System.Xml.XmlNodeType.Document) Then
             Dim pos As Integer = sXPath.LastIndexOf(EmbeddedStringTable.GetString(9743))
             sXPath = sXPath.Substring(0,pos)
         Else
-            sXPath = String.Format(EmbeddedStringTable.GetString(19859), Node.Name, sXPath)
+            Dim position As Integer = 1
+            Dim sibling As System.Xml.XmlNode = Node.PreviousSibling
+            While Not (sibling Is Nothing)
+                If (sibling.Name = Node.Name) Then position += 1
+                sibling = sibling.PreviousSibling
+            End While
+            sXPath = String.Format(EmbeddedStringTable.GetString(19859), Node.Name & "[" & position & "]", sXPath)
             Me.BuildXPath(Doc, Node.ParentNode, sXPath)
         End If
     End Sub

@@ -25,6 +25,8 @@ Friend Class BasicSourceParser
     ''' A single flag, not a depth count. After two openings, one closing clears it.
     ''' </summary>
     Dim m_InGroup As Boolean
+    ' How many groups are open, so a nested closing leaves the outer group open.
+    Dim m_GroupDepth As Integer
     Dim m_Started As Boolean
     Dim m_ContinuationMarks As String()
     ''' <summary>
@@ -225,16 +227,18 @@ Friend Class BasicSourceParser
                         ' Set before the token is added, so the opening token itself carries the
                         ' group flag.
                         m_InGroup = True
+                        m_GroupDepth += 1
                         Dim openIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code20, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(49)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
                         Dim closeText As StringBuilder = sb.Append(ch)
-                        ' Cleared before the token is added, so a matched closing token carries a
-                        ' false group flag. A closing without an opening gets a different render
-                        ' code.
+                        ' Updated before the token is added, so a matched closing token carries a
+                        ' false group flag unless it closes a nested group. A closing without an
+                        ' opening gets a different render code.
                         If m_InGroup Then
-                            m_InGroup = False
+                            m_GroupDepth -= 1
+                            m_InGroup = m_GroupDepth > 0
                             Dim closeIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code20, sb.ToString(), isVisible, m_InGroup))
                         Else
                             tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code25, sb.ToString(), isVisible, m_InGroup))

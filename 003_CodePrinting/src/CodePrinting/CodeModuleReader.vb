@@ -129,16 +129,17 @@ Friend Class CodeModuleReader
     Friend Function ParseProcedureKind(ByVal procText As String) As PrintHelpers.SectionKind
 
         ' Line continuations are removed so that a declaration split over several lines is tested
-        ' as one line.
+        ' as one line. The trimmed text ends with the closing "End Sub" or "End Function", so the
+        ' captions are tested without their trailing space.
         Dim sLine As String = procText.Trim.Replace(" _", "")
         Dim sCaption As String
 
         sCaption = "Sub "
-        If PrintHelpers.EndsWithText(sLine, sCaption) Then
+        If PrintHelpers.EndsWithText(sLine, sCaption.TrimEnd) Then
             Return PrintHelpers.SectionKind.SectionMax
         End If
         sCaption = "Function "
-        If PrintHelpers.EndsWithText(sLine, sCaption) Then
+        If PrintHelpers.EndsWithText(sLine, sCaption.TrimEnd) Then
             Return PrintHelpers.SectionKind.SectionHidden
         End If
 

@@ -164,6 +164,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                     PrintHelpers.CurrentOperation = PrintHelpers.OperationKind.NO_OPERATION
                     PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(3824))
                     System.Windows.Input.Mouse.OverrideCursor = Nothing
+                    PrintHelpers.Document.RestoreUiCulture()
                     _isCancelled = False
                     Exit Sub
                 End If
@@ -694,9 +695,13 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
             System.Windows.Input.Mouse.OverrideCursor = Nothing
         Catch ex As Exception
-            ' This handler only reports the exception. The cursor, window lock, busy flag and
-            ' operation state reset further up are not run on this path.
+            ' The cursor, window lock, busy flag and operation are reset as at the end of a job,
+            ' so a later job can run.
             PrintHelpers.ReportException(ex, strFileName)
+            System.Windows.Input.Mouse.OverrideCursor = Nothing
+            PrintHelpers.Document.RestoreUiCulture()
+            PrintHelpers.CurrentOperation = PrintHelpers.OperationKind.NO_OPERATION
+            _isCancelled = False
         End Try
     End Sub
 

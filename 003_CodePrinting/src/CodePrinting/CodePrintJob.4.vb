@@ -91,9 +91,8 @@ Partial Friend Class CodePrintJob
                 PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(4975))
                 l_str_Lib_Name = EmbeddedStringTable.GetString(5006)
                 ' A new document is built for each component. The field is cleared once the
-                ' document is handed on. If an exception skips that step, PreviewDeclarations
-                ' finds the field set and appends to the part-built document instead of starting a
-                ' new one.
+                ' document is handed on, or by the Catch when an exception skips that step, so
+                ' PreviewDeclarations starts a new document.
                 _printDocument = New S1PrintDocument(PrintHelpers.Config.FontManager, False)
                 ApplyPageSetup(_printDocument)
 
@@ -188,6 +187,7 @@ Partial Friend Class CodePrintJob
 
         Catch ex As Exception
             PrintHelpers.ReportException(ex, l_str_Lib_Name)
+            _printDocument = Nothing
         End Try
 
     End Sub

@@ -310,7 +310,8 @@ Namespace CodePrinting
        ' Joins trimmed lines from lLine onward while the joined text still ends with the marker
        ' from string 5036, removing one trailing character each time. The loop stops at the first
        ' line that does not end with the marker, leaving lNextLine on that line. If every line up
-       ' to lEndLine continues, the loop runs to completion and lNextLine ends at lEndLine + 1.
+       ' to lEndLine continues, the loop runs to completion and lNextLine ends at lEndLine + 1;
+       ' either way the statement that reaches lEndLine is flagged as the last one.
        For lNextLine = lLine To lEndLine
 
         sJoinedLine &= Trim(poCodeModule.Lines(CInt(lNextLine), 1))
@@ -326,7 +327,7 @@ Namespace CodePrinting
        bContinue = PrintHelpers.EndsWithText(sJoinedLine, EmbeddedStringTable.GetString(5036))
 
        _lineRenderer.ProcessLine(CInt(lLine), sCodeLine, "", bLineState, _
-       True, False, False, False, False, _exportOptions, True, lNextLine = lEndLine)
+       True, False, False, False, False, _exportOptions, True, lNextLine >= lEndLine)
 
        ' The cancel flag is checked after each line is rendered. Lines already rendered are still
        ' finalised and added as a partial document.

@@ -106,14 +106,15 @@ Friend Class ConnectionAnalyser
     End Function
 
     ''' <summary>
-    ''' Matches on Version only, while ContainsComponentId also accepts Checksum.
+    ''' Matches on Version or Checksum, as ContainsComponentId does, so it returns the entry that
+    ''' ContainsComponentId found.
     ''' </summary>
     Private Function FindComponentById(lstLines As System.Collections.ArrayList, _
                                        intPhysicalLineNo As Integer) As LicenseInfo
         Dim oLine As LicenseInfo = Nothing
         Dim flgFound As Boolean = False
         For Each oLine In lstLines
-            If (intPhysicalLineNo = oLine.Version) _
+            If (intPhysicalLineNo = oLine.Version Or intPhysicalLineNo = oLine.Checksum) _
                 And (oLine.CustomerName <> EmbeddedStringTable.GetString(52)) Then
                 flgFound = True
 
@@ -202,7 +203,7 @@ Friend Class ConnectionAnalyser
                             If mflgIsFirstProcLine Then
                                 ' Do nothing
                             Else
-                                If ContainsComponentId(lstExcludeLineTypes, lngPhysicalLineNo) Then
+                                If flgExcludeLineTypesIsEmpty Then
                                     oLine = FindComponentById(lstExcludeLineTypes, lngPhysicalLineNo)
                                     ' No token is pushed when the entry is SectionNone and its
                                     ' Version has no entry of its own. For SectionOne to

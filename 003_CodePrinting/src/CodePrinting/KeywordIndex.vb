@@ -162,14 +162,14 @@ Friend Class KeywordIndex
                         ' The position attribute must hold exactly two numbers, for example "3,
                         ' 10" gives start 3 and end 10. CInt rounds fractional values.
                         If ls.Length <> 2 Then
-                            Stop
+                            ' The entry is skipped.
                         Else
                             x = Trim(ls(0))
                             y = Trim(ls(1))
                             If Not IsNumeric(x) Then
-                                Stop
+                                ' The entry is skipped.
                             ElseIf Not IsNumeric(y) Then
-                                Stop
+                                ' The entry is skipped.
                             Else
                                 With keyword
                                     .Keyword = tag
@@ -182,17 +182,17 @@ Friend Class KeywordIndex
                                 ' True only when the value equals the same marker string.
                                 ls = vbaxrw.Split(","c)
                                 If ls.Length <> 3 Then
-                                    Stop
+                                    ' The entry is skipped.
                                 Else
                                     kx = Trim(ls(0))
                                     ky = Trim(ls(1))
                                     krw = Trim(ls(2))
                                     If Not IsNumeric(kx) Then
-                                        Stop
+                                        ' The entry is skipped.
                                     ElseIf Not IsNumeric(ky) Then
-                                        Stop
+                                        ' The entry is skipped.
                                     ElseIf Not IsNumeric(krw) Then
-                                        Stop
+                                        ' The entry is skipped.
                                     Else
 
                                         With keyword
@@ -214,7 +214,7 @@ Friend Class KeywordIndex
                             End If
                         End If
                     Catch ex As Exception
-                        Stop
+                        ' The entry is skipped.
                     End Try
                 Next
                 Return True

@@ -72,13 +72,13 @@ Friend Class Logger
     End Sub
 
     ''' <summary>
-    ''' The diag file line is written even when the switch is off. Only the trace line depends on
-    ''' it.
+    ''' With bWriteToFile set, the diag file line is written even when the switch is off. Only the
+    ''' trace line depends on it.
     ''' </summary>
     Friend Sub LogMessage(ByVal sMsg As String, ByVal bWriteToFile As Boolean)
 
         LogMessage(sMsg)
-        WriteToFile(_sModul, _sProc, sMsg)
+        If bWriteToFile Then WriteToFile(_sModul, _sProc, sMsg)
 
     End Sub
 

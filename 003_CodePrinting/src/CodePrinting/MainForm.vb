@@ -12,20 +12,22 @@ Friend Class MainForm
 #Region "Properties"
     Friend ReadOnly Property DpiX() As Integer
         Get
-            Dim gr As System.Drawing.Graphics = CreateGraphics()
-            ' DPI is measured anew on each read. The Single value narrows to Integer, so 96.0
-            ' becomes 96.
-            Me._dpiX = gr.DpiX
+            Using gr As System.Drawing.Graphics = CreateGraphics()
+                ' DPI is measured anew on each read. The Single value narrows to Integer, so 96.0
+                ' becomes 96.
+                Me._dpiX = gr.DpiX
+            End Using
             Return Me._dpiX
         End Get
     End Property
 
     Friend ReadOnly Property DpiY() As Integer
         Get
-            Dim gr As System.Drawing.Graphics = CreateGraphics()
-            ' The cached field is overwritten on every read and is never returned without
-            ' measuring.
-            Me._dpiY = gr.DpiY
+            Using gr As System.Drawing.Graphics = CreateGraphics()
+                ' The cached field is overwritten on every read and is never returned without
+                ' measuring.
+                Me._dpiY = gr.DpiY
+            End Using
             Return Me._dpiY
         End Get
     End Property

@@ -198,7 +198,7 @@ Namespace CodePrinting
 
                 PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(8985), "")
 
-                Dim AddInLoadedProperly As Boolean = True
+                Dim AddInLoadedProperly As Boolean = False
 
                 ' Initialize catches its own exceptions, so startup goes on to the checks even if
                 ' cleanup failed.

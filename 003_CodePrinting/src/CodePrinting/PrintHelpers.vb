@@ -86,20 +86,20 @@ Module PrintHelpers
    (ByVal hMenu As IntPtr, ByVal wIDEnableItem As Integer, ByVal wEnable As Integer) As Boolean
 
     Friend Declare Function HtmlHelpA Lib "hhctrl.ocx" Alias "HtmlHelpA" _
-    (ByVal hwndCaller As Long, ByVal pszFile As String, ByVal uCommand As Long, ByVal dwData As Long) As Long
+    (ByVal hwndCaller As IntPtr, ByVal pszFile As String, ByVal uCommand As Integer, ByVal dwData As IntPtr) As IntPtr
 
     Friend Declare Function ShellExecuteA Lib "shell32.dll" Alias "ShellExecuteA" _
         (ByVal hWnd As Integer, ByVal Operation As String, ByVal FileName As String, ByVal Parameters As String, _
     ByVal Directory As String, ByVal ShowCmd As Integer) As Integer
 
-    Friend Declare Function GetDesktopWindow Lib "user32" Alias "GetDesktopWindow" () As Long
+    Friend Declare Function GetDesktopWindow Lib "user32" Alias "GetDesktopWindow" () As IntPtr
 
-    Friend Declare Function BitBlt Lib "gdi32" Alias "BitBlt" (ByVal hDestDC As Long, ByVal x As Long, ByVal y As Long, ByVal nWidth As Long, ByVal nHeight As Long, ByVal hSrcDC As Long, ByVal xSrc As Long, ByVal ySrc As Long, ByVal dwRop As Long) As Long
-    Friend Declare Function CreateCompatibleDC Lib "gdi32" Alias "CreateCompatibleDC" (ByVal hDC As Long) As Long
-    Friend Declare Function DeleteDC Lib "gdi32" Alias "DeleteDC" (ByVal hDC As Long) As Long
-    Friend Declare Function GetDC Lib "user32" Alias "GetDC" (ByVal hWnd As Long) As Long
-    Friend Declare Function ReleaseDC Lib "user32" Alias "ReleaseDC" (ByVal hWnd As Long, ByVal hDC As Long) As Long
-    Friend Declare Function SelectObject Lib "gdi32" Alias "SelectObject" (ByVal hDC As Long, ByVal hObject As Long) As Long
+    Friend Declare Function BitBlt Lib "gdi32" Alias "BitBlt" (ByVal hDestDC As IntPtr, ByVal x As Integer, ByVal y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hSrcDC As IntPtr, ByVal xSrc As Integer, ByVal ySrc As Integer, ByVal dwRop As Integer) As Integer
+    Friend Declare Function CreateCompatibleDC Lib "gdi32" Alias "CreateCompatibleDC" (ByVal hDC As IntPtr) As IntPtr
+    Friend Declare Function DeleteDC Lib "gdi32" Alias "DeleteDC" (ByVal hDC As IntPtr) As Integer
+    Friend Declare Function GetDC Lib "user32" Alias "GetDC" (ByVal hWnd As IntPtr) As IntPtr
+    Friend Declare Function ReleaseDC Lib "user32" Alias "ReleaseDC" (ByVal hWnd As IntPtr, ByVal hDC As IntPtr) As Integer
+    Friend Declare Function SelectObject Lib "gdi32" Alias "SelectObject" (ByVal hDC As IntPtr, ByVal hObject As IntPtr) As IntPtr
 #End Region
 
     Private ReadOnly ModuleName As String = EmbeddedStringTable.GetString(23637)

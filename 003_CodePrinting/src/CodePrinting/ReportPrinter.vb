@@ -16,6 +16,8 @@ Class ReportPrinter
 #Region "Functions for building the cover sheet of the printout"
 
     Private Sub sReplaceInRTF(ByRef rtfBox As RichTextBox, ByVal sTag As String, ByVal sValue As String)
+        ' Backslashes and braces are RTF control characters, so a text value has them escaped.
+        If sValue IsNot Nothing Then sValue = sValue.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
         If sValue Is Nothing Then sValue = EmbeddedStringTable.GetString(7151)
         rtfBox.Rtf = rtfBox.Rtf.Replace(sTag, sValue)
     End Sub
@@ -30,7 +32,7 @@ Class ReportPrinter
         Dim sVariableName As String = ""
         Dim sValue As String = ""
         Dim bSearch As Boolean = True
-        iStart = 1
+        iStart = 0
         While bSearch
             iStart = rtfBox.Find(EmbeddedStringTable.GetString(7218), iStart, RichTextBoxFinds.None)
             If Not (iStart < 0) Then
@@ -45,7 +47,8 @@ Class ReportPrinter
                         rtfBox.SelectionStart = iStart
                         rtfBox.SelectionLength = iEnd - iStart + 1
                         sValue = Environ(sVariableName)
-                        If sValue IsNot Nothing Then
+                        ' Environ gives an empty string for a variable that does not exist.
+                        If sValue <> "" Then
                             rtfBox.SelectedText = sValue
                         Else
                             iStart = iStart + 1

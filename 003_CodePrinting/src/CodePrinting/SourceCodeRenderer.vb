@@ -112,7 +112,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                 ' queue this line again or start another flush.
                 ProcessLine(llCodeBlockLineNumber, lsLine, lsLine, lbTextProcessed, _
                              isFinalising, lbLineSplit, lbSuppress, _
-                                    False, False, dividerKind, True, False)
+                                    False, False, dividerKind, renderComments, False)
             Next
 
             '
@@ -249,6 +249,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
             Dim lsLetter As String = ""
             Dim lsLine As String = ""
             Dim lbRetainConnection As Boolean
+            Dim lbQueuedFromEditor As Boolean = False
             Dim lbInsertCommentCharToAlignFlowAlignChar As Boolean
             Dim lvIndentInfo As IndentInfo = Nothing
             ' The style of the token being written, and the token written before it.
@@ -292,6 +293,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                         continuation = True
                         Exit Sub
                     End If
+                    lbQueuedFromEditor = True
 
                 End If
 
@@ -300,6 +302,11 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                 FlushOutputLines(isFinalising, outputLines, dividerKind, renderComments)
 
                 continuation = False
+
+                ' A queued editor line has just been rendered by the flush.
+                If lbQueuedFromEditor Then
+                    Exit Sub
+                End If
 
                 ' A line matching a tokenizer keyword opens a group in sourceLines. Further
                 ' keyword lines keep joining the group, because this test comes before the
@@ -589,7 +596,11 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                                 lsImagePath = PrintHelpers.Config.DesignerImage.ImageFolder & EmbeddedStringTable.GetString(24357) & lsImagePath
                             End If
 
-                            lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                            ' Rendered comments already hold the caption's words; otherwise the
+                            ' caption is printed here.
+                            If Not renderComments Then
+                                lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                            End If
 
                             ' The comment text is printed whether or not the image file exists.
                             ' Only the image itself depends on the file.

@@ -61,6 +61,10 @@ Friend Class XmlLocalizer
             ' Section and name are pasted into the XPath as-is. A value that makes the expression
             ' invalid throws, so names must not contain characters that break the query.
             oNode = CType(m_MainDocument.SelectSingleNode(EmbeddedStringTable.GetString(12000) & rSection & EmbeddedStringTable.GetString(12071)), XmlElement)
+            ' The named entry is looked up in the section, as FindChildElement does.
+            If oNode IsNot Nothing Then
+                oNode = CType(oNode.SelectSingleNode(EmbeddedStringTable.GetString(13109) & rName & EmbeddedStringTable.GetString(12071)), XmlElement)
+            End If
         Catch ex As Exception
             ' A failed query stops in the debugger and then returns Nothing.
             Debugger.Break()
@@ -607,10 +611,12 @@ Friend Class XmlLocalizer
         Try
             tPath = PrintHelpers.CreateIndexPath(rFileName)
             If File.Exists(tPath) Then
+                ' The override flag loads the file as the override texts, not the main ones.
+                Dim oDocument As XmlDocument = If(rUseOverride, m_OverrideDocument, m_MainDocument)
                 ' With no resolver, external DTDs and entities referenced by the file are not
                 ' fetched during Load.
-                m_MainDocument.XmlResolver = Nothing
-                m_MainDocument.Load(tPath)
+                oDocument.XmlResolver = Nothing
+                oDocument.Load(tPath)
             Else
                 MsgBox(EmbeddedStringTable.GetString(13752) & tPath & EmbeddedStringTable.GetString(13791), MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground)
                 Return False

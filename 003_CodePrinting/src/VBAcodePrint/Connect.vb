@@ -248,11 +248,13 @@ Namespace VBAcodePrint
 				PrintHelpers.ReportException(ex, PrintHelpers.Log.LastMessage)
 				PrintHelpers.IsInitialized = False
 				PrintHelpers.IsRunning = False
+				Mouse.OverrideCursor = Nothing
 
 			Catch ex As Exception
 				PrintHelpers.ReportException(ex, msg)
 				PrintHelpers.IsInitialized = False
 				PrintHelpers.IsRunning = False
+				Mouse.OverrideCursor = Nothing
 
 			End Try
 

@@ -111,12 +111,14 @@ Class ErrorReportWindow
                 Case 34
                     ' 34 represents a double quote, which is skipped
                 Case Else
-                    ' change to hexadecimal
-                    Dim hexVal As String = Hex(Asc(char1))
-                    If hexVal.Length = 1 Then
-                        hexVal = "0" & hexVal
-                    End If
-                    sz = sz & "%" & hexVal
+                    ' change to hexadecimal, one code for each UTF-8 byte of the character
+                    For Each utf8Byte As Byte In System.Text.Encoding.UTF8.GetBytes(char1)
+                        Dim hexVal As String = Hex(utf8Byte)
+                        If hexVal.Length = 1 Then
+                            hexVal = "0" & hexVal
+                        End If
+                        sz = sz & "%" & hexVal
+                    Next
             End Select
         Next i
 
@@ -131,10 +133,6 @@ Class ErrorReportWindow
         Dim assem As New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(System.Reflection.Assembly.GetExecutingAssembly())
 
         Dim title As String = ""
-
-
-        'set the data in the top section
-        Me.ucWindowTitle.Version = PrintHelpers.ReportTitle
 
 
         ' After Send has been clicked, IsPrintingActive stays True, so any later call returns here
@@ -152,6 +150,7 @@ Class ErrorReportWindow
         PrintHelpers.TempFolder = assem.AssemblyName
 
         PrintHelpers.ReportTitle = String.Format("{0}.{1}.{2}.{3}", assem.Version.Major, assem.Version.Minor, assem.Version.Build, assem.Version.Revision)
+        Me.ucWindowTitle.Version = PrintHelpers.ReportTitle
 
         'set the data in the top section
         txtSubject.Text = My.Resources.error_subject & PrintHelpers.TempFolder & My.Resources.error_subject_version & PrintHelpers.ReportTitle

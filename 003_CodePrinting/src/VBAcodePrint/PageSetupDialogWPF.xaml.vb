@@ -47,6 +47,7 @@ Partial Friend Class PrintOptionsWindow
                 PrintHelpers.IsTocEnabled = False
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, sMsg)
+                PrintHelpers.IsTocEnabled = False
             End Try
         End If
     End Sub

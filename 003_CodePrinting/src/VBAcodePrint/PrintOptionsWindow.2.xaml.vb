@@ -73,21 +73,21 @@ Partial Friend Class PrintOptionsWindow
 
             ' A stored margin outside the control's range is replaced by the control's Minimum,
             ' and that value is also written back to the config.
-            If (PrintHelpers.Config.PageSetup.Margins.Top2 >= txtMarginTop.Minimum) And (PrintHelpers.Config.PageSetup.Margins.Top2 < txtMarginTop.Maximum) Then
+            If (PrintHelpers.Config.PageSetup.Margins.Top2 >= txtMarginTop.Minimum) And (PrintHelpers.Config.PageSetup.Margins.Top2 <= txtMarginTop.Maximum) Then
                 txtMarginTop.Value = PrintHelpers.Config.PageSetup.Margins.Top2
             Else
                 PrintHelpers.Config.PageSetup.Margins.Top2 = txtMarginTop.Minimum
                 txtMarginTop.Value = PrintHelpers.Config.PageSetup.Margins.Top2
             End If
 
-            If (PrintHelpers.Config.PageSetup.Margins.Bottom >= txtMarginBottom.Minimum) And (PrintHelpers.Config.PageSetup.Margins.Bottom < txtMarginBottom.Maximum) Then
+            If (PrintHelpers.Config.PageSetup.Margins.Bottom >= txtMarginBottom.Minimum) And (PrintHelpers.Config.PageSetup.Margins.Bottom <= txtMarginBottom.Maximum) Then
                 txtMarginBottom.Value = PrintHelpers.Config.PageSetup.Margins.Bottom
             Else
                 PrintHelpers.Config.PageSetup.Margins.Bottom = txtMarginBottom.Minimum
                 txtMarginBottom.Value = PrintHelpers.Config.PageSetup.Margins.Bottom
             End If
 
-            If (PrintHelpers.Config.PageSetup.Margins.Left2 >= txtMarginLeft.Minimum) And (PrintHelpers.Config.PageSetup.Margins.Left2 < txtMarginLeft.Maximum) Then
+            If (PrintHelpers.Config.PageSetup.Margins.Left2 >= txtMarginLeft.Minimum) And (PrintHelpers.Config.PageSetup.Margins.Left2 <= txtMarginLeft.Maximum) Then
                 txtMarginLeft.Value = PrintHelpers.Config.PageSetup.Margins.Left2
             Else
                 PrintHelpers.Config.PageSetup.Margins.Left2 = txtMarginLeft.Minimum

@@ -134,7 +134,7 @@ Partial Friend Class PrintOptionsWindow
             _printDocument.SetPageHeaderFooter(EmbeddedStringTable.GetString(26553), "Printed: " + Format(Now, "dddd, MMMM dd, yyyy Thh:mm:ss tt") + EmbeddedStringTable.GetString(26663), 0, False, True)
 
             ' The control stays hidden while the document is built and is shown again once
-            ' Generate has run.
+            ' Generate has run, or by the Catch when building fails.
             With S1PrintPreviewControl
                 .Document = _multiDocument
                 .Visible = False
@@ -243,6 +243,7 @@ Partial Friend Class PrintOptionsWindow
 
         Catch ex As Exception
             PrintHelpers.ReportException(ex, cFunctionName)
+            S1PrintPreviewControl.Visible = True
         End Try
 
         ' The render target and the job are released on every call, whether or not generation
@@ -264,6 +265,8 @@ Partial Friend Class PrintOptionsWindow
 
         chkIndent.IsChecked = PrintHelpers.Config.Indent.IndentCode
         txtIndentSize.Value = PrintHelpers.Config.Indent.IndentSpacing
+        lblIndentSize.IsEnabled = PrintHelpers.Config.Indent.IndentCode
+        txtIndentSize.IsEnabled = PrintHelpers.Config.Indent.IndentCode
         With txtLineNumberInterval
             .DecimalPlaces = 0
             .Minimum = 1

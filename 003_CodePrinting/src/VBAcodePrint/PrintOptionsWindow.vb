@@ -51,6 +51,7 @@ Partial Friend Class PrintOptionsWindow
 
             Catch ex As Exception
                 PrintHelpers.ReportException(ex, sProcName)
+                PrintHelpers.IsUpdating = False
             End Try
         End If
     End Sub

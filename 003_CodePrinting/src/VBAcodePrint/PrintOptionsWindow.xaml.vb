@@ -341,10 +341,12 @@ Partial Class PrintOptionsWindow
   End Sub
 
   ''' <summary>
-  ''' Runs on every close, including the title-bar close button, so options are saved and
-  ''' DialogResult is True on that path as well.
+  ''' Done and Cancel set DialogResult, which closes the window, after their own work. A close by
+  ''' the title-bar button leaves it unset, so the options are saved here and DialogResult is True
+  ''' on that path as well.
   ''' </summary>
   Private Sub winOptions_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+    If Me.DialogResult.HasValue Then Exit Sub
     Call SaveOptions()
 
     Me.DialogResult = True
@@ -456,6 +458,7 @@ Partial Class PrintOptionsWindow
     Dim bReloaded As Boolean = PrintHelpers.Config.LoadPrintSettings()
 
     Me.Cursor = Cursors.None
+    Mouse.OverrideCursor = Nothing
     Me.DialogResult = False
   End Sub
 

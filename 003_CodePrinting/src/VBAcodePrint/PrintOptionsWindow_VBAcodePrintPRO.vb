@@ -71,7 +71,8 @@ Partial Class PrintOptionsWindow
         ' two runs last owns it.
         Me.DataContext = oThicknessList
         cboConnectingLinesThickness.ItemsSource = oThicknessList.Source
-        cboConnectingLinesThickness.SelectedIndex = PrintHelpers.Config.ConnectingLines.Border.LineWidth
+        ' The list starts at thickness 1, so a thickness sits one place below its number.
+        cboConnectingLinesThickness.SelectedIndex = PrintHelpers.Config.ConnectingLines.Border.LineWidth - 1
 
     End Sub
 
@@ -189,7 +190,6 @@ Partial Class PrintOptionsWindow
             Dim item As BorderSetting = If(obj Is Nothing, New BorderSetting(), DirectCast(obj, BorderSetting))
 
             Dim iThickness As Integer = CInt(item.Thickness)
-            PrintHelpers.Config.ConnectingLines.Border.LineWidth = CShort(iThickness)
             If lstDividerItem.SelectedItem IsNot Nothing Then
                 Dim oDivider As ComboItem = CType(lstDividerItem.SelectedItem, ComboItem)
                 ' ComboItem.Value holds "1" or "3" (see InitializeDividerItems), and that number

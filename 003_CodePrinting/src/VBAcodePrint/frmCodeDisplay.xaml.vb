@@ -57,7 +57,8 @@ Namespace VBAcodePrint
                 ' If the last item edited is a code font, the name goes to every code font in
                 ' _blocksCollection so code elements stay in one font. Each entry is fetched by
                 ' calling a member of CustomFontItems by name, passing the FontFor key.
-                If lfntM_FontItem.isCodeFont Then
+                ' With no item selected, no font item was edited.
+                If lfntM_FontItem IsNot Nothing AndAlso lfntM_FontItem.isCodeFont Then
                     For li_item = 1 To _blocksCollection.Count
                         lfntM_FontItem = DirectCast(CallByName(PrintHelpers.Config.FontManager.CustomFontItems, EmbeddedStringTable.GetString(19739), CallType.Get, _blocksCollection.Item(li_item)), clsFontItem)
                         If lfntM_FontItem.isCodeFont Then lfntM_FontItem.Name = CStr(cboFontNames.SelectedValue)
@@ -111,7 +112,7 @@ Namespace VBAcodePrint
                     Next
 
                     ' Code fonts share one size, as with the font name.
-                    If lfntM_FontItem.isCodeFont Then
+                    If lfntM_FontItem IsNot Nothing AndAlso lfntM_FontItem.isCodeFont Then
                         For li_item = 1 To _blocksCollection.Count
                             lfntM_FontItem = DirectCast(CallByName(PrintHelpers.Config.FontManager.CustomFontItems, EmbeddedStringTable.GetString(19739), CallType.Get, _blocksCollection.Item(li_item)), clsFontItem)
                             If lfntM_FontItem.isCodeFont Then lfntM_FontItem.Size = CInt(cboFontSizes.SelectedValue)
@@ -134,6 +135,8 @@ Namespace VBAcodePrint
             Try
 
                 If PrintHelpers.IsTocEnabled Then Exit Sub
+                ' While ShowFontItem fills the controls, their change events write nothing back.
+                If PrintHelpers.IsCoverSheetEnabled Then Exit Sub
 
                 Dim lfntM_FontItem As clsFontItem
                 Dim lItem As ComboItem
@@ -189,6 +192,8 @@ Namespace VBAcodePrint
             Try
 
                 If PrintHelpers.IsTocEnabled Then Exit Sub
+                ' While ShowFontItem fills the controls, their change events write nothing back.
+                If PrintHelpers.IsCoverSheetEnabled Then Exit Sub
 
                 Dim lfntM_FontItem As clsFontItem
                 Dim lItem As ComboItem
@@ -225,6 +230,8 @@ Namespace VBAcodePrint
             Try
 
                 If PrintHelpers.IsTocEnabled Then Exit Sub
+                ' While ShowFontItem fills the controls, their change events write nothing back.
+                If PrintHelpers.IsCoverSheetEnabled Then Exit Sub
 
                 Dim lfntM_FontItem As clsFontItem
                 Dim lItem As ComboItem

@@ -113,6 +113,7 @@ Partial Friend Class PrintOptionsWindow
             PrintHelpers.IsTocEnabled = False
         Catch ex As Exception
             PrintHelpers.ReportException(ex, ThisMethod)
+            PrintHelpers.IsTocEnabled = False
         End Try
 
     End Sub
@@ -137,6 +138,7 @@ Partial Friend Class PrintOptionsWindow
             PrintHelpers.IsTocEnabled = False
         Catch ex As Exception
             PrintHelpers.ReportException(ex, ThisMethod)
+            PrintHelpers.IsTocEnabled = False
         End Try
 
     End Sub
@@ -201,6 +203,7 @@ Partial Friend Class PrintOptionsWindow
             PrintHelpers.IsTocEnabled = False
         Catch ex As Exception
             PrintHelpers.ReportException(ex, ThisMethod)
+            PrintHelpers.IsTocEnabled = False
         End Try
     End Sub
 
@@ -293,6 +296,7 @@ Partial Friend Class PrintOptionsWindow
             PrintHelpers.IsTocEnabled = False
         Catch ex As Exception
             PrintHelpers.ReportException(ex, ThisMethod)
+            PrintHelpers.IsTocEnabled = False
         End Try
 
     End Sub
@@ -317,6 +321,7 @@ Partial Friend Class PrintOptionsWindow
             PrintHelpers.IsTocEnabled = False
         Catch ex As Exception
             PrintHelpers.ReportException(ex, ThisMethod)
+            PrintHelpers.IsTocEnabled = False
         End Try
     End Sub
 
@@ -340,6 +345,7 @@ Partial Friend Class PrintOptionsWindow
             PrintHelpers.IsTocEnabled = False
         Catch ex As Exception
             PrintHelpers.ReportException(ex, ThisMethod)
+            PrintHelpers.IsTocEnabled = False
         End Try
 
     End Sub

@@ -352,6 +352,7 @@ Partial Friend Class winPrintPreview
 					End If
 					Dim sorted_Index = cboZoom.Items.Add(cbi)
 				Next
+				cboZoom.SelectedItem = cbiNew
 			End If
 		Else   ' zoommode
 			For Each cbi In cboZoom.Items
