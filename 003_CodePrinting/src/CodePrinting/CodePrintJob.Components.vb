@@ -109,7 +109,7 @@ Partial Friend Class CodePrintJob
 
                 p_lTempSelRowIndex = _sourceRenderer.CurrentRowIndex
 
-                ApplyFontStyle(CType(23, BelveNex.PrintPreview.enFonts))
+                ApplyFontStyle(BelveNex.PrintPreview.enFonts.TOKEN_C_C___USER_KEYWORDS)
 
                 p_bLastLine = True
 

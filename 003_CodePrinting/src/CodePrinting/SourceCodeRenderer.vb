@@ -253,8 +253,8 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
             Dim lbInsertCommentCharToAlignFlowAlignChar As Boolean
             Dim lvIndentInfo As IndentInfo = Nothing
             ' The style of the token being written, and the token written before it.
-            Dim cfc7f6a07ce5d926516c1fe38f392dd06 As C1.C1Preview.Style
-            Dim c96c2b9db001fa5b391fb05e5e935782a As PrintHelpers.OutlineEntry
+            Dim lvStyle As C1.C1Preview.Style
+            Dim lvPreviousItem As PrintHelpers.OutlineEntry
             Dim lbInsertDummyCommentIntoComments As Boolean = True
             Dim lvRenderObject As C1.C1Preview.RenderObject = Nothing
             Dim lvParts() As String
@@ -266,7 +266,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
             ProcessPendingEvents()
 
-            sourceRender.CurrentLineConnectionType = CType(1, LineConnectionType)
+            sourceRender.CurrentLineConnectionType = LineConnectionType.None
 
             lbRetainConnection = False
 
@@ -427,7 +427,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                 If Not lbIsIfStatement Then
                     lbIsIfStatement = True
 
-                    sourceRender.CurrentLineConnectionType = CType(1, LineConnectionType)
+                    sourceRender.CurrentLineConnectionType = LineConnectionType.None
 
                     If modifyIndent Then
                         ' Whitespace is skipped on a copy, so lvStatements keeps its whitespace
@@ -464,14 +464,14 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                     If lvIndentInfo IsNot Nothing Then
                         sourceRender.CurrentIndentLevel += lvIndentInfo.IndentBefore
 
-                        ' The connection type defaults to 1. Only the first flag that is set
-                        ' applies, checked in the order 2, 4, 3.
+                        ' The connection type defaults to None. Only the first flag that is set
+                        ' applies, checked in the order Open, OpenClose, Close.
                         If lvIndentInfo.IsOpening Then
-                            sourceRender.CurrentLineConnectionType = CType(2, LineConnectionType)
+                            sourceRender.CurrentLineConnectionType = LineConnectionType.Open
                         ElseIf lvIndentInfo.IsContinuing Then
-                            sourceRender.CurrentLineConnectionType = CType(4, LineConnectionType)
+                            sourceRender.CurrentLineConnectionType = LineConnectionType.OpenClose
                         ElseIf lvIndentInfo.IsClosing Then
-                            sourceRender.CurrentLineConnectionType = CType(3, LineConnectionType)
+                            sourceRender.CurrentLineConnectionType = LineConnectionType.Close
                         End If
 
                     End If
@@ -491,12 +491,12 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
             llIndex = -1
 
-            c96c2b9db001fa5b391fb05e5e935782a = Nothing
+            lvPreviousItem = Nothing
 
             procName = EmbeddedStringTable.GetString(24299)
             lvItem = GetItemResult(lvStatements, llIndex)
 
-            cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(3, enFonts))
+            lvStyle = GetStyleForFont(enFonts.TOKEN_CODE_INDENT)
 
             ' The loop has no exit condition. It ends only through the Exit Do branches, meaning a
             ' token starting with string 23857 or a token of kind Code900 to Code902, or through
@@ -506,10 +506,10 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
                 If PrintHelpers.StartsWithText(LTrim(lsTrimmedLine.ToUpper(PrintHelpers.Culture)), EmbeddedStringTable.GetString(23857)) Then
 
-                    cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(5, enFonts))
+                    lvStyle = GetStyleForFont(enFonts.TOKEN_LINE_NUMBERS)
                     lvParts = lvItem.Caption.Split(" "c)
                     For i = 0 To lvParts.Length - 1
-                        lvRenderObject = AppendStyledText(lvParts(i) & EmbeddedStringTable.GetString(269), cfc7f6a07ce5d926516c1fe38f392dd06)
+                        lvRenderObject = AppendStyledText(lvParts(i) & EmbeddedStringTable.GetString(269), lvStyle)
                     Next
 
                     WriteHeader()
@@ -534,16 +534,16 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                         Exit Do
 
                     Case PrintHelpers.RenderCode.Code04
-                        cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(4, enFonts))
-                        lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                        lvStyle = GetStyleForFont(enFonts.TOKEN_DIRECTIVE_MARKER)
+                        lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
                     Case PrintHelpers.RenderCode.Code03
-                        cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(3, enFonts))
-                        lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                        lvStyle = GetStyleForFont(enFonts.TOKEN_CODE_INDENT)
+                        lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
                     Case PrintHelpers.RenderCode.Code20
-                        cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(29, enFonts))
-                        lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                        lvStyle = GetStyleForFont(enFonts.TOKEN_COLLAPSIBLE_TEXT)
+                        lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
                     Case PrintHelpers.RenderCode.Code05
 
@@ -558,13 +558,13 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                                 RenderLineNumber(True)
                             End If
 
-                            cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(5, enFonts))
+                            lvStyle = GetStyleForFont(enFonts.TOKEN_LINE_NUMBERS)
 
                             If lvItem.Caption <> "" Then
                                 ' Each word becomes its own render object, followed by string 269.
                                 lvParts = lvItem.Caption.Split(" "c)
                                 For i = 0 To lvParts.Length - 1
-                                    lvRenderObject = AppendStyledText(lvParts(i) & EmbeddedStringTable.GetString(269), cfc7f6a07ce5d926516c1fe38f392dd06)
+                                    lvRenderObject = AppendStyledText(lvParts(i) & EmbeddedStringTable.GetString(269), lvStyle)
                                 Next
                             End If
                         End If
@@ -599,7 +599,7 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                             ' Rendered comments already hold the caption's words; otherwise the
                             ' caption is printed here.
                             If Not renderComments Then
-                                lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                                lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
                             End If
 
                             ' The comment text is printed whether or not the image file exists.
@@ -631,24 +631,24 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                         End If
 
                     Case PrintHelpers.RenderCode.Code06
-                        cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(28, enFonts))
+                        lvStyle = GetStyleForFont(enFonts.TOKEN_WORD_WRAPPED_TEXT)
                         lvParts = lvItem.Caption.Split(" "c)
                         For i = 0 To lvParts.Length - 1
-                            lvRenderObject = AppendStyledText(lvParts(i) & EmbeddedStringTable.GetString(269), cfc7f6a07ce5d926516c1fe38f392dd06)
+                            lvRenderObject = AppendStyledText(lvParts(i) & EmbeddedStringTable.GetString(269), lvStyle)
                         Next
 
                     Case PrintHelpers.RenderCode.Code24
-                        cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(24, enFonts))
-                        lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                        lvStyle = GetStyleForFont(enFonts.TOKEN_CODE_LITERAL)
+                        lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
                     Case PrintHelpers.RenderCode.Code23
                         lbIsKeyword = False
 
                         ' A keyword-class token that follows a token with caption 3358 or 24360 is
                         ' styled as an identifier and added to the index.
-                        If PrintHelpers.CharClass.IsReservedWord(lvItem.Caption) And c96c2b9db001fa5b391fb05e5e935782a.Caption <> EmbeddedStringTable.GetString(3358) And c96c2b9db001fa5b391fb05e5e935782a.Caption <> EmbeddedStringTable.GetString(24360) Then
-                            cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(23, enFonts))
-                            lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                        If PrintHelpers.CharClass.IsReservedWord(lvItem.Caption) And lvPreviousItem.Caption <> EmbeddedStringTable.GetString(3358) And lvPreviousItem.Caption <> EmbeddedStringTable.GetString(24360) Then
+                            lvStyle = GetStyleForFont(enFonts.TOKEN_C_C___USER_KEYWORDS)
+                            lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
                             Dim lsKeyword As String = lvItem.Caption
                             Select Case lsKeyword
@@ -658,36 +658,36 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                                     End If
                             End Select
                         Else
-                            cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(22, enFonts))
-                            lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                            lvStyle = GetStyleForFont(enFonts.TOKEN_CODE_IDENTIFIER)
+                            lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
                             ' Identifier occurrences are recorded in the page index against their
                             ' render object.
                             renderCollector.AddOccurrence(lvItem.Caption, lvRenderObject)
                         End If
 
                     Case PrintHelpers.RenderCode.Code22
-                        cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(22, enFonts))
-                        lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                        lvStyle = GetStyleForFont(enFonts.TOKEN_CODE_IDENTIFIER)
+                        lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
                         renderCollector.AddOccurrence(lvItem.Caption, lvRenderObject)
 
                     Case PrintHelpers.RenderCode.Code25
-                        cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(29, enFonts))
-                        lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                        lvStyle = GetStyleForFont(enFonts.TOKEN_COLLAPSIBLE_TEXT)
+                        lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
                     Case PrintHelpers.RenderCode.Code07
-                        cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(29, enFonts))
-                        lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                        lvStyle = GetStyleForFont(enFonts.TOKEN_COLLAPSIBLE_TEXT)
+                        lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
                     Case Else
-                        cfc7f6a07ce5d926516c1fe38f392dd06 = GetStyleForFont(CType(22, enFonts))
+                        lvStyle = GetStyleForFont(enFonts.TOKEN_CODE_IDENTIFIER)
                         If lvItem.Caption <> "" Then
-                            lvRenderObject = AppendStyledText(lvItem.Caption, cfc7f6a07ce5d926516c1fe38f392dd06)
+                            lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
                         End If
 
                 End Select
 
                 procName = EmbeddedStringTable.GetString(24299)
-                c96c2b9db001fa5b391fb05e5e935782a = lvItem
+                lvPreviousItem = lvItem
                 lvItem = GetItemResult(lvStatements, llIndex)
             Loop
 
