@@ -99,7 +99,6 @@ Partial Friend Class AppOptions2
     End Function
 
     Friend Function ReadConfigValue(ByRef sectionPath As String, ByRef attributeName As String, ByRef defaultValue As Object, Optional ByVal minValue As Long = -1, Optional ByVal maxValue As Long = -1) As Object
-        Dim emptyText As String = ""
         Dim attributeValue As String
         Dim intValue As Integer
         Dim decimalValue As Decimal
@@ -380,16 +379,12 @@ Partial Friend Class AppOptions2
         Try
             PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(14151), EmbeddedStringTable.GetString(14586), "")
 
-            Dim RegistryPath As String = Nothing
-            Dim AssemblyName As String = ""
             Dim AppPath As String = ""
             Dim XmlName As String
-            Dim XmlFn As String = ""
 
             ' Indices 0 to 15, sixteen entries.
             PrintHelpers.Config.DividerLineOptions = New PrintHelpers.HeaderState(15) {}
 
-            Dim copyToRegistry As Boolean = False
 
             AppPath = PrintHelpers.CreateDetailsPath()
 
@@ -410,7 +405,7 @@ Partial Friend Class AppOptions2
             ' A settings file that fails to load is reported and overwritten with the template
             ' copy.
             If PrintHelpers.SettingsDocument Is Nothing Then
-                Dim answer As MsgBoxResult = PrintHelpers.ShowMessage(EmbeddedStringTable.GetString(14623), EmbeddedStringTable.GetString(14632), MsgBoxStyle.Critical)
+                PrintHelpers.ShowMessage(EmbeddedStringTable.GetString(14623), EmbeddedStringTable.GetString(14632), MsgBoxStyle.Critical)
                 ClearReadOnly(PrintHelpers.CreateSourcePath())
                 ClearReadOnly(AppPath)
 

@@ -89,7 +89,7 @@ Friend Class AttributeSynchronizer
                         Me.BuildXPath(XmlDoc, Node, XPath)
                         Dim Name As String = ""
                         Me.CheckNodes(Node, XPath)
-                        Dim Result As Boolean = Me.CheckNodeTree(XmlDoc, ObjDoc, Node.ChildNodes, ParentNodeList)
+                        Me.CheckNodeTree(XmlDoc, ObjDoc, Node.ChildNodes, ParentNodeList)
                     Else
                         XPath = ""
                         Me.BuildXPath(XmlDoc, Node, XPath)

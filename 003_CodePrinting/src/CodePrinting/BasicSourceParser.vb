@@ -106,7 +106,7 @@ Friend Class BasicSourceParser
                     indent = indent - indentWidth
                 End If
                 If indent > 0 Then
-                    Dim spaceIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code03, New String(" "c, indent), isVisible, m_InGroup))
+                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code03, New String(" "c, indent), isVisible, m_InGroup))
                 End If
             Else
                 ' A new statement resets the base indent and level that later continued lines are
@@ -128,11 +128,11 @@ Friend Class BasicSourceParser
                     Case EmbeddedStringTable.GetString(23842)
                         ' End marker with an empty caption. The loop stops here without consuming
                         ' the character.
-                        Dim endIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code902, "", isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code902, "", isVisible, m_InGroup))
                         Exit While
                     Case EmbeddedStringTable.GetString(2141)
                         ch = m_Scanner.ReadChar()
-                        Dim continuationIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code900, "", isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code900, "", isVisible, m_InGroup))
                         ' Only this path changes m_LineContinued. The value decides how the next
                         ' line's indent is computed.
                         m_LineContinued = IsKeyword()
@@ -146,17 +146,17 @@ Friend Class BasicSourceParser
                             Select Case ch
                                 Case EmbeddedStringTable.GetString(269)
                                     ch = m_Scanner.ReadChar()
-                                    Dim indentText As StringBuilder = sb.Append(ch)
+                                    sb.Append(ch)
                                 Case Else
                                     Exit While
                             End Select
                         End While
 
-                        Dim indentIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code03, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code03, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(23845) To EmbeddedStringTable.GetString(23848), EmbeddedStringTable.GetString(23851) To EmbeddedStringTable.GetString(23854), EmbeddedStringTable.GetString(18559)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
-                        Dim wordStart As StringBuilder = sb.Append(ch)
+                        sb.Append(ch)
                         ' Checked right after the first character. A match turns the rest of the
                         ' line, up to the end or continuation character, into a single comment
                         ' token.
@@ -169,11 +169,11 @@ Friend Class BasicSourceParser
                                         Exit While
                                     Case Else
                                         ch = m_Scanner.ReadChar()
-                                        Dim commentText As StringBuilder = sb.Append(ch)
+                                        sb.Append(ch)
                                 End Select
                             End While
 
-                            Dim commentIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code05, sb.ToString(), isVisible, m_InGroup))
+                            tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code05, sb.ToString(), isVisible, m_InGroup))
                         Else
                             errorContext = EmbeddedStringTable.GetString(23909)
                             While 1 = 1
@@ -181,7 +181,7 @@ Friend Class BasicSourceParser
                                 Select Case ch
                                     Case EmbeddedStringTable.GetString(23845) To EmbeddedStringTable.GetString(23848), EmbeddedStringTable.GetString(23851) To EmbeddedStringTable.GetString(23854), EmbeddedStringTable.GetString(8962) To EmbeddedStringTable.GetString(23952), EmbeddedStringTable.GetString(18559), EmbeddedStringTable.GetString(23955)
                                         ch = m_Scanner.ReadChar()
-                                        Dim wordText As StringBuilder = sb.Append(ch)
+                                        sb.Append(ch)
                                     Case Else
                                         Exit While
                                 End Select
@@ -203,43 +203,43 @@ Friend Class BasicSourceParser
                                     ' Replaces the two earlier tokens, so the multi-part reserved
                                     ' form becomes one token.
                                     tokens.RemoveRange(lastIndex - 1, 2)
-                                    Dim combinedIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code23, combined, isVisible, m_InGroup))
+                                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code23, combined, isVisible, m_InGroup))
                                 Else
                                     If PrintHelpers.CharClass.IsReservedWord(sb.ToString()) Then
                                         tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code23, sb.ToString(), isVisible, m_InGroup))
                                     Else
-                                        Dim identifierIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code22, sb.ToString(), isVisible, m_InGroup))
+                                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code22, sb.ToString(), isVisible, m_InGroup))
                                     End If
                                 End If
                             Else
                                 If PrintHelpers.CharClass.IsReservedWord(sb.ToString()) Then
-                                    Dim keywordIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code23, sb.ToString(), isVisible, m_InGroup))
+                                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code23, sb.ToString(), isVisible, m_InGroup))
                                 Else
-                                    Dim wordIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code22, sb.ToString(), isVisible, m_InGroup))
+                                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code22, sb.ToString(), isVisible, m_InGroup))
                                 End If
                             End If
 
                         End If
                     Case EmbeddedStringTable.GetString(46)
                         sb = New StringBuilder()
-                        Dim openText As StringBuilder = sb.Append(ch)
+                        sb.Append(ch)
                         ch = m_Scanner.ReadChar()
                         ' Set before the token is added, so the opening token itself carries the
                         ' group flag.
                         m_InGroup = True
                         m_GroupDepth += 1
-                        Dim openIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code20, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code20, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(49)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
-                        Dim closeText As StringBuilder = sb.Append(ch)
+                        sb.Append(ch)
                         ' Updated before the token is added, so a matched closing token carries a
                         ' false group flag unless it closes a nested group. A closing without an
                         ' opening gets a different render code.
                         If m_InGroup Then
                             m_GroupDepth -= 1
                             m_InGroup = m_GroupDepth > 0
-                            Dim closeIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code20, sb.ToString(), isVisible, m_InGroup))
+                            tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code20, sb.ToString(), isVisible, m_InGroup))
                         Else
                             tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code25, sb.ToString(), isVisible, m_InGroup))
                         End If
@@ -254,7 +254,7 @@ Friend Class BasicSourceParser
                                 ' token can hold digits on both sides of it.
                                 Case EmbeddedStringTable.GetString(8962) To EmbeddedStringTable.GetString(23952), EmbeddedStringTable.GetString(3358)
                                     ch = m_Scanner.ReadChar()
-                                    Dim numberText As StringBuilder = sb.Append(ch)
+                                    sb.Append(ch)
                                 Case Else
                                     Exit While
                             End Select
@@ -265,7 +265,7 @@ Friend Class BasicSourceParser
                         errorContext = EmbeddedStringTable.GetString(23958)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
-                        Dim hexStart As StringBuilder = sb.Append(ch)
+                        sb.Append(ch)
                         ' Only when the 24003 character follows does the loop go on to take
                         ' letters and digits. Otherwise the token is the single character just
                         ' read.
@@ -279,10 +279,10 @@ Friend Class BasicSourceParser
                                     Select Case ch
                                         Case EmbeddedStringTable.GetString(23845) To EmbeddedStringTable.GetString(24006), EmbeddedStringTable.GetString(23851) To EmbeddedStringTable.GetString(24009), EmbeddedStringTable.GetString(9740)
                                             ch = m_Scanner.ReadChar()
-                                            Dim hexText As StringBuilder = sb.Append(ch)
+                                            sb.Append(ch)
                                         Case EmbeddedStringTable.GetString(8962) To EmbeddedStringTable.GetString(23952)
                                             ch = m_Scanner.ReadChar()
-                                            Dim hexDigits As StringBuilder = sb.Append(ch)
+                                            sb.Append(ch)
                                         Case Else
                                             Exit While
                                     End Select
@@ -292,12 +292,12 @@ Friend Class BasicSourceParser
                     Case EmbeddedStringTable.GetString(3358)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
-                        Dim dotText As StringBuilder = sb.Append(ch)
-                        Dim numberIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code24, sb.ToString(), isVisible, m_InGroup))
+                        sb.Append(ch)
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code24, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(20810)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
-                        Dim remarkStart As StringBuilder = sb.Append(ch)
+                        sb.Append(ch)
                         While 1 = 1
                             ch = m_Scanner.PeekChar()
                             Select Case ch
@@ -307,21 +307,21 @@ Friend Class BasicSourceParser
                                     Exit While
                                 Case Else
                                     ch = m_Scanner.ReadChar()
-                                    Dim remarkText As StringBuilder = sb.Append(ch)
+                                    sb.Append(ch)
                             End Select
                         End While
 
-                        Dim remarkIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code05, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code05, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(24012)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
                         sb.Append(ch)
-                        Dim operatorIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code25, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code25, sb.ToString(), isVisible, m_InGroup))
                         ' The character just read is put at the start of the comment text too, so
                         ' it appears in both the operator token and the comment token.
                         If m_Scanner.MatchesAt(EmbeddedStringTable.GetString(23857)) Then
                             sb = New StringBuilder()
-                            Dim commentStart As StringBuilder = sb.Append(ch)
+                            sb.Append(ch)
                             While 1 = 1
                                 ch = m_Scanner.PeekChar()
                                 Select Case ch
@@ -329,15 +329,15 @@ Friend Class BasicSourceParser
                                         Exit While
                                     Case Else
                                         ch = m_Scanner.ReadChar()
-                                        Dim commentRest As StringBuilder = sb.Append(ch)
+                                        sb.Append(ch)
                                 End Select
                             End While
-                            Dim trailingCommentIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code05, sb.ToString(), isVisible, m_InGroup))
+                            tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code05, sb.ToString(), isVisible, m_InGroup))
                         End If
                     Case EmbeddedStringTable.GetString(21861)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
-                        Dim stringStart As StringBuilder = sb.Append(ch)
+                        sb.Append(ch)
                         While 1 = 1
                             ch = m_Scanner.PeekChar()
                             Select Case ch
@@ -345,7 +345,7 @@ Friend Class BasicSourceParser
                                 ' follows right away, the next pass starts a new token.
                                 Case EmbeddedStringTable.GetString(21861)
                                     ch = m_Scanner.ReadChar()
-                                    Dim stringEnd As StringBuilder = sb.Append(ch)
+                                    sb.Append(ch)
                                     Exit While
                                 ' An unclosed literal ends at the end or continuation character
                                 ' and is added without a closing character.
@@ -361,21 +361,21 @@ Friend Class BasicSourceParser
                         Dim isPlain As Boolean = True
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
-                        Dim hashText As StringBuilder = sb.Append(ch)
+                        sb.Append(ch)
                         ' The marker gets its own token, and the word after it goes into a
                         ' separate token.
-                        Dim hashIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.CodeHashMark, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.CodeHashMark, sb.ToString(), isVisible, m_InGroup))
                         sb = New StringBuilder()
                         While 1 = 1
                             ch = m_Scanner.PeekChar()
                             Select Case ch
                                 Case EmbeddedStringTable.GetString(23845) To EmbeddedStringTable.GetString(23848), EmbeddedStringTable.GetString(23851) To EmbeddedStringTable.GetString(23854)
                                     ch = m_Scanner.ReadChar()
-                                    Dim directiveText As StringBuilder = sb.Append(ch)
+                                    sb.Append(ch)
 
                                 Case EmbeddedStringTable.GetString(8962) To EmbeddedStringTable.GetString(23952), EmbeddedStringTable.GetString(18559), EmbeddedStringTable.GetString(23955)
                                     ch = m_Scanner.ReadChar()
-                                    Dim directiveRest As StringBuilder = sb.Append(ch)
+                                    sb.Append(ch)
                                     isPlain = False
                                 Case Else
                                     Exit While
@@ -383,14 +383,14 @@ Friend Class BasicSourceParser
                         End While
 
                         ' Added even when nothing follows the marker, giving an empty caption.
-                        Dim directiveIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.CodeOther, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.CodeOther, sb.ToString(), isVisible, m_InGroup))
                     Case Else
                         ' Any other character becomes a one-character token, so unknown input
                         ' still advances the scanner.
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
-                        Dim otherText As StringBuilder = sb.Append(ch)
-                        Dim otherIndex As Integer = tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.CodeOther, sb.ToString(), isVisible, m_InGroup))
+                        sb.Append(ch)
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.CodeOther, sb.ToString(), isVisible, m_InGroup))
                 End Select
                 isFirst = False
             End While

@@ -19,7 +19,6 @@ Friend Class CodeModuleReader
 
     Friend Function InvokeProcOfLine(ByVal procName As String, ByVal lineNumber As Integer, ByRef kind As PrintHelpers.SectionKind) As String
 
-        Dim sName As String = ""
         Dim sResult As String = ""
 
         Try
@@ -49,24 +48,24 @@ Friend Class CodeModuleReader
         Dim c As Long = codeModule.CountOfLines
         Dim d As Long = codeModule.CountOfDeclarationLines
         Dim k As Long
-        Dim a0 As BelveNexTools.Interop.VBAExtensibility.vbext_ProcKind
+        Dim procKind As BelveNexTools.Interop.VBAExtensibility.vbext_ProcKind
         Dim s As String
         Dim a As Integer
         Dim sAll() As String
 
         ' Starts at the first line after the declarations.
-        s = codeModule.ProcOfLine(d + 1, a0)
+        s = codeModule.ProcOfLine(d + 1, procKind)
         a = 0
         ReDim Preserve sAll(a)
         sAll(a) = s
         For i = d + 1 To c
             ' Consecutive lines of one procedure return the same name, so an entry is added only
             ' when the name changes. The first entry holds the name without a kind.
-            If Not s = codeModule.ProcOfLine(i, a0) Then
+            If Not s = codeModule.ProcOfLine(i, procKind) Then
                 a = a + 1
-                s = codeModule.ProcOfLine(i, a0)
+                s = codeModule.ProcOfLine(i, procKind)
                 ReDim Preserve sAll(a)
-                sAll(a) = s & vbCrLf & a0.ToString & vbCrLf
+                sAll(a) = s & vbCrLf & procKind.ToString & vbCrLf
             End If
         Next i
 

@@ -35,7 +35,6 @@ Partial Friend Class CodePrintJob
         Dim l_sMemberName As String
         Dim p_iProcBodyStartLine As Integer
         Dim l_sComponentName As String
-        Dim l_sProjName As String = VBProj.Name
         Dim strTmp As String
         Dim strTmp2 As String
 
@@ -353,7 +352,7 @@ Partial Friend Class CodePrintJob
 
                             Case Else
 
-                                Dim l_Result As MsgBoxResult = PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(5306)), l_sListOfComponents(CInt(l))), "", MsgBoxStyle.Critical)
+                                PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(5306)), l_sListOfComponents(CInt(l))), "", MsgBoxStyle.Critical)
 
                                 l_lComponentList = Nothing
 

@@ -206,7 +206,7 @@ Partial Class CodePrintJob
 				.Flags = lineNumbers(count) + 10
 				.Edition = SectionKind.SectionNone
 			End With
-			Dim i As Integer = _codeLines.Add(objLine)
+			_codeLines.Add(objLine)
 		Next
 		Return _codeLines
 	End Function
@@ -223,7 +223,7 @@ Partial Class CodePrintJob
 			_emptyRender = New C1.C1Preview.RenderEmpty
 			' The empty render object is added to the body before any other renderer is
 			' configured.
-			Dim childIndex As Integer = _printDocument.Body.Children.Add(_emptyRender)
+			_printDocument.Body.Children.Add(_emptyRender)
 			_renderArea2 = rndA
 			message = EmbeddedStringTable.GetString(2727)
 			_sourceRenderer = rndCd

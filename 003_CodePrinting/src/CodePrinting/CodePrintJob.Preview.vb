@@ -19,9 +19,6 @@ Partial Friend Class CodePrintJob
 
             PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(4615), "")
 
-            Dim lStrProjectName As String = ""
-            Dim lStrLibComponentName As String = ""
-            Dim lStrExcludedMethodsInThisModule As String = ""
             Dim lLngProjectID As Integer = 1
             Dim lSelectedNode As BelveNex.Controls.TreeNode
             Dim lObjSolution As PrintHelpers.PrintRequest
@@ -178,7 +175,7 @@ Partial Friend Class CodePrintJob
                         ApplyPageSetup(lIndexDocument)
                         ' The index is built in its own document and added without forcing a new
                         ' page.
-                        Dim lIndexPosition As Integer = lIndexDocument.Body.Children.Add(_componentRenderer.BuildRenderArea(lIndexDocument))
+                        lIndexDocument.Body.Children.Add(_componentRenderer.BuildRenderArea(lIndexDocument))
                         m_winSolutionExplorer.SetStatusText(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(5027)))
                         m_S1MultiDocument.AddDocument(lIndexDocument, False)
                     End If
@@ -366,8 +363,8 @@ Partial Friend Class CodePrintJob
                             lImageArea.Style.FlowAlignChildren = C1.C1Preview.FlowAlignEnum.Far
                         End If
 
-                        Dim lImageIndex As Integer = lImageArea.Children.Add(lImage)
-                        Dim lAreaIndex As Integer = _printDocument.Body.Children.Add(lImageArea)
+                        lImageArea.Children.Add(lImage)
+                        _printDocument.Body.Children.Add(lImageArea)
                     End With
                 End If
             End If

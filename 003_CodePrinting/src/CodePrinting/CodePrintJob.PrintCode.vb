@@ -316,9 +316,9 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                                         ' before the procedure node is marked.
                                         If ExpandComponentNode(project, PrintHelpers.ActiveComponent) Then
 
-                                            Dim t0 As BelveNex.Controls.TreeNode = m_winSolutionExplorer.FindNodeByName(_rightTreeview.RootNode, sCurrentProjectName)
+                                            Dim tr As BelveNex.Controls.TreeNode = m_winSolutionExplorer.FindNodeByName(_rightTreeview.RootNode, sCurrentProjectName)
                                             Dim tl As BelveNex.Controls.TreeNode = m_winSolutionExplorer.FindNodeByName(_leftTreeview.RootNode, sCurrentProjectName)
-                                            m_winSolutionExplorer.trwProgress.CloneNode(t0, tl, True)
+                                            m_winSolutionExplorer.trwProgress.CloneNode(tr, tl, True)
                                             ' ps is looked up again after the clone so that it
                                             ' refers to the node now present in the progress tree.
                                             ps = m_winSolutionExplorer.FindNodeByName(_leftTreeview.RootNode, nameModul)

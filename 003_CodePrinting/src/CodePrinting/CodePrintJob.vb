@@ -96,7 +96,7 @@ Friend Partial Class CodePrintJob
     ''' finalization, because nothing is left to finalize.
     ''' </summary>
     Friend Sub Dispose()
-        Dispose3(True)
+        Dispose(True)
         GC.SuppressFinalize(Me)
     End Sub
 
@@ -105,7 +105,7 @@ Friend Partial Class CodePrintJob
     End Sub
 
     'added to support IDisposable
-    Protected Overridable Sub Dispose3(disposing As Boolean)
+    Protected Overridable Sub Dispose(disposing As Boolean)
         ' Guarded by _isDisposed, so repeated Dispose calls release nothing twice. The flag is set
         ' even when disposing is False.
         If Not _isDisposed Then

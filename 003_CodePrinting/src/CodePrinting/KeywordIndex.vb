@@ -101,7 +101,7 @@ Friend Class KeywordIndex
         z = Trim(keyProg).ToLower(PrintHelpers.Culture)
 
         If m_ht.Count = 0 Then
-            Dim bm As Boolean = LoadKeywords()
+            LoadKeywords()
         End If
         If m_ht.ContainsKey(z) Then
             m_keyword = DirectCast(m_ht(z), KeywordEntry)

@@ -138,7 +138,7 @@ Friend Class Logger
             _oFileStream = New FileStream(PrintHelpers.LastError, FileMode.Append, FileAccess.Write)
             myWriter = New StreamWriter(_oFileStream)
 
-            Dim p As Long = myWriter.BaseStream.Seek(0, SeekOrigin.End)
+            myWriter.BaseStream.Seek(0, SeekOrigin.End)
 
             myWriter.WriteLine(String.Format("{0}: {1}", DateTime.Now.ToString, sLine))
             myWriter.Flush()

@@ -461,7 +461,7 @@ Namespace CodePrinting
             ' Process.Start opens the path with whatever program the shell associates with it.
             ' There is no Try here, so a failure reaches the caller; HelpMenuItem_Click has no
             ' handler of its own.
-            Dim objProcess As Process = Process.Start(strUrl)
+            Process.Start(strUrl)
 
         End Sub
 
@@ -548,7 +548,7 @@ Namespace CodePrinting
 
                     Dim objSynchronizer As New AttributeSynchronizer
 
-                    Dim bRtn As Boolean = objSynchronizer.SyncFiles(strDetailsPath, PrintHelpers.CreateDetailsPath())
+                    objSynchronizer.SyncFiles(strDetailsPath, PrintHelpers.CreateDetailsPath())
 
                 End If
 

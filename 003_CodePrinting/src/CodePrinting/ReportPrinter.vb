@@ -144,7 +144,7 @@ Class ReportPrinter
                         ExpandEnvironmentTokens(rtfBox)
 
                         oRenderRichText = New RenderRichText(rtfBox.Rtf)
-                        Dim rr As Integer = c1Report.Children.Add(oRenderRichText)
+                        c1Report.Children.Add(oRenderRichText)
 
                         PrintHelpers.CurrentPrintSection = PrintHelpers.PrintSection.PRINTING_SOURCE_CODE
                     Catch ex As Exception

@@ -87,7 +87,6 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
             Dim lenSection As PrintHelpers.SectionKind
             Dim lbLineSplit As Boolean = False
             Dim lvParts() As String
-            Dim lbLineAppend As Boolean = False
             Dim lbTextProcessed As Boolean = False
             Dim lsLine As String = ""
             Dim llLoop As Integer
@@ -245,7 +244,6 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
             Dim i As Integer
             Dim lbIsIfStatement As Boolean
             Dim lbIsKeyword As Boolean
-            Dim lsCheckLineData As String = ""
             Dim lsLetter As String = ""
             Dim lsLine As String = ""
             Dim lbRetainConnection As Boolean
@@ -255,7 +253,6 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
             ' The style of the token being written, and the token written before it.
             Dim lvStyle As C1.C1Preview.Style
             Dim lvPreviousItem As PrintHelpers.OutlineEntry
-            Dim lbInsertDummyCommentIntoComments As Boolean = True
             Dim lvRenderObject As C1.C1Preview.RenderObject = Nothing
             Dim lvParts() As String
             Dim lsParseLine As String = ""
@@ -571,7 +568,6 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
                         If PrintHelpers.ContainsText(lvItem.Caption, EmbeddedStringTable.GetString(24328)) Then
                             Dim lsImagePath As String = ""
-                            Dim lsTemp As String = ""
                             Dim lsAfter As String
                             Dim lsMarker As String
 

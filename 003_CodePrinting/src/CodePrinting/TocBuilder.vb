@@ -59,7 +59,6 @@ Class TocBuilder
 
             If request.Anchor IsNot Nothing Then
 
-                Dim document = printDocument
                 caption.Append(request.Caption)
                 Select Case request.Kind
                     Case PrintHelpers.ItemLevel.LevelOne

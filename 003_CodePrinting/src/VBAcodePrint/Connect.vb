@@ -54,7 +54,6 @@ Namespace VBAcodePrint
 				ByVal addInInst As Object,
 				ByRef custom As Array) Implements IDTExtensibility2.OnConnection
 
-			Dim lc As Boolean = False ' False = 0 Which is Information Level
 			Dim msg As String = "Connection"
 			Try
 				' Configure the log instance
@@ -160,7 +159,7 @@ Namespace VBAcodePrint
 				PrintHelpers.Config = New CodePrinting.AppOptions2
 				PrintHelpers.Labels = New CodePrinting.XmlLocalizer
 				PrintHelpers.Document = New CodePrinting.CultureSwitcher
-				Dim pickerCleared As Boolean = PrintHelpers.Config.LoadOptions()
+				PrintHelpers.Config.LoadOptions()
 
 				' The culture is applied first because LoadDocument picks its labels by
 				' Document.CultureName.
@@ -177,7 +176,7 @@ Namespace VBAcodePrint
 						Dim sourceAttribute As String = synchronizer.ReadRootAttribute(PrintHelpers.CreateSourcePath())
 
 						If detailsAttribute <> sourceAttribute Then
-							Dim result As Boolean = synchronizer.SyncFiles(PrintHelpers.CreateDetailsPath(), PrintHelpers.CreateDetailsPath())
+							synchronizer.SyncFiles(PrintHelpers.CreateDetailsPath(), PrintHelpers.CreateDetailsPath())
 						End If
 
 					Else
@@ -225,7 +224,7 @@ Namespace VBAcodePrint
 
 						Else
 							PrintHelpers.Log.LogMessage(EmbeddedStringTable.GetString(6828))
-							Dim answer = MsgBox(EmbeddedStringTable.GetString(6873), MsgBoxStyle.Critical)
+							MsgBox(EmbeddedStringTable.GetString(6873), MsgBoxStyle.Critical)
 							PrintHelpers.IsInitialized = False
 						End If
 					End If

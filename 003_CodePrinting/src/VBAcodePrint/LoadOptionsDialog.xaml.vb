@@ -69,7 +69,7 @@ Namespace VBAcodePrint
     ''' </summary>
     Private Sub Window_MouseDown(ByVal sender As System.Object, ByVal e As MouseButtonEventArgs) Handles MyBase.MouseDown
       If e.LeftButton = MouseButtonState.Pressed Then
-        Dim result As Boolean = ReleaseCapture()
+        ReleaseCapture()
         Dim currentWindow As HwndSource = CType(PresentationSource.FromVisual(Me), HwndSource)
         SendMessage(currentWindow.Handle, WM_NCLBUTTONDOWN, HT_CAPTION, 0)
       End If
@@ -85,7 +85,6 @@ Namespace VBAcodePrint
 
     Private Sub win_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles MyBase.Loaded
       ' get options for users to restore
-      Dim p_strColor As String = PrintHelpers.Config.Style.WindowBackground
 
       LocalizeControls()
 
@@ -135,7 +134,6 @@ Namespace VBAcodePrint
 
     Private Sub btnBrowse_Click(ByVal sender As System.Object, ByVal e As RoutedEventArgs)
       Dim strFilename As String = ""
-      Dim strFileSortName As String = ""
       Dim objOFD As Microsoft.Win32.OpenFileDialog
 
       Try

@@ -369,7 +369,6 @@ Namespace VBAcodePrint
 
         Private Sub LoadInstalledFonts()
             Dim lInstalledFonts As New InstalledFontCollection()
-            Dim ls_fntName As String = ""
             Dim li_item1 As Integer
 
             cboFontNames.Items.Clear()

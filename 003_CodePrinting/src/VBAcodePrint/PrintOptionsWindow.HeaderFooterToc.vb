@@ -23,18 +23,14 @@ Partial Friend Class PrintOptionsWindow
                 .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16417)), EmbeddedStringTable.GetString(16417)))
                 .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16543)), EmbeddedStringTable.GetString(16543)))
                 .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22575)), EmbeddedStringTable.GetString(26258)))
-                Dim iFourthItemIndex As Integer = _
-                    .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16285)), EmbeddedStringTable.GetString(26345)))
+                .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16285)), EmbeddedStringTable.GetString(26345)))
                 .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16807)), EmbeddedStringTable.GetString(16807)))
                 .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22100)), EmbeddedStringTable.GetString(22100)))
                 .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22145)), EmbeddedStringTable.GetString(22145)))
                 .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22198)), EmbeddedStringTable.GetString(22198)))
-                Dim iNinthItemIndex As Integer = _
-                    .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22252)), EmbeddedStringTable.GetString(22252)))
-                Dim iTenthItemIndex As Integer = _
-                    .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16681)), EmbeddedStringTable.GetString(16681)))
-                Dim iEleventhItemIndex As Integer = _
-                    .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16150)), EmbeddedStringTable.GetString(16150)))
+                .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(22252)), EmbeddedStringTable.GetString(22252)))
+                .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16681)), EmbeddedStringTable.GetString(16681)))
+                .Items.Add(New clsListItem(PrintHelpers.Labels.ReadText(PrintHelpers.LabelKey.LabelSeparator, EmbeddedStringTable.GetString(16150)), EmbeddedStringTable.GetString(16150)))
             End With
 
             With cboHeaderCenter
@@ -136,7 +132,6 @@ Partial Friend Class PrintOptionsWindow
         Try
             PrintHelpers.Labels.ApplyToControls(Me, lblComponentTypestHeader, chkSortComponentsByName, chkSortMembersByName)
             Dim arr() As String = PrintHelpers.Config.ExportSettings.EnabledComponents.Split(";"c)
-            Dim h As Collections.Hashtable = New Collections.Hashtable
 
             With ComponentTypes
                 .Clear()

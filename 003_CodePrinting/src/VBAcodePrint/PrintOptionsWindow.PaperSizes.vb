@@ -159,7 +159,7 @@ Partial Friend Class PrintOptionsWindow
     End Sub
 
     Private Sub LoadPaperSizes()
-        Dim PrinterList As Collection = GetPrinterPaperSizes(PrintHelpers.Config.PrintSettings.PrinterName)
+        GetPrinterPaperSizes(PrintHelpers.Config.PrintSettings.PrinterName)
 
         cboPaperSizes.Items.Clear()
         PrintHelpers.Config.AvailablePaperSizes.Clear()

@@ -32,7 +32,7 @@ Partial Friend Class PrintOptionsWindow
 
     End Sub
 
-    Private Sub InitializeComponent2()
+    Private Sub InitializeWatermarkOptions()
         PrintHelpers.Labels.ApplyToControls(Me, chkOutputWatermark, lblWatermarkFilename)
 
         lblWatermarkFilename.IsEnabled = PrintHelpers.Config.Watermark.OutputWatermark
@@ -46,7 +46,7 @@ Partial Friend Class PrintOptionsWindow
         AddHandler chkOutputWatermark.Unchecked, AddressOf chkOutputWatermark_Changed
         AddHandler btnBrowseWatermarkFilename.Click, AddressOf btnBrowseWatermark_Click
 
-        Dim result As Boolean = chkOutputWatermark.Focus()
+        chkOutputWatermark.Focus()
     End Sub
 
     Public Sub RebuildPreview()

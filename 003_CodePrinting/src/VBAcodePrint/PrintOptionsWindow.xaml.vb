@@ -64,11 +64,11 @@ Partial Class PrintOptionsWindow
     ''' </summary>
     Private Sub Window_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles Me.MouseDown
     If e.LeftButton = MouseButtonState.Pressed Then
-      Dim bResult As Boolean = ReleaseCapture()
+      ReleaseCapture()
       Dim hwndSrc As HwndSource = DirectCast(PresentationSource.FromVisual(Me), HwndSource)
       Dim hWndSourceHandle As IntPtr = hwndSrc.Handle
 
-      Dim iReturn As Integer = SendMessage(hWndSourceHandle, WM_NCLBUTTONDOWN, 2, 0)
+      SendMessage(hWndSourceHandle, WM_NCLBUTTONDOWN, 2, 0)
     End If
   End Sub
 
@@ -226,7 +226,7 @@ Partial Class PrintOptionsWindow
       ElseIf sender Is expWatermark AndAlso Not _isLineNumberChanging Then
         PrintHelpers.IsTocEnabled = True
 
-        Call InitializeComponent2()
+        Call InitializeWatermarkOptions()
         _isLineNumberChanging = True
         PrintHelpers.IsTocEnabled = False
 
@@ -282,7 +282,7 @@ Partial Class PrintOptionsWindow
     Dim i As Integer
     ' Microsoft.VisualBasic.Collection is 1-based, unlike InstalledPrinters above.
     For i = 1 To xColl.Count Step 1
-      Dim iTemp As Integer = cboOutputDevices.Items.Add(xColl(i))
+      cboOutputDevices.Items.Add(xColl(i))
     Next
   End Sub
 
@@ -452,10 +452,10 @@ Partial Class PrintOptionsWindow
     Mouse.OverrideCursor = Cursors.Wait
 
     Dim synchronizer As New AttributeSynchronizer
-    Dim bSynced As Boolean = synchronizer.SyncFiles(sBackupFile, PrintHelpers.CreateDetailsPath())
+    synchronizer.SyncFiles(sBackupFile, PrintHelpers.CreateDetailsPath())
     synchronizer = Nothing
 
-    Dim bReloaded As Boolean = PrintHelpers.Config.LoadPrintSettings()
+    PrintHelpers.Config.LoadPrintSettings()
 
     Me.Cursor = Cursors.None
     Mouse.OverrideCursor = Nothing
@@ -508,7 +508,7 @@ Partial Class PrintOptionsWindow
 
       Call RebuildPreview()
 
-      Dim iResult As MsgBoxResult = PrintHelpers.ShowMessage(EmbeddedStringTable.GetString(25675), EmbeddedStringTable.GetString(25684), MsgBoxStyle.Information)
+      PrintHelpers.ShowMessage(EmbeddedStringTable.GetString(25675), EmbeddedStringTable.GetString(25684), MsgBoxStyle.Information)
 
 
     End If

@@ -49,10 +49,10 @@ Partial Friend Class AboutWindow
     ''' </summary>
     Private Sub Window_MouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseDown
         If e.LeftButton = Input.MouseButtonState.Pressed Then
-            Dim x As Boolean = AboutWindow.ReleaseCapture()
+            AboutWindow.ReleaseCapture()
             Dim Thiswindow As System.Windows.Interop.HwndSource = DirectCast(PresentationSource.FromVisual(Me), System.Windows.Interop.HwndSource)
             Dim MainWindowHandle As IntPtr = Thiswindow.Handle
-            Dim V As Integer = AboutWindow.SendMessage(MainWindowHandle, WM_NCLBUTTONDOWN, HT_CAPTION, 0)
+            AboutWindow.SendMessage(MainWindowHandle, WM_NCLBUTTONDOWN, HT_CAPTION, 0)
         End If
     End Sub
 

@@ -29,7 +29,7 @@ Partial Public Class ucPrintPreviewControl : Inherits System.Windows.Controls.Us
 
         m_PrintPreviewControl.ShowToolBars = False
 
-        Dim childIndex As Integer = grdPrintPreviewControl.Children.Add(o_windowsFormsHost1)
+        grdPrintPreviewControl.Children.Add(o_windowsFormsHost1)
 
     End Sub
 

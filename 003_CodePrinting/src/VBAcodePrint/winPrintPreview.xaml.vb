@@ -37,7 +37,6 @@ Partial Friend Class winPrintPreview
 
 			PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(29411), EmbeddedStringTable.GetString(29442), "")
 
-			Dim sText As String = ""
 
 			PrintHelpers.IsPreviewActive = False
 			'------------Read params here, setting window size
@@ -77,16 +76,16 @@ Partial Friend Class winPrintPreview
 				cboItem = New ComboBoxItem
 				cboItem.Tag = 2
 				cboItem.Content = "200 %"
-				Dim i200Index As Integer = .Items.Add(cboItem)
+				.Items.Add(cboItem)
 				'  Manually set required zoom factors
 				cboItem = New ComboBoxItem
 				cboItem.Tag = 1
 				cboItem.Content = "100 %"
-				Dim iDefaultIndex As Integer = .Items.Add(cboItem)
+				.Items.Add(cboItem)
 				cboItem = New ComboBoxItem
 				cboItem.Tag = 0.75
 				cboItem.Content = "75 %"
-				Dim i75Index As Integer = .Items.Add(cboItem)
+				.Items.Add(cboItem)
 				'  Manually set required zoom factors
 				cboItem = New ComboBoxItem
 				cboItem.Tag = 0.5
@@ -103,7 +102,7 @@ Partial Friend Class winPrintPreview
 				' from numeric factors with TypeOf.
 				cboItem.Tag = ZoomModeEnum.ActualSize
 				cboItem.Content = "ActualSize"
-				Dim iActualSizeIndex As Integer = .Items.Add(cboItem)
+				.Items.Add(cboItem)
 				cboItem = New ComboBoxItem
 				cboItem.Tag = ZoomModeEnum.FitToHeight
 				cboItem.Content = "FitToHeight"
@@ -111,11 +110,11 @@ Partial Friend Class winPrintPreview
 				cboItem = New ComboBoxItem
 				cboItem.Tag = ZoomModeEnum.FitToPage
 				cboItem.Content = "FitToPage"
-				Dim iFitToPageIndex As Integer = .Items.Add(cboItem)
+				.Items.Add(cboItem)
 				cboItem = New ComboBoxItem
 				cboItem.Tag = ZoomModeEnum.FitToWidth
 				cboItem.Content = "FitToWidth"
-				Dim iFitToWidthIndex As Integer = .Items.Add(cboItem)
+				.Items.Add(cboItem)
 			End With
 			' Save and Print are enabled only in debug mode.
 			tbSave.IsEnabled = PrintHelpers.IsDebugMode
@@ -312,7 +311,7 @@ Partial Friend Class winPrintPreview
 				' For example, a saved factor of 1.5 is shown as "150 %".
 				cbiNew.Content = (CStr(PrintHelpers.Config.Preview.ZoomFactor * 100) & " %")
 				cbi = cbiNew
-				Dim New_Index As Integer = cboZoom.Items.Add(cbi)
+				cboZoom.Items.Add(cbi)
 
 				' Build sorted list
 				For Each cbi In cboZoom.Items
@@ -350,7 +349,7 @@ Partial Friend Class winPrintPreview
 						' %".
 						cbi.Content = cbi.Tag * 100 & " %"
 					End If
-					Dim sorted_Index = cboZoom.Items.Add(cbi)
+					cboZoom.Items.Add(cbi)
 				Next
 				cboZoom.SelectedItem = cbiNew
 			End If
