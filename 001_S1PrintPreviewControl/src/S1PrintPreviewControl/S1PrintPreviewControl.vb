@@ -184,7 +184,7 @@ Partial Public Class S1PrintPreviewControl
         vCurrentPreview = My.Resources.Exporting
         IsReserved = False
         Try
-            BasPrintPreviewMain._activePreviewHost.Configure(My.Resources.SaveSource, My.Resources.SaveModule, My.Resources.SaveAction)
+            BasPrintPreviewMain._traceLogger.Configure(My.Resources.SaveSource, My.Resources.SaveModule, My.Resources.SaveAction)
             vMySaveFileDialog = New System.Windows.Forms.SaveFileDialog()
             With CType(vMySaveFileDialog, System.Windows.Forms.SaveFileDialog)
                 ' Personal is the user's documents folder, so dialogs open in its reports
@@ -295,7 +295,7 @@ Partial Public Class S1PrintPreviewControl
 
         Dim lStrErrSource As String = My.Resources.Initialise
         Try
-            BasPrintPreviewMain._activePreviewHost.Configure(My.Resources.S1PrintPreviewCotrol, My.Resources.PrintPreviewControl, My.Resources.ReadingComponent)
+            BasPrintPreviewMain._traceLogger.Configure(My.Resources.S1PrintPreviewCotrol, My.Resources.PrintPreviewControl, My.Resources.ReadingComponent)
 
             ' The Graphics is kept in a module field. Document units are 1/300 inch, so 300 units
             ' measure one inch.

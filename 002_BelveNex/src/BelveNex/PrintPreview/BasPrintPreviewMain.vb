@@ -23,7 +23,7 @@ Public Module BasPrintPreviewMain
     Friend Declare Function GetSystemMenu Lib "user32" (ByVal hWnd As IntPtr, ByVal bRevert As Boolean) As IntPtr
     Friend Declare Function EnableMenuItem Lib "user32" (ByVal hMenu As IntPtr, ByVal uIDEnableItem As Integer, ByVal uEnable As Integer) As Boolean
 
-    Friend _activePreviewHost As New ResourceHelpers.TraceLogger
+    Friend _traceLogger As New ResourceHelpers.TraceLogger
     Friend _englishCulture As New System.Globalization.CultureInfo("en-US")
 
     ''' <summary>

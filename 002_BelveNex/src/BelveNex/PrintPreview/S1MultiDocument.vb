@@ -38,12 +38,10 @@ Public Class S1MultiDocument
     ''' </summary>
     Private Sub BlankEvenPage(ByVal doc As BelveNex.PrintPreview.S1PrintDocument)
         Dim t As C1.C1Preview.RenderEmpty
-        Dim s As Integer
-        Dim e As Integer
         t = New C1.C1Preview.RenderEmpty
         t.ObjectResolvedScript = "Void Orig"
-        s = doc.Body.Children.Add(t)
-        e = doc.Body.Children.Add(New C1.C1Preview.RenderEmpty)
+        doc.Body.Children.Add(t)
+        doc.Body.Children.Add(New C1.C1Preview.RenderEmpty)
     End Sub
 
     Public Sub MakeEvenPages(ByVal doc As BelveNex.PrintPreview.S1PrintDocument)
@@ -51,8 +49,6 @@ Public Class S1MultiDocument
     End Sub
 
     Public Sub AddDocument(ByVal doc As BelveNex.PrintPreview.S1PrintDocument, ByVal EnsureEvenPages As Boolean)
-        Dim idx As C1MultiDocumentItem
-
         If EnsureEvenPages = True Then
             BlankEvenPage(doc)
         End If
@@ -63,7 +59,7 @@ Public Class S1MultiDocument
             roLineNumber = doc.roLineNumber
         End If
 
-        idx = MyBase.Items.Add(doc)
+        MyBase.Items.Add(doc)
 
         doc = Nothing
         ' Setting doc to Nothing clears only this local copy of the reference; the entry in Items
@@ -91,8 +87,7 @@ Public Class S1MultiDocument
 
     Public ReadOnly Property Ready() As Boolean
         Get
-            ' True only when BusyState equals Ready.
-            Return (Not (MyBase.BusyState <> BusyStateEnum.Ready))
+            Return MyBase.BusyState = BusyStateEnum.Ready
         End Get
     End Property
     Public Property Landscape() As Boolean

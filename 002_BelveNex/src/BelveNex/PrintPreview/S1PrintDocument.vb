@@ -314,7 +314,7 @@ Public Class S1PrintDocument
     Public Sub AddImage(ByVal key As String, ByVal image As Drawing.Image)
         ' add an entry to dictionary
         If Dictionary.IndexOfName(key) < 0 Then
-            Dim i As Integer = Dictionary.Add(New DictionaryImage(key, image))
+            Dictionary.Add(New DictionaryImage(key, image))
         End If
 
     End Sub

@@ -110,7 +110,6 @@ Public Class S1RenderArea
     Public Function CalcHeight(ByVal Text As String, ByVal TextStyle As C1.C1Preview.Style) As Double
         ' Both measuring methods size the text against this area's inch width and height,
         ' converted at 1440 twips per inch; a 6.5 inch width gives a bound of 9360 twips.
-        Dim m_formatty As StringFormat = StringFormat.GenericTypographic
         Dim textObj As New RenderText(Text, TextStyle)
         ' The text object joins the document body only while it is measured, then comes straight
         ' out again, so the body's content is the same before and after the call.
@@ -129,11 +128,10 @@ Public Class S1RenderArea
     ''' <remarks></remarks>
     <System.ComponentModel.Description("Returns the width of a string in twips.")> _
     Public Function CalcText(ByVal Text As String, ByVal TextStyle As C1.C1Preview.Style) As Double
-        Dim m_formatty As StringFormat = StringFormat.GenericTypographic
         Dim retVal As Double
         Try
             Dim textObj As New RenderText(Text, TextStyle)
-            Dim Index2 As Integer = m_S1PrintDocument.Body.Children.Add(textObj)
+            m_S1PrintDocument.Body.Children.Add(textObj)
             Dim ps As SizeD = textObj.CalcSize(Unit.Twip(Me.InchWidth * 1440), Unit.Twip(InchHeight * 1440))
             m_S1PrintDocument.Body.Children.Remove(textObj)
             textObj = Nothing
@@ -248,7 +246,7 @@ Public Class S1RenderArea
     Public Function Paragraph(ByVal value As String) As RenderObject
         Dim renderDrop As RenderText = New RenderText
         renderDrop.Text = value
-        Dim Nth = Children.Add(renderDrop)
+        Children.Add(renderDrop)
         Return renderDrop
     End Function
 
@@ -261,7 +259,7 @@ Public Class S1RenderArea
         renderDrop.Style.Padding.Left = PaddingLeft
         renderDrop.Style.Padding.Top = PaddingTop
         renderDrop.Style.Padding.Bottom = PaddingBottom
-        Dim Nth = Children.Add(renderDrop)
+        Children.Add(renderDrop)
         Return renderDrop
     End Function
 
@@ -280,7 +278,7 @@ Public Class S1RenderArea
         renderDrop.Style.Padding.Left = PaddingLeft
         renderDrop.Style.Padding.Top = PaddingTop
         renderDrop.Style.Padding.Bottom = PaddingBottom
-        Dim Nth = Children.Add(renderDrop)
+        Children.Add(renderDrop)
         Return renderDrop
     End Function
 

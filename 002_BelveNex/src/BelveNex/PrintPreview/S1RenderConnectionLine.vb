@@ -9,7 +9,6 @@ Public Class S1RenderConnectionLine
     Protected Overrides Sub DrawShape(ByVal g As System.Drawing.Graphics, ByVal drawBoundsPx As System.Drawing.Rectangle, ByVal shapeParams As RenderShapeBase.ShapeParams, ByVal pdp As C1.C1Preview.PageDrawParams)
 
         Dim rf As RenderFragment = TryCast(shapeParams.Context, RenderFragment)
-        Dim rtf As RenderTableFragment = TryCast(rf.Parent, RenderTableFragment)
 
         Dim foreColor As System.Drawing.Color
 

@@ -15,7 +15,6 @@ Public Class S1RenderContinuationMarker
     Protected Overrides Sub DrawShape(ByVal g As System.Drawing.Graphics, ByVal drawBoundsPx As System.Drawing.Rectangle, ByVal shapeParams As RenderShapeBase.ShapeParams, ByVal pdp As C1.C1Preview.PageDrawParams)
 
         Dim rf As RenderFragment = TryCast(shapeParams.Context, RenderFragment)
-        Dim rtf As RenderTableFragment = TryCast(rf.Parent, RenderTableFragment)
 
         Dim ro As RenderObject = rf.Parent.Children(rf.IndexInParent).RenderObject
 

@@ -144,8 +144,7 @@ Public Class S1RenderSourceCode
     End Property
     Public Property AlternativeLineColorAlphaBlend() As Decimal
         Get
-            Dim retval As Decimal = mAlternativeLineColorAlphaBlend
-            Return retval
+            Return mAlternativeLineColorAlphaBlend
         End Get
         Set(ByVal Value As Decimal)
             ' CInt rounds to the nearest integer, with halves going to the even number.
@@ -420,7 +419,7 @@ Public Class S1RenderSourceCode
 
     Public WriteOnly Property Trace() As Boolean
         Set(ByVal Value As Boolean)
-            BasPrintPreviewMain._activePreviewHost.LoggingEnabled = Value
+            BasPrintPreviewMain._traceLogger.LoggingEnabled = Value
         End Set
     End Property
 
@@ -547,9 +546,8 @@ Public Class S1RenderSourceCode
 
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(2816), "")
+            BasPrintPreviewMain._traceLogger.Configure(StringResources.GetString(2779), StringResources.GetString(2816), "")
 
-            Dim ExtentOfLine As Double = 0
             Dim ExtentOfExisting As Double = 0
 
             ' Prepare line if not Already done so
@@ -569,7 +567,7 @@ Public Class S1RenderSourceCode
             ExtentOfExisting = CalcRenderedLineWidth()
             ' This CalcText call also refreshes mConnectingLineWidth, which the break-length
             ' division below relies on, so it must stay ahead of that line.
-            ExtentOfLine = CalcText(existingTextValue & txtToRender, style)
+            CalcText(existingTextValue & txtToRender, style)
             ' Identify location to break text, if at all
             Dim BreakLength As Integer = CInt((AvailablePageWidth - ExtentOfExisting) / mConnectingLineWidth - mCurrentIndentLevel)
             If BreakLength > 0 Then
@@ -634,7 +632,7 @@ Public Class S1RenderSourceCode
 
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(2816), "")
+            BasPrintPreviewMain._traceLogger.Configure(StringResources.GetString(2779), StringResources.GetString(2816), "")
 
             Dim ExtentOfLine As Double = 0
             Dim ExtentOfExisting As Double = 0
@@ -728,7 +726,6 @@ Public Class S1RenderSourceCode
     <System.ComponentModel.Description("Returns the height a string in twips.")> _
     Public Function CalcHeight(ByVal Text As String, ByVal TextStyle As Style) As Double
 
-        Dim sfFormat As StringFormat = StringFormat.GenericTypographic
         Dim newS1Text As C1.C1Preview.RenderText
         Dim Result As Double
         ' Get dimensions
@@ -745,7 +742,6 @@ Public Class S1RenderSourceCode
     End Function
     <System.ComponentModel.Description("Returns the width of a string in twips.")> _
     Public Function CalcText(ByVal Text As String, ByVal TextStyle As Style) As Double
-        Dim sfFormat As StringFormat = StringFormat.GenericTypographic
         Dim newS1Text As C1.C1Preview.RenderText
         Dim spaceS1Text As C1.C1Preview.RenderText
         Try
@@ -754,8 +750,8 @@ Public Class S1RenderSourceCode
             spaceS1Text = New C1.C1Preview.RenderText(StringResources.GetString(2840), TextStyle)
             ' The text is attached to the body only for measuring and is removed straight
             ' afterwards, so it never reaches the output.
-            Dim result As Integer = mS1PrintDocument.Body.Children.Add(newS1Text)
-            Dim result2 As Integer = mS1PrintDocument.Body.Children.Add(spaceS1Text)
+            mS1PrintDocument.Body.Children.Add(newS1Text)
+            mS1PrintDocument.Body.Children.Add(spaceS1Text)
             Dim bounds As C1.C1Preview.SizeD = newS1Text.CalcSize(CType(StringResources.GetString(2655), Unit), CType(StringResources.GetString(2655), Unit))
             Dim bounds2 As C1.C1Preview.SizeD = spaceS1Text.CalcSize(CType(StringResources.GetString(2655), Unit), CType(StringResources.GetString(2655), Unit))
             ' remove s1 object
@@ -781,7 +777,7 @@ Public Class S1RenderSourceCode
 
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(2843), "")
+            BasPrintPreviewMain._traceLogger.Configure(StringResources.GetString(2779), StringResources.GetString(2843), "")
 
             Dim extentOfTextLine As Double = 0
             Dim extnetOfExistingLine As Double = 0
@@ -1256,7 +1252,7 @@ Public Class S1RenderSourceCode
     Public Sub MergeTextColumns()
 
         Dim s As String = ""
-        BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(3199), "")
+        BasPrintPreviewMain._traceLogger.Configure(StringResources.GetString(2779), StringResources.GetString(3199), "")
 
         Dim Padding As Integer = 0
         If mIndentLeft Then Padding = 1
@@ -1290,7 +1286,7 @@ Public Class S1RenderSourceCode
     Public Sub NewPage()
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(3232), "")
+            BasPrintPreviewMain._traceLogger.Configure(StringResources.GetString(2779), StringResources.GetString(3232), "")
 
             ' Check status of page
             If mCurrentRowIndex > 0 Then
@@ -1306,7 +1302,7 @@ Public Class S1RenderSourceCode
     Private Sub SetupNextLine()
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(3247), "")
+            BasPrintPreviewMain._traceLogger.Configure(StringResources.GetString(2779), StringResources.GetString(3247), "")
 
             ' Each source line takes two table rows, so row indexes step by 2. The first line
             ' after CreateLineTable lands on row 3, leaving row 0 for the label header.
@@ -1358,7 +1354,7 @@ Public Class S1RenderSourceCode
     Public Sub RenderImageInTextArea(ByVal Filename As String)
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(3280), "")
+            BasPrintPreviewMain._traceLogger.Configure(StringResources.GetString(2779), StringResources.GetString(3280), "")
 
             Dim arCodeField As C1.C1Preview.RenderArea = New C1.C1Preview.RenderArea
             Dim cImage As C1.C1Preview.RenderImage = New C1.C1Preview.RenderImage()
@@ -1388,7 +1384,7 @@ Public Class S1RenderSourceCode
     Public Sub RenderOutlineMarker(ByVal OutlineKind As BasPrintPreviewMain.enOutlineKind)
         Dim s As String = ""
         Try
-            BasPrintPreviewMain._activePreviewHost.Configure(StringResources.GetString(2779), StringResources.GetString(3323), "")
+            BasPrintPreviewMain._traceLogger.Configure(StringResources.GetString(2779), StringResources.GetString(3323), "")
 
             ' All the outline shapes are created together, so checking any one of them is enough
             ' to know whether setup has run.
@@ -1430,7 +1426,7 @@ Public Class S1RenderSourceCode
 
     Public Sub StartCurrentTextOnNewPage()
         If mRenderParagraph Is Nothing Then
-            Dim NewTable As RenderTable = CreateLineTable(True)
+            CreateLineTable(True)
         End If
         ' The break applies to the paragraph still being built, so that line starts the new page.
         mRenderParagraph.BreakBefore = BreakEnum.Page
