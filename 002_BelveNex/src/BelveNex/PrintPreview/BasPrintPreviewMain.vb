@@ -15,7 +15,7 @@ Public Module BasPrintPreviewMain
     Const MF_GRAYED As Integer = &H1
     Const MF_DISABLED As Integer = &H2
 
-    Friend _isModalShown As Boolean
+    Friend _drawConnectionLabels As Boolean
     Friend _previewGraphics As System.Drawing.Graphics
 
     Friend Declare Function ShellExecuteA Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hWnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer

@@ -1020,7 +1020,7 @@ Public Class S1RenderSourceCode
             Dim InchMargin As String = StringResources.GetString(3106)
             Dim LineWidth As String = StringResources.GetString(3117)
             Dim Indent As String = StringResources.GetString(2894)
-            Dim Topparagra As String = StringResources.GetString(3128)
+            Dim TopParagraph As String = StringResources.GetString(3128)
 
             ' The open marker is a square with a horizontal stroke.
             mPolygonOutlineOpen = New RenderPolygon()
@@ -1029,13 +1029,13 @@ Public Class S1RenderSourceCode
 
                 .Width = Unit.Empty
                 .Height = Unit.Empty
-                .Line.Points = New UnitPoint() {New UnitPoint(CType(Indent, Unit), CType(Topparagra, Unit)),
-                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(Topparagra, Unit)),
-                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(Topparagra + InchMargin, Unit)),
-                        New UnitPoint(CType(Indent, Unit), CType(Topparagra + InchMargin, Unit)),
-                        New UnitPoint(CType(Indent, Unit), CType(Topparagra, Unit)),
-                        New UnitPoint(CType(Indent, Unit), CType(Topparagra + LineWidth, Unit)),
-                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(Topparagra + LineWidth, Unit))
+                .Line.Points = New UnitPoint() {New UnitPoint(CType(Indent, Unit), CType(TopParagraph, Unit)),
+                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(TopParagraph, Unit)),
+                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(TopParagraph + InchMargin, Unit)),
+                        New UnitPoint(CType(Indent, Unit), CType(TopParagraph + InchMargin, Unit)),
+                        New UnitPoint(CType(Indent, Unit), CType(TopParagraph, Unit)),
+                        New UnitPoint(CType(Indent, Unit), CType(TopParagraph + LineWidth, Unit)),
+                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(TopParagraph + LineWidth, Unit))
                 }
 
                 .Style.BackColor = System.Drawing.Color.Transparent
@@ -1070,16 +1070,16 @@ Public Class S1RenderSourceCode
 
                 .Width = Unit.Empty
                 .Height = Unit.Empty
-                .Line.Points = New UnitPoint() {New UnitPoint(CType(Indent, Unit), CType(Topparagra, Unit)),
-                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(Topparagra, Unit)),
-                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(Topparagra + InchMargin, Unit)),
-                        New UnitPoint(CType(Indent, Unit), CType(Topparagra + InchMargin, Unit)),
-                        New UnitPoint(CType(Indent, Unit), CType(Topparagra, Unit)),
-                        New UnitPoint(CType(Indent + LineWidth, Unit), CType(Topparagra, Unit)),
-                        New UnitPoint(CType(Indent + LineWidth, Unit), CType(Topparagra + InchMargin, Unit)),
-                        New UnitPoint(CType(Indent, Unit), CType(Topparagra + InchMargin, Unit)),
-                        New UnitPoint(CType(Indent, Unit), CType(Topparagra + LineWidth, Unit)),
-                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(Topparagra + LineWidth, Unit))
+                .Line.Points = New UnitPoint() {New UnitPoint(CType(Indent, Unit), CType(TopParagraph, Unit)),
+                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(TopParagraph, Unit)),
+                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(TopParagraph + InchMargin, Unit)),
+                        New UnitPoint(CType(Indent, Unit), CType(TopParagraph + InchMargin, Unit)),
+                        New UnitPoint(CType(Indent, Unit), CType(TopParagraph, Unit)),
+                        New UnitPoint(CType(Indent + LineWidth, Unit), CType(TopParagraph, Unit)),
+                        New UnitPoint(CType(Indent + LineWidth, Unit), CType(TopParagraph + InchMargin, Unit)),
+                        New UnitPoint(CType(Indent, Unit), CType(TopParagraph + InchMargin, Unit)),
+                        New UnitPoint(CType(Indent, Unit), CType(TopParagraph + LineWidth, Unit)),
+                        New UnitPoint(CType(Indent + InchMargin, Unit), CType(TopParagraph + LineWidth, Unit))
                 }
 
                 .Style.BackColor = System.Drawing.Color.Transparent

@@ -40,10 +40,10 @@ Public Class s1RenderConnectionLineLabel
         ' The shared flag stays set once column 3 is reached. It is cleared on each exit below
         ' where no label is drawn.
         If TableCell.Col >= 3 Then
-            BasPrintPreviewMain._isModalShown = True
+            BasPrintPreviewMain._drawConnectionLabels = True
         End If
 
-        If BasPrintPreviewMain._isModalShown = True Then
+        If BasPrintPreviewMain._drawConnectionLabels = True Then
 
             Dim endRow As Integer
             ' For row 0, the end row is taken from the fragments before this one.
@@ -62,18 +62,18 @@ Public Class s1RenderConnectionLineLabel
             Next
 
             If tc Is Nothing Then
-                BasPrintPreviewMain._isModalShown = False
+                BasPrintPreviewMain._drawConnectionLabels = False
                 Return
             End If
 
             If Not TypeOf tc.RenderObject Is S1RenderConnectionLine Then
-                BasPrintPreviewMain._isModalShown = False
+                BasPrintPreviewMain._drawConnectionLabels = False
                 Return
             End If
 
             ' Draws only when the line's last spanned row lies at least two rows past endRow.
             If tc.Row + tc.SpanRows - 2 <= endRow Then
-                BasPrintPreviewMain._isModalShown = False
+                BasPrintPreviewMain._drawConnectionLabels = False
                 Return
             End If
 
