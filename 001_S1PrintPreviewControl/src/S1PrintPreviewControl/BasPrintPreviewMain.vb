@@ -5,7 +5,7 @@ Imports System.Globalization
 
 Namespace S1PrintPreviewControl
 Public Module BasPrintPreviewMain
-    Friend bootstrap As New Support.PrintTraceWriter
+    Friend traceWriter As New Support.PrintTraceWriter
     Friend graphics As Graphics
     Friend _culture As CultureInfo = New CultureInfo(My.Resources.BasPrintPreviewMain_1)
 

@@ -60,12 +60,6 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend ReadOnly Property Exporting() As String
-            Get
-                Return ResourceManager.GetString("Exporting")
-            End Get
-        End Property
-
         Friend ReadOnly Property SaveSource() As String
             Get
                 Return ResourceManager.GetString("SaveSource")

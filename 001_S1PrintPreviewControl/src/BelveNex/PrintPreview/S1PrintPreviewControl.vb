@@ -179,14 +179,12 @@ Partial Public Class S1PrintPreviewControl
         Dim vMySaveFileDialog As System.Windows.Forms.FileDialog
         Dim objPagesExporter As C1.C1Preview.Export.PdfExporter
         Dim vResultSaveDialog As Boolean
-        Dim vCurrentPreview As Object
         Dim IsReserved As Boolean
-        vCurrentPreview = My.Resources.Exporting
         IsReserved = False
         Try
             BasPrintPreviewMain._traceLogger.Configure(My.Resources.SaveSource, My.Resources.SaveModule, My.Resources.SaveAction)
             vMySaveFileDialog = New System.Windows.Forms.SaveFileDialog()
-            With CType(vMySaveFileDialog, System.Windows.Forms.SaveFileDialog)
+            With vMySaveFileDialog
                 ' Personal is the user's documents folder, so dialogs open in its reports
                 ' subfolder.
                 .InitialDirectory = IO.Path.Combine(System.Environment.GetFolderPath _
@@ -197,12 +195,12 @@ Partial Public Class S1PrintPreviewControl
                 .Title = My.Resources.SaveTitle
             End With
             ' Cancelling leaves the cursor unchanged and exports nothing.
-            vResultSaveDialog = CType(vMySaveFileDialog, System.Windows.Forms.SaveFileDialog).ShowDialog() = System.Windows.Forms.DialogResult.OK
+            vResultSaveDialog = vMySaveFileDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK
             If vResultSaveDialog Then
                 Me.PrintPreviewControl.PreviewPane.Cursor = Cursors.WaitCursor
                 ' FilterIndex is 1-based and follows the order of the entries in msgSave: 1 writes
                 ' PDF and 2 writes RTF. Any other index exports nothing.
-                Select Case CType(vMySaveFileDialog, System.Windows.Forms.SaveFileDialog).FilterIndex
+                Select Case vMySaveFileDialog.FilterIndex
                     Case 1
                         ' The exporter is held in the WithEvents field so that its LongOperation
                         ' reaches ExportProgress_Event.
@@ -241,7 +239,7 @@ Partial Public Class S1PrintPreviewControl
                         objPagesExporter = Nothing
                         ' The field, not the local, is passed on, so progress events stay attached
                         ' during the export.
-                        C1.C1Preview.Forms.ProgressForm.DoExport(PdfExporter, CType(vMySaveFileDialog, System.Windows.Forms.SaveFileDialog).FileName)
+                        C1.C1Preview.Forms.ProgressForm.DoExport(PdfExporter, vMySaveFileDialog.FileName)
                     Case 2
                         ' Held in the WithEvents field so that LongRTFExportOperation receives
                         ' progress.
@@ -255,7 +253,7 @@ Partial Public Class S1PrintPreviewControl
                             .FixedPositioning = True
                             .OpenXmlDocument = False
                         End With
-                        C1.C1Preview.Forms.ProgressForm.DoExport(RtfExporter, CType(vMySaveFileDialog, System.Windows.Forms.SaveFileDialog).FileName)
+                        C1.C1Preview.Forms.ProgressForm.DoExport(RtfExporter, vMySaveFileDialog.FileName)
                 End Select
 
                 ' Resets the AppStarting cursor set by the progress handlers. The Catch below
@@ -291,7 +289,7 @@ Partial Public Class S1PrintPreviewControl
     <System.ComponentModel.Description("Initialise the printer.")> _
     Public Sub Initialise()
 
-        Dim lRelatedVariant As C1.Win.C1Preview.C1PreviewOutlineView
+        Dim lOutlineView As C1.Win.C1Preview.C1PreviewOutlineView
 
         Dim lStrErrSource As String = My.Resources.Initialise
         Try
@@ -314,12 +312,12 @@ Partial Public Class S1PrintPreviewControl
 
             ' The outline view sits nested inside the navigation panel, so the search is
             ' recursive. If it is not found, outline selection marks nothing.
-            lRelatedVariant = CType(GetPreviewControl(PrintPreviewControl, GetType(C1.Win.C1Preview.C1PreviewOutlineView)), C1.Win.C1Preview.C1PreviewOutlineView)
+            lOutlineView = CType(GetPreviewControl(PrintPreviewControl, GetType(C1.Win.C1Preview.C1PreviewOutlineView)), C1.Win.C1Preview.C1PreviewOutlineView)
 
-            If Not lRelatedVariant Is Nothing Then
+            If Not lOutlineView Is Nothing Then
                 ' Attached once, from the constructor path; calling Initialise again adds a second
                 ' handler.
-                AddHandler lRelatedVariant.AfterSelect, AddressOf ChangeOutlineNode
+                AddHandler lOutlineView.AfterSelect, AddressOf ChangeOutlineNode
             End If
         Catch ex As Exception
             ' A failure is reported, but the control is still created.
@@ -328,15 +326,15 @@ Partial Public Class S1PrintPreviewControl
     End Sub
 
     Private Sub ChangeOutlineNode(ByVal sender As Object, ByVal e As TreeViewEventArgs)
-        Dim lRelated As OutlineNode
-        Dim lRelatedControl As RenderObject
+        Dim lOutlineNode As OutlineNode
+        Dim lRenderObject As RenderObject
         ' A node whose Tag is Nothing, or whose Location is Nothing, leaves the current marker as
         ' it is.
-        lRelated = CType(e.Node.Tag, OutlineNode)
-        If Not lRelated Is Nothing Then
-            lRelatedControl = CType(lRelated.Location, RenderObject)
-            If Not lRelatedControl Is Nothing Then
-                SetDocumentRenderObject(lRelatedControl)
+        lOutlineNode = CType(e.Node.Tag, OutlineNode)
+        If Not lOutlineNode Is Nothing Then
+            lRenderObject = CType(lOutlineNode.Location, RenderObject)
+            If Not lRenderObject Is Nothing Then
+                SetDocumentRenderObject(lRenderObject)
             End If
         End If
     End Sub
@@ -679,8 +677,8 @@ Partial Public Class S1PrintPreviewControl
             Exit Sub
         End If
 
-        Dim oDoc1 As C1.C1Preview.RenderFragment
-        Dim oDoc2 As C1.C1Preview.RenderFragment
+        Dim selectedFragment As C1.C1Preview.RenderFragment
+        Dim markerFragment As C1.C1Preview.RenderFragment
         Dim pane As C1.Win.C1Preview.C1PreviewPane
         Dim rect1 As C1.C1Preview.RectangleD
         Dim rect2 As C1.C1Preview.RectangleD
@@ -690,28 +688,28 @@ Partial Public Class S1PrintPreviewControl
         Dim rect2F As System.Drawing.RectangleF
         Dim x, y As Double
         Dim SideOfTriangle As Double
-        Dim pts2() As System.Drawing.Point
+        Dim trianglePoints() As System.Drawing.Point
 
         ' Only the first fragment is used, so the selected object must have been laid out on at
         ' least one page.
-        oDoc1 = SelectedRenderObject.Fragments(0)
+        selectedFragment = SelectedRenderObject.Fragments(0)
 
         ' The members are named by resource strings and resolved at run time; fragment 0 of the
         ' result gives the marker's left edge and size.
-        oDoc2 = CType(CallByName(CallByName(Me.PrintPreviewControl.Document, My.Resources.PaintSourceMember, CallType.Get), _
+        markerFragment = CType(CallByName(CallByName(Me.PrintPreviewControl.Document, My.Resources.PaintSourceMember, CallType.Get), _
                   My.Resources.PaintFragmentMember, CallType.Get, 0), C1.C1Preview.RenderFragment)
 
         pane = Me.PrintPreviewControl.PreviewPane
-        rect1 = oDoc1.Bounds
-        rect2 = oDoc2.Bounds
+        rect1 = selectedFragment.Bounds
+        rect2 = markerFragment.Bounds
         ' Both bounds are converted with the pane's DPI before being mapped to client coordinates.
         pixelRect1 = SelectedRenderObject.Document.ConvertRectangle(rect1, CType(5, C1.C1Preview.UnitTypeEnum), pane.DpiX, pane.DpiY)
-        pixelRect2 = oDoc2.Document.ConvertRectangle(rect2, CType(5, C1.C1Preview.UnitTypeEnum), pane.DpiX, pane.DpiY)
+        pixelRect2 = markerFragment.Document.ConvertRectangle(rect2, CType(5, C1.C1Preview.UnitTypeEnum), pane.DpiX, pane.DpiY)
 
-        rect1F = pane.PageToClient(oDoc1.PageIndex, pixelRect1.ToRectangle())
+        rect1F = pane.PageToClient(selectedFragment.PageIndex, pixelRect1.ToRectangle())
         ' Both rectangles use the selected object's page index, so the marker is placed on that
         ' page.
-        rect2F = pane.PageToClient(oDoc1.PageIndex, pixelRect2.ToRectangle())
+        rect2F = pane.PageToClient(selectedFragment.PageIndex, pixelRect2.ToRectangle())
 
         ' The marker is a right-pointing triangle: its left edge sits 10 units left of the second
         ' fragment, its top is level with the selected object, and it is as tall as the second
@@ -720,14 +718,14 @@ Partial Public Class S1PrintPreviewControl
         y = rect1F.Y
         SideOfTriangle = rect2F.Height
 
-        ReDim pts2(2)
-        pts2(0) = New System.Drawing.Point(CInt(x), CInt(y))
-        pts2(1) = New System.Drawing.Point(CInt(x + SideOfTriangle / 2), CInt(y + SideOfTriangle / 2))
-        pts2(2) = New System.Drawing.Point(CInt(x), CInt(y + SideOfTriangle))
+        ReDim trianglePoints(2)
+        trianglePoints(0) = New System.Drawing.Point(CInt(x), CInt(y))
+        trianglePoints(1) = New System.Drawing.Point(CInt(x + SideOfTriangle / 2), CInt(y + SideOfTriangle / 2))
+        trianglePoints(2) = New System.Drawing.Point(CInt(x), CInt(y + SideOfTriangle))
         ' A new brush is made and disposed on every paint.
         Dim mySolidBrush As New System.Drawing.SolidBrush(System.Drawing.Color.Green)
 
-        e.Graphics.FillPolygon(mySolidBrush, pts2, _
+        e.Graphics.FillPolygon(mySolidBrush, trianglePoints, _
             System.Drawing.Drawing2D.FillMode.Winding)
         mySolidBrush.Dispose()
     End Sub
