@@ -106,7 +106,7 @@ Friend Class BasicSourceParser
                     indent = indent - indentWidth
                 End If
                 If indent > 0 Then
-                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code03, New String(" "c, indent), isVisible, m_InGroup))
+                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Whitespace, New String(" "c, indent), isVisible, m_InGroup))
                 End If
             Else
                 ' A new statement resets the base indent and level that later continued lines are
@@ -115,7 +115,7 @@ Friend Class BasicSourceParser
                 m_PrevLevel = level
                 If Not skipIndent Then
                     If spaces > 0 Then
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code03, New String(" "c, spaces), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Whitespace, New String(" "c, spaces), isVisible, m_InGroup))
                     End If
                 End If
             End If
@@ -128,11 +128,11 @@ Friend Class BasicSourceParser
                     Case EmbeddedStringTable.GetString(23842)
                         ' End marker with an empty caption. The loop stops here without consuming
                         ' the character.
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code902, "", isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.EndOfLine, "", isVisible, m_InGroup))
                         Exit While
                     Case EmbeddedStringTable.GetString(2141)
                         ch = m_Scanner.ReadChar()
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code900, "", isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.LineContinuation, "", isVisible, m_InGroup))
                         ' Only this path changes m_LineContinued. The value decides how the next
                         ' line's indent is computed.
                         m_LineContinued = IsKeyword()
@@ -152,7 +152,7 @@ Friend Class BasicSourceParser
                             End Select
                         End While
 
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code03, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Whitespace, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(23845) To EmbeddedStringTable.GetString(23848), EmbeddedStringTable.GetString(23851) To EmbeddedStringTable.GetString(23854), EmbeddedStringTable.GetString(18559)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
@@ -173,7 +173,7 @@ Friend Class BasicSourceParser
                                 End Select
                             End While
 
-                            tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code05, sb.ToString(), isVisible, m_InGroup))
+                            tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Comment, sb.ToString(), isVisible, m_InGroup))
                         Else
                             errorContext = EmbeddedStringTable.GetString(23909)
                             While 1 = 1
@@ -203,19 +203,19 @@ Friend Class BasicSourceParser
                                     ' Replaces the two earlier tokens, so the multi-part reserved
                                     ' form becomes one token.
                                     tokens.RemoveRange(lastIndex - 1, 2)
-                                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code23, combined, isVisible, m_InGroup))
+                                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Keyword, combined, isVisible, m_InGroup))
                                 Else
                                     If PrintHelpers.CharClass.IsReservedWord(sb.ToString()) Then
-                                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code23, sb.ToString(), isVisible, m_InGroup))
+                                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Keyword, sb.ToString(), isVisible, m_InGroup))
                                     Else
-                                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code22, sb.ToString(), isVisible, m_InGroup))
+                                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Identifier, sb.ToString(), isVisible, m_InGroup))
                                     End If
                                 End If
                             Else
                                 If PrintHelpers.CharClass.IsReservedWord(sb.ToString()) Then
-                                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code23, sb.ToString(), isVisible, m_InGroup))
+                                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Keyword, sb.ToString(), isVisible, m_InGroup))
                                 Else
-                                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code22, sb.ToString(), isVisible, m_InGroup))
+                                    tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Identifier, sb.ToString(), isVisible, m_InGroup))
                                 End If
                             End If
 
@@ -228,7 +228,7 @@ Friend Class BasicSourceParser
                         ' group flag.
                         m_InGroup = True
                         m_GroupDepth += 1
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code20, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Punctuation, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(49)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
@@ -239,9 +239,9 @@ Friend Class BasicSourceParser
                         If m_InGroup Then
                             m_GroupDepth -= 1
                             m_InGroup = m_GroupDepth > 0
-                            tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code20, sb.ToString(), isVisible, m_InGroup))
+                            tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Punctuation, sb.ToString(), isVisible, m_InGroup))
                         Else
-                            tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code25, sb.ToString(), isVisible, m_InGroup))
+                            tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.OperatorSymbol, sb.ToString(), isVisible, m_InGroup))
                         End If
                     Case EmbeddedStringTable.GetString(8962) To EmbeddedStringTable.GetString(23952)
                         sb = New StringBuilder()
@@ -260,7 +260,7 @@ Friend Class BasicSourceParser
                             End Select
                         End While
 
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code24, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Literal, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(9740)
                         errorContext = EmbeddedStringTable.GetString(23958)
                         sb = New StringBuilder()
@@ -288,12 +288,12 @@ Friend Class BasicSourceParser
                                     End Select
                                 End While
                         End Select
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code24, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Literal, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(3358)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
                         sb.Append(ch)
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code24, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Literal, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(20810)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
@@ -311,12 +311,12 @@ Friend Class BasicSourceParser
                             End Select
                         End While
 
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code05, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Comment, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(24012)
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
                         sb.Append(ch)
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code25, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.OperatorSymbol, sb.ToString(), isVisible, m_InGroup))
                         ' The character just read is put at the start of the comment text too, so
                         ' it appears in both the operator token and the comment token.
                         If m_Scanner.MatchesAt(EmbeddedStringTable.GetString(23857)) Then
@@ -332,7 +332,7 @@ Friend Class BasicSourceParser
                                         sb.Append(ch)
                                 End Select
                             End While
-                            tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code05, sb.ToString(), isVisible, m_InGroup))
+                            tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Comment, sb.ToString(), isVisible, m_InGroup))
                         End If
                     Case EmbeddedStringTable.GetString(21861)
                         sb = New StringBuilder()
@@ -356,7 +356,7 @@ Friend Class BasicSourceParser
                                     sb.Append(ch)
                             End Select
                         End While
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.CodeStringLiteral, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Literal, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(18562)
                         Dim isPlain As Boolean = True
                         sb = New StringBuilder()
@@ -364,7 +364,7 @@ Friend Class BasicSourceParser
                         sb.Append(ch)
                         ' The marker gets its own token, and the word after it goes into a
                         ' separate token.
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.CodeHashMark, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.DirectiveMarker, sb.ToString(), isVisible, m_InGroup))
                         sb = New StringBuilder()
                         While 1 = 1
                             ch = m_Scanner.PeekChar()
@@ -383,14 +383,14 @@ Friend Class BasicSourceParser
                         End While
 
                         ' Added even when nothing follows the marker, giving an empty caption.
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.CodeOther, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Punctuation, sb.ToString(), isVisible, m_InGroup))
                     Case Else
                         ' Any other character becomes a one-character token, so unknown input
                         ' still advances the scanner.
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
                         sb.Append(ch)
-                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.CodeOther, sb.ToString(), isVisible, m_InGroup))
+                        tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Punctuation, sb.ToString(), isVisible, m_InGroup))
                 End Select
                 isFirst = False
             End While

@@ -41,14 +41,14 @@ Friend Class ConnectionAnalyser
     End Sub
 
     ''' <summary>
-    ''' Removes leading Code03 entries in place. An empty list or a non-Code03 head leaves the list
+    ''' Removes leading Whitespace entries in place. An empty list or a non-Whitespace head leaves the list
     ''' unchanged.
     ''' </summary>
     Friend Shared Sub SkipWhitespace(ByRef lstLines As System.Collections.ArrayList)
 
         While lstLines.Count > 0
             Dim oNextLine As PrintHelpers.OutlineEntry = CType(lstLines.Item(0), PrintHelpers.OutlineEntry)
-            If oNextLine.Kind = PrintHelpers.RenderCode.Code03 Then
+            If oNextLine.Kind = PrintHelpers.RenderCode.Whitespace Then
                 lstLines.RemoveAt(0)
             Else
                 Exit While
@@ -57,22 +57,22 @@ Friend Class ConnectionAnalyser
     End Sub
 
     ''' <summary>
-    ''' Removes each leading group that starts with a Code20 GetString(46) entry, up to and
-    ''' including the next Code20 GetString(49) entry. With no closing entry, everything from the
-    ''' opening on is removed. Code03 entries between groups end the loop, so the caller runs
+    ''' Removes each leading group that starts with a Punctuation GetString(46) entry, up to and
+    ''' including the next Punctuation GetString(49) entry. With no closing entry, everything from the
+    ''' opening on is removed. Whitespace entries between groups end the loop, so the caller runs
     ''' SkipWhitespace again afterwards.
     ''' </summary>
     Friend Shared Sub SkipQuotedName(ByRef lstLines As System.Collections.ArrayList)
 
         While lstLines.Count > 0
             Dim oNextLine As PrintHelpers.OutlineEntry = CType(lstLines.Item(0), PrintHelpers.OutlineEntry)
-            If oNextLine.Kind = PrintHelpers.RenderCode.Code20 _
+            If oNextLine.Kind = PrintHelpers.RenderCode.Punctuation _
                 AndAlso oNextLine.Caption.Equals(EmbeddedStringTable.GetString(46)) Then
                 lstLines.RemoveAt(0)
 
                 While lstLines.Count > 0
                     oNextLine = CType(lstLines.Item(0), PrintHelpers.OutlineEntry)
-                    If oNextLine.Kind = PrintHelpers.RenderCode.Code20 _
+                    If oNextLine.Kind = PrintHelpers.RenderCode.Punctuation _
                         AndAlso oNextLine.Caption.Equals(EmbeddedStringTable.GetString(49)) Then
                         lstLines.RemoveAt(0)
                         Exit While
@@ -169,17 +169,17 @@ Friend Class ConnectionAnalyser
                 Return Nothing
             End If
 
-            ' A Code05 head returns Nothing without touching the stack. A head of any kind other
-            ' than Code05 or Code23 falls through to the pop at the end.
-            If CType(lstLinesClone.Item(0), PrintHelpers.OutlineEntry).Kind = PrintHelpers.RenderCode.Code05 Then
+            ' A Comment head returns Nothing without touching the stack. A head of any kind other
+            ' than Comment or Keyword falls through to the pop at the end.
+            If CType(lstLinesClone.Item(0), PrintHelpers.OutlineEntry).Kind = PrintHelpers.RenderCode.Comment Then
                 Return Nothing
-            ElseIf CType(lstLinesClone.Item(0), PrintHelpers.OutlineEntry).Kind = PrintHelpers.RenderCode.Code23 Then
+            ElseIf CType(lstLinesClone.Item(0), PrintHelpers.OutlineEntry).Kind = PrintHelpers.RenderCode.Keyword Then
 
                 ' Drops whitespace and procedural keywords ahead of the instruction; captions are
                 ' lowered before matching.
                 While lstLinesClone.Count > 0
                     oProcLine = CType(lstLinesClone.Item(0), PrintHelpers.OutlineEntry)
-                    If oProcLine.Kind = PrintHelpers.RenderCode.Code03 Then
+                    If oProcLine.Kind = PrintHelpers.RenderCode.Whitespace Then
                         lstLinesClone.RemoveAt(0)
                     ElseIf mcolInstructionNames_Procedural.Contains(oProcLine.Caption.ToLower(PrintHelpers.Culture)) Then
                         lstLinesClone.RemoveAt(0)
@@ -259,8 +259,8 @@ Friend Class ConnectionAnalyser
                                 If strProcLineText.Equals(EmbeddedStringTable.GetString(203), StringComparison.CurrentCultureIgnoreCase) Then
 
                                     ' This keyword is pushed only if the look-ahead finds a
-                                    ' GetString(257) entry and then, past any Code03 entries, an
-                                    ' entry of a kind other than Code05, Code900 or Code902.
+                                    ' GetString(257) entry and then, past any Whitespace entries, an
+                                    ' entry of a kind other than Comment, LineContinuation or EndOfLine.
                                     intLineNoCount = 0
                                     flgTouchStart = False
 
@@ -355,8 +355,8 @@ Friend Class ConnectionAnalyser
     End Function
 
     ''' <summary>
-    ''' Advances intLineNoCount past Code03 entries. Returns True at the first entry of any other
-    ''' kind except Code05, Code900 and Code902, and False for those or when the list runs out.
+    ''' Advances intLineNoCount past Whitespace entries. Returns True at the first entry of any other
+    ''' kind except Comment, LineContinuation and EndOfLine, and False for those or when the list runs out.
     ''' </summary>
     Private Function DetermineTouchStart(lstLines As System.Collections.ArrayList, _
                                          ByRef intLineNoCount As Integer) As Boolean
@@ -367,16 +367,16 @@ Friend Class ConnectionAnalyser
 
         Do Until intLineNoCount > lstLines.Count - 1
             oProcLine = CType(lstLines.Item(intLineNoCount), PrintHelpers.OutlineEntry)
-            If oProcLine.Kind = PrintHelpers.RenderCode.Code03 Then
+            If oProcLine.Kind = PrintHelpers.RenderCode.Whitespace Then
                 intLineNoCount = intLineNoCount + 1
-            ElseIf oProcLine.Kind = PrintHelpers.RenderCode.Code05 Then
+            ElseIf oProcLine.Kind = PrintHelpers.RenderCode.Comment Then
                 flgTouchStart = False
                 flgContinue = False
                 Exit Do
-            ElseIf oProcLine.Kind = PrintHelpers.RenderCode.Code900 Then
+            ElseIf oProcLine.Kind = PrintHelpers.RenderCode.LineContinuation Then
                 flgContinue = False
                 Exit Do
-            ElseIf oProcLine.Kind = PrintHelpers.RenderCode.Code902 Then
+            ElseIf oProcLine.Kind = PrintHelpers.RenderCode.EndOfLine Then
                 flgContinue = False
                 Exit Do
             Else
@@ -391,7 +391,7 @@ Friend Class ConnectionAnalyser
     End Function
 
     ''' <summary>
-    ''' Scans forward from intLineNoCount for a Code23 entry captioned GetString(257), ignoring
+    ''' Scans forward from intLineNoCount for a Keyword entry captioned GetString(257), ignoring
     ''' case, and leaves intLineNoCount on it. When none is found, intLineNoCount ends at
     ''' lstLines.Count and the result is False.
     ''' </summary>
@@ -404,7 +404,7 @@ Friend Class ConnectionAnalyser
 
         While flgContinue AndAlso Not (intLineNoCount > lstLines.Count - 1)
             oProcLine = CType(lstLines.Item(intLineNoCount), PrintHelpers.OutlineEntry)
-            If oProcLine.Kind = PrintHelpers.RenderCode.Code23 _
+            If oProcLine.Kind = PrintHelpers.RenderCode.Keyword _
                 AndAlso oProcLine.Caption.Equals(EmbeddedStringTable.GetString(257), StringComparison.CurrentCultureIgnoreCase) Then
                 flgAdapted = True
                 Exit While

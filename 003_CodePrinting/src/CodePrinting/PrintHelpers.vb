@@ -1439,8 +1439,8 @@ Module PrintHelpers
     End Enum
 
     Friend Enum RenderCode As Integer
-        Code04 = 4
-        Code05 = 5
+        DirectiveMarker = 4
+        Comment = 5
         Code06 = 6
         Code07 = 7
         Code08 = 8
@@ -1455,13 +1455,13 @@ Module PrintHelpers
         Code17 = 17
         Code18 = 18
         Code19 = 19
-        Code20 = 20
+        Punctuation = 20
         Code21 = 21
-        Code22 = 22
-        Code23 = 23
+        Identifier = 22
+        Keyword = 23
         Code02 = 2
-        Code24 = 24
-        Code25 = 25
+        Literal = 24
+        OperatorSymbol = 25
         Code57 = 57
         Code58 = 58
         Code01 = 1
@@ -1472,7 +1472,7 @@ Module PrintHelpers
         Code60 = 60
         Code29 = 29
         Code30 = 30
-        Code03 = 3
+        Whitespace = 3
         Code31 = 31
         Code32 = 32
         Code33 = 33
@@ -1500,9 +1500,9 @@ Module PrintHelpers
         Code55 = 55
         Code56 = 56
         Code90 = 90
-        Code900 = 900
-        Code901 = 901
-        Code902 = 902
+        LineContinuation = 900
+        ReadFailed = 901
+        EndOfLine = 902
         ''' <summary>
         ''' Two names share 902, so converting 902 to text can give either name.
         ''' </summary>
@@ -1510,13 +1510,6 @@ Module PrintHelpers
         Code903 = 903
         Code904 = 904
         Code905 = 905
-        ''' <summary>
-        ''' Token kinds the parser names: a string literal, a # directive marker, and any other
-        ''' character or directive word, each printed in the font of its code above.
-        ''' </summary>
-        CodeStringLiteral = 24
-        CodeHashMark = 4
-        CodeOther = 20
     End Enum
 
     Friend Structure ColorSpec

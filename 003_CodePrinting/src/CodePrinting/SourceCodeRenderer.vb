@@ -496,8 +496,8 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
             lvStyle = GetStyleForFont(enFonts.TOKEN_CODE_INDENT)
 
             ' The loop has no exit condition. It ends only through the Exit Do branches, meaning a
-            ' token starting with string 23857 or a token of kind Code900 to Code902, or through
-            ' an exception.
+            ' token starting with string 23857 or a token of kind LineContinuation, ReadFailed or
+            ' EndOfLine, or through an exception.
             Do
                 lsTrimmedLine = lvItem.Caption
 
@@ -516,13 +516,13 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
                 Select Case lvItem.Kind
 
-                    Case PrintHelpers.RenderCode.Code902, PrintHelpers.RenderCode.Code900, PrintHelpers.RenderCode.Code901
+                    Case PrintHelpers.RenderCode.EndOfLine, PrintHelpers.RenderCode.LineContinuation, PrintHelpers.RenderCode.ReadFailed
                         WriteHeader()
 
                         If lvIndentInfo IsNot Nothing Then
                             If lvIndentInfo.IsOpening Or lvIndentInfo.IsContinuing Then
                                 ' The extra indent is applied only after the line's text has been
-                                ' emitted. The Code23 keywords in strings 1635, 24363 and 24376
+                                ' emitted. The keywords in strings 1635, 24363 and 24376
                                 ' set this amount to 0 earlier in the same line, which cancels it.
                                 sourceRender.CurrentIndentLevel += lvIndentInfo.IndentAfter
                             End If
@@ -530,19 +530,19 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
                         Exit Do
 
-                    Case PrintHelpers.RenderCode.Code04
+                    Case PrintHelpers.RenderCode.DirectiveMarker
                         lvStyle = GetStyleForFont(enFonts.TOKEN_DIRECTIVE_MARKER)
                         lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
-                    Case PrintHelpers.RenderCode.Code03
+                    Case PrintHelpers.RenderCode.Whitespace
                         lvStyle = GetStyleForFont(enFonts.TOKEN_CODE_INDENT)
                         lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
-                    Case PrintHelpers.RenderCode.Code20
+                    Case PrintHelpers.RenderCode.Punctuation
                         lvStyle = GetStyleForFont(enFonts.TOKEN_COLLAPSIBLE_TEXT)
                         lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
-                    Case PrintHelpers.RenderCode.Code05
+                    Case PrintHelpers.RenderCode.Comment
 
                         Dim lsLineToDisplay As String = ""
 
@@ -633,11 +633,11 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                             lvRenderObject = AppendStyledText(lvParts(i) & EmbeddedStringTable.GetString(269), lvStyle)
                         Next
 
-                    Case PrintHelpers.RenderCode.Code24
+                    Case PrintHelpers.RenderCode.Literal
                         lvStyle = GetStyleForFont(enFonts.TOKEN_CODE_LITERAL)
                         lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
-                    Case PrintHelpers.RenderCode.Code23
+                    Case PrintHelpers.RenderCode.Keyword
                         lbIsKeyword = False
 
                         ' A keyword-class token that follows a token with caption 3358 or 24360 is
@@ -661,12 +661,12 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                             renderCollector.AddOccurrence(lvItem.Caption, lvRenderObject)
                         End If
 
-                    Case PrintHelpers.RenderCode.Code22
+                    Case PrintHelpers.RenderCode.Identifier
                         lvStyle = GetStyleForFont(enFonts.TOKEN_CODE_IDENTIFIER)
                         lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
                         renderCollector.AddOccurrence(lvItem.Caption, lvRenderObject)
 
-                    Case PrintHelpers.RenderCode.Code25
+                    Case PrintHelpers.RenderCode.OperatorSymbol
                         lvStyle = GetStyleForFont(enFonts.TOKEN_COLLAPSIBLE_TEXT)
                         lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 

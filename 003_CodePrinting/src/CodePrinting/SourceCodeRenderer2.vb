@@ -143,8 +143,8 @@ Friend Class SourceCodeRenderer2
 
     ''' <summary>
     ''' Index is advanced before reading, so start at -1 to get item 0. The increment stays even
-    ''' past the end: with 3 items and index 2, index becomes 3 and a Code902 entry is returned. Any
-    ''' exception returns Code901.
+    ''' past the end: with 3 items and index 2, index becomes 3 and an EndOfLine entry is returned. Any
+    ''' exception returns ReadFailed.
     ''' </summary>
     Friend Function GetItemResult(ByVal items As ArrayList,
                                   ByRef index As Integer) As PrintHelpers.OutlineEntry
@@ -160,7 +160,7 @@ Friend Class SourceCodeRenderer2
             index = index + 1
 
             If Not index < items.Count Then
-                Return New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code902,
+                Return New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.EndOfLine,
                                                      "", False, False)
             End If
 
@@ -168,7 +168,7 @@ Friend Class SourceCodeRenderer2
                               PrintHelpers.OutlineEntry)
 
         Catch ex As Exception
-            Return New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Code901,
+            Return New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.ReadFailed,
                                                  "", False, False)
         End Try
 
