@@ -59,7 +59,7 @@ Partial Class PrintOptionsWindow
 
 #Region "Window Methods"
     ''' <summary>
-    ''' Hands the click to Windows as a non-client press; wParam 2 is the Win32 caption hit-test
+    ''' Hands the click to Windows as a non-client press; wParam HT_CAPTION is the caption hit-test
     ''' code, so the window can be dragged from any point on its body.
     ''' </summary>
     Private Sub Window_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles Me.MouseDown
@@ -68,7 +68,7 @@ Partial Class PrintOptionsWindow
       Dim hwndSrc As HwndSource = DirectCast(PresentationSource.FromVisual(Me), HwndSource)
       Dim hWndSourceHandle As IntPtr = hwndSrc.Handle
 
-      SendMessage(hWndSourceHandle, WM_NCLBUTTONDOWN, 2, 0)
+      SendMessage(hWndSourceHandle, WM_NCLBUTTONDOWN, HT_CAPTION, 0)
     End If
   End Sub
 
