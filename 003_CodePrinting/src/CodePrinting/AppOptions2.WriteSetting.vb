@@ -41,8 +41,6 @@ Partial Friend Class AppOptions2
     ''' </summary>
     Friend Sub WriteSetting(ByRef section As String, ByRef attributeName As String, ByRef value As Object)
 
-        Dim nodeName As String = ""
-
         Try
 
 

@@ -346,7 +346,7 @@ Partial Friend Class AppOptions2
             ' This replaces whatever the shared settings document held before.
             PrintHelpers.SettingsDocument.Load(fileName)
         Catch ex2 As Exception
-            Dim Res As MsgBoxResult = MsgBox(String.Format(EmbeddedStringTable.GetString(14261), fileName, ex2.Message.ToString), MsgBoxStyle.OkOnly, EmbeddedStringTable.GetString(14545))
+            MsgBox(String.Format(EmbeddedStringTable.GetString(14261), fileName, ex2.Message.ToString), MsgBoxStyle.OkOnly, EmbeddedStringTable.GetString(14545))
             loadFailed = True
         End Try
 

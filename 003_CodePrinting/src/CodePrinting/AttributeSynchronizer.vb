@@ -243,7 +243,7 @@ Friend Class AttributeSynchronizer
 
             End If
         Catch ex As System.Exception
-            Dim retVal As MsgBoxResult = MsgBox(String.Format(EmbeddedStringTable.GetString(20038), MDIxmlForRichedit, ex.ToString()), MsgBoxStyle.Critical)
+            MsgBox(String.Format(EmbeddedStringTable.GetString(20038), MDIxmlForRichedit, ex.ToString()), MsgBoxStyle.Critical)
         End Try
         Return EmbeddedStringTable.GetString(20131)
     End Function

@@ -72,12 +72,10 @@ Friend Class BasicSourceParser
             PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(23804), EmbeddedStringTable.GetString(23831), "")
 
 
-            Dim isFirst As Boolean = True
             Dim sb As StringBuilder
             Dim ch As String = ""
             Dim indent As Integer
             Dim spaces As Integer = 0
-            Dim word As String = ""
             ' A fresh scanner for each line. The state fields, not the scanner, link one line to
             ' the next.
             m_Scanner = New SourceScanner(lineChars, position)
@@ -358,7 +356,6 @@ Friend Class BasicSourceParser
                         End While
                         tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Literal, sb.ToString(), isVisible, m_InGroup))
                     Case EmbeddedStringTable.GetString(18562)
-                        Dim isPlain As Boolean = True
                         sb = New StringBuilder()
                         ch = m_Scanner.ReadChar()
                         sb.Append(ch)
@@ -376,7 +373,6 @@ Friend Class BasicSourceParser
                                 Case EmbeddedStringTable.GetString(8962) To EmbeddedStringTable.GetString(23952), EmbeddedStringTable.GetString(18559), EmbeddedStringTable.GetString(23955)
                                     ch = m_Scanner.ReadChar()
                                     sb.Append(ch)
-                                    isPlain = False
                                 Case Else
                                     Exit While
                             End Select
@@ -392,7 +388,6 @@ Friend Class BasicSourceParser
                         sb.Append(ch)
                         tokens.Add(New PrintHelpers.OutlineEntry(PrintHelpers.RenderCode.Punctuation, sb.ToString(), isVisible, m_InGroup))
                 End Select
-                isFirst = False
             End While
 
             ' The list is complete for this line.

@@ -47,7 +47,6 @@ Friend Class CodeModuleReader
         Dim i As Long
         Dim c As Long = codeModule.CountOfLines
         Dim d As Long = codeModule.CountOfDeclarationLines
-        Dim k As Long
         Dim procKind As BelveNexTools.Interop.VBAExtensibility.vbext_ProcKind
         Dim s As String
         Dim a As Integer
@@ -73,7 +72,7 @@ Friend Class CodeModuleReader
         For a = 0 To UBound(sAll)
             s = s & sAll(a) & vbCrLf
         Next a
-        k = MsgBox(s)
+        MsgBox(s)
     End Sub
 
     Friend Function TryGetProcedureInfo(ByVal codeModule As BelveNexTools.Interop.VBAExtensibility.CodeModule, ByVal lineNumber As Integer, ByRef procName As String, ByRef kind As PrintHelpers.SectionKind, ByRef anchorText As String, ByRef procText As String, ByRef startLine As Long, ByRef endLine As Long, ByRef bodyLine As Long, ByRef countLines As Long) As Boolean

@@ -21,7 +21,6 @@ Partial Friend Class CodePrintJob
             Dim request As PrintHelpers.PrintRequest = Nothing
             Dim emptyRender As RenderEmpty = Nothing
             Dim anchor As C1.C1Preview.C1Anchor = Nothing
-            Dim anchorIndex As Integer
 
             node = FindNodeByName(_leftTreeview.RootNode, moduleName)
             If node Is Nothing Then
@@ -37,7 +36,7 @@ Partial Friend Class CodePrintJob
                 emptyRender = New RenderEmpty
                 anchor = New C1.C1Preview.C1Anchor(moduleName)
 
-                anchorIndex = emptyRender.Anchors.Add(anchor)
+                emptyRender.Anchors.Add(anchor)
 
                 ' Inserting at index 0 places the anchor before all existing content and shifts
                 ' every other child down by one.
@@ -62,12 +61,10 @@ Partial Friend Class CodePrintJob
     ''' that node's request. Returns True only when a new anchor was added.
     ''' </summary>
     Private Function TryAddAnchor(ByVal document As BelveNex.PrintPreview.S1PrintDocument, ByVal project As VBProject, ByVal component As VBComponent, ByVal info As LicenseInfo, ByVal target As C1.C1Preview.RenderObject) As Boolean
-        Dim renderText As C1.C1Preview.RenderText = Nothing
         Dim anchor As C1.C1Preview.C1Anchor = Nothing
         Dim node As BelveNex.Controls.TreeNode
         Dim nodeName As String = ""
         Dim added As Boolean = False
-        Dim anchorIndex As Integer
 
         nodeName = CStr(PrintHelpers.FormatComponentName(project, component))
 
@@ -89,7 +86,7 @@ Partial Friend Class CodePrintJob
 
                     anchor = New C1.C1Preview.C1Anchor(nodeName)
 
-                    anchorIndex = target.Anchors.Add(anchor)
+                    target.Anchors.Add(anchor)
 
                     request.Anchor = anchor
                     request.RenderObject = target

@@ -151,10 +151,8 @@ Partial Friend Class CodePrintJob
 
                 If Not PrintHelpers.IsPrintingActive Then
 
-                    Dim p_sLineToCompare As String
                     Dim bPrintCode As Boolean = True
 
-                    p_sLineToCompare = ""
                     p_bError = True
                     iCounter = p_iProcStartLine
 

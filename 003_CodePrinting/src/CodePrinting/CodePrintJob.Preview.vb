@@ -13,7 +13,6 @@ Partial Friend Class CodePrintJob
     ''' </summary>
     Private Sub PreviewComponentCode(ByVal active_vbproject As VBProject, ByVal active_vbcomponent As VBComponent, ByVal lineNumberLeftMargin As Integer, ByVal standardIndentSize As Integer, ByVal commentIndentSize As Integer, ByVal codeLineMaxLength As Integer)
         Dim l_str_Lib_Name As String = ""
-        Dim l_bol_Raise_IfWhileForNextEtc_or_SelectCase_Error As Boolean = False
 
         Try
 
@@ -292,8 +291,6 @@ Partial Friend Class CodePrintJob
     ''' </summary>
     Private Sub PreviewCustomSelection(ByVal treeview As wpfTreeview)
         Dim l_str_Lib_Name As String = ""
-        Dim lObjSolution As PrintHelpers.PrintRequest
-        lObjSolution = Nothing
 
         Try
             PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5041), "")

@@ -10,13 +10,11 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
         Dim strFileName As String = ""
         Dim bError As Boolean
-        Dim i As Integer
         Dim enProcWhat As PrintHelpers.enProcessingWhat
 
         Try
 
             PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(3345), "")
-            i = 0
 
             If PrintHelpers.VbeInstance Is Nothing Then
                 Exit Sub

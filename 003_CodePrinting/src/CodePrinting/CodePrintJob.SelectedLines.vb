@@ -364,7 +364,6 @@ Namespace CodePrinting
 
   Private Sub AddReservedHeader(ByVal poPrintDocument_ As S1PrintDocument)
 
-   Dim sThisProcedureName As String = ""
    Dim oRenderAreaOverlay As New C1.C1Preview.RenderArea
 
    PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(2192), EmbeddedStringTable.GetString(5457), "")

@@ -133,7 +133,6 @@ Friend Class ConnectionAnalyser
                                        ByVal flgIdentifyLineAsDeclaration As Boolean, _
                                        ByVal flgDocumentInstructions As Boolean) As IndentInfo
 
-        Dim flgFound As Boolean = False
         Dim flgMergeWithPrevious As Boolean
         Dim oProcLine As PrintHelpers.OutlineEntry
         Dim intLineNoCount As Integer
@@ -361,7 +360,6 @@ Friend Class ConnectionAnalyser
     Private Function DetermineTouchStart(lstLines As System.Collections.ArrayList, _
                                          ByRef intLineNoCount As Integer) As Boolean
 
-        Dim flgContinue As Boolean = True
         Dim oProcLine As PrintHelpers.OutlineEntry
         Dim flgTouchStart As Boolean = False
 
@@ -371,16 +369,12 @@ Friend Class ConnectionAnalyser
                 intLineNoCount = intLineNoCount + 1
             ElseIf oProcLine.Kind = PrintHelpers.RenderCode.Comment Then
                 flgTouchStart = False
-                flgContinue = False
                 Exit Do
             ElseIf oProcLine.Kind = PrintHelpers.RenderCode.LineContinuation Then
-                flgContinue = False
                 Exit Do
             ElseIf oProcLine.Kind = PrintHelpers.RenderCode.EndOfLine Then
-                flgContinue = False
                 Exit Do
             Else
-                flgContinue = False
                 flgTouchStart = True
                 Exit Do
             End If
@@ -502,8 +496,6 @@ Friend Class ConnectionAnalyser
     End Function
 
     Friend Sub LoadKeywords()
-
-        Dim strLineText As String = ""
 
         Try
             ' Entries are stored as returned, but Contains checks compare them with lowered

@@ -20,7 +20,6 @@ Friend Class PageIndex
     ''' repeated text adds another occurrence to the same entry instead of a new entry.
     ''' </summary>
     Friend Sub AddOccurrence(sEntry As String, rOWC As RenderObject)
-        Dim iAnchor As Integer
         Dim anchor As C1.C1Preview.C1Anchor
 
         If Not PrintHelpers.Config.IndexSettings.OutputIndex Then
@@ -34,7 +33,7 @@ Friend Class PageIndex
             ' entry on different objects normally gets distinct anchors. The anchor is added to
             ' the object before the link target refers to it by name.
             anchor = New C1.C1Preview.C1Anchor(String.Format(EmbeddedStringTable.GetString(8394), rOWC.GetHashCode, sEntry))
-            iAnchor = rOWC.Anchors.Add(anchor)
+            rOWC.Anchors.Add(anchor)
             m_indexEntries(sEntry).Occurrences.Add(New IndexEntryOccurrence(New C1.C1Preview.C1LinkTargetAnchor(anchor.Name)))
         End If
     End Sub
@@ -47,9 +46,8 @@ Friend Class PageIndex
     ''' Removing an unknown entry does nothing; Dictionary.Remove returns False instead of throwing.
     ''' </summary>
     Friend Sub RemoveEntry(sIndexEntry As String)
-        Dim bm As Boolean
 
-        bm = m_indexEntries.Remove(sIndexEntry)
+        m_indexEntries.Remove(sIndexEntry)
     End Sub
 
     ''' <summary>
@@ -62,7 +60,6 @@ Friend Class PageIndex
         Dim rIndex As C1.C1Preview.RenderIndex = New C1.C1Preview.RenderIndex
         Dim rIndexRenderArea As S1RenderArea = New S1RenderArea(rRD)
         Dim ie As C1.C1Preview.IndexEntry
-        Dim rInd As Integer
 
         Try
 
@@ -96,13 +93,13 @@ Friend Class PageIndex
                 .FillChar = " "c
             End With
 
-            rInd = rIndexRenderArea.Children.Add(rIndex)
+            rIndexRenderArea.Children.Add(rIndex)
 
             ' Entries without occurrences are left out, so the index lists only text that links
             ' somewhere. No sorting is done here.
             For Each ie In m_indexEntries.Values
                 If ie.HasOccurrences Then
-                    rInd = rIndex.Entries.Add(ie)
+                    rIndex.Entries.Add(ie)
                 End If
             Next ie
 

@@ -283,7 +283,6 @@ Namespace CodePrinting
         Friend Sub Initialize()
 
             Dim strMessagePart1 As String = ""
-            Dim bSuccess As Boolean = True
 
             Try
 
@@ -319,7 +318,6 @@ Namespace CodePrinting
         Private Function AddSubMenuItem(ByVal cbPopup As CommandBarControl, ByVal strCaption As String, ByVal strParameter As String, ByVal BitmapID As Integer,
                                             ByVal bIsFirstInTheGroup As Boolean) As CommandBarButton
             Dim strMessagePart1 As String = ""
-            Dim bSuccess As Boolean = True
             Dim cobc As CommandBarButton = Nothing
 
             Try
@@ -375,7 +373,6 @@ Namespace CodePrinting
         Private Function AddMenuItem(ByVal cbPopup As CommandBarPopup, ByVal strCaption As String,
                                            ByVal bIsFirstInTheGroup As Boolean) As CommandBarControl
             Dim strMessagePart1 As String = ""
-            Dim bSuccess As Boolean = True
             Dim cobc As CommandBarControl = Nothing
 
             Try
@@ -422,9 +419,6 @@ Namespace CodePrinting
         ''' <remarks></remarks>
         Private Sub SetUpTriggers()
 
-            Dim strMessagePart1 As String = ""
-            Dim bSuccess As Boolean = True
-
             Try
 
                 PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9119), "")
@@ -447,8 +441,6 @@ Namespace CodePrinting
 
             Catch ex As Exception
 
-                bSuccess = False
-
             End Try
 
         End Sub
@@ -470,8 +462,6 @@ Namespace CodePrinting
         ''' </summary>
         ''' <remarks></remarks>
         Private Sub ProcessExportCode()
-
-            Dim strMessagePart1 As String = ""
 
             ' Export runs only in debug mode and only when no other operation is marked as
             ' running. Otherwise a message is shown and nothing is built.
@@ -501,7 +491,7 @@ Namespace CodePrinting
 
                 Else
 
-                    Dim response As MsgBoxResult = PrintHelpers.ShowMessage(EmbeddedStringTable.GetString(9226), EmbeddedStringTable.GetString(9235), MsgBoxStyle.Information)
+                    PrintHelpers.ShowMessage(EmbeddedStringTable.GetString(9226), EmbeddedStringTable.GetString(9235), MsgBoxStyle.Information)
 
                 End If
 
@@ -522,7 +512,6 @@ Namespace CodePrinting
                 PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(8970), EmbeddedStringTable.GetString(9404), "")
 
                 Dim strDetailsPath As String = ""
-                Dim objAssemblyInfo As New ApplicationServices.AssemblyInfo(Assembly.GetExecutingAssembly())
 
                 ' winSolutionExplorer is passed as it stands and is Nothing when no explorer
                 ' window is open.
@@ -653,7 +642,7 @@ Namespace CodePrinting
 
                 Else
 
-                    Dim response As MsgBoxResult = PrintHelpers.ShowMessage(EmbeddedStringTable.GetString(9226), EmbeddedStringTable.GetString(9235), MsgBoxStyle.Information)
+                    PrintHelpers.ShowMessage(EmbeddedStringTable.GetString(9226), EmbeddedStringTable.GetString(9235), MsgBoxStyle.Information)
 
                 End If
 
@@ -712,7 +701,6 @@ Namespace CodePrinting
             _RegisterButton.Click
 
             Dim strMessagePart1 As String = ""
-            Dim bSuccess As Boolean = True
             Dim arrPrtOptions As String()
 
             Try
@@ -996,7 +984,7 @@ Namespace CodePrinting
                 Else
 
                     bSuccess = False
-                    Dim response As MsgBoxResult = MsgBox(String.Format(EmbeddedStringTable.GetString(11456)), MsgBoxStyle.Critical)
+                    MsgBox(String.Format(EmbeddedStringTable.GetString(11456)), MsgBoxStyle.Critical)
 
                 End If
 
@@ -1180,9 +1168,6 @@ Namespace CodePrinting
 
         Private Sub CleanUpAllControlsAndMenus()
 
-            Dim strMessagePart1 As String = ""
-            Dim bSuccess As Boolean = True
-
             Try
 
                 ' Handlers are detached before the fields are cleared, because once the fields are
@@ -1261,16 +1246,11 @@ Namespace CodePrinting
 
             Catch ex As Exception
 
-                bSuccess = False
-
             End Try
 
         End Sub
 
         Private Sub CleanUpMainMenuButtons()
-
-            Dim strMessagePart1 As String = ""
-            Dim bSuccess As Boolean = True
 
             Try
 
@@ -1325,8 +1305,6 @@ Namespace CodePrinting
                 If Not printPopup Is Nothing Then printPopup.Delete()
 
             Catch ex As Exception
-
-                bSuccess = False
 
             End Try
 

@@ -114,8 +114,7 @@ Class ReportPrinter
                         ElseIf PrintHelpers.Config.Coversheet.Value.EndsWith(".rtf") Then
                             rtfBox.LoadFile(PrintHelpers.Config.Coversheet.Value, RichTextBoxStreamType.RichText)
                         Else
-                            Dim msgButton As MsgBoxResult
-                            msgButton = PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(7283)), PrintHelpers.Config.Coversheet.Value), "", MsgBoxStyle.Exclamation)
+                            PrintHelpers.ShowMessage(String.Format(PrintHelpers.Labels.ReadText(EmbeddedStringTable.GetString(7283)), PrintHelpers.Config.Coversheet.Value), "", MsgBoxStyle.Exclamation)
                         End If
 
                         ' Fill the letter text with the prepared data

@@ -243,12 +243,8 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
             Dim i As Integer
             Dim lbIsIfStatement As Boolean
-            Dim lbIsKeyword As Boolean
             Dim lsLetter As String = ""
-            Dim lsLine As String = ""
-            Dim lbRetainConnection As Boolean
             Dim lbQueuedFromEditor As Boolean = False
-            Dim lbInsertCommentCharToAlignFlowAlignChar As Boolean
             Dim lvIndentInfo As IndentInfo = Nothing
             ' The style of the token being written, and the token written before it.
             Dim lvStyle As C1.C1Preview.Style
@@ -264,8 +260,6 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
             ProcessPendingEvents()
 
             sourceRender.CurrentLineConnectionType = LineConnectionType.None
-
-            lbRetainConnection = False
 
             ' Nothing is rendered or buffered while printing is active.
             If PrintHelpers.IsPrintingActive Then
@@ -358,8 +352,6 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
 
             lbIsIfStatement = False
 
-            lbInsertCommentCharToAlignFlowAlignChar = False
-
             llPos = 0
 
             lsbuilder = lsParseLine.ToCharArray
@@ -440,7 +432,6 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                             lvCodeBlock = CType(lvObject, PrintHelpers.OutlineEntry)
 
                             If lvCodeBlock.Caption.Equals(EmbeddedStringTable.GetString(203), StringComparison.CurrentCultureIgnoreCase) Then
-                                Dim lvCodeblockDataStatementsNew As New ArrayList
 
                                 ' When the first token is string 203, the statement is tokenized
                                 ' again from displayLine, which for continued lines is the joined
@@ -638,7 +629,6 @@ Class SourceCodeRenderer : Inherits SourceCodeRenderer2
                         lvRenderObject = AppendStyledText(lvItem.Caption, lvStyle)
 
                     Case PrintHelpers.RenderCode.Keyword
-                        lbIsKeyword = False
 
                         ' A keyword-class token that follows a token with caption 3358 or 24360 is
                         ' styled as an identifier and added to the index.

@@ -29,8 +29,6 @@ Class TocBuilder
 
             Dim caption As New StringBuilder
 
-            Dim index As Integer = 1
-            Dim text = ""
             Dim parentNode As TreeNode = Nothing
 
             Dim parentOutline As OutlineNode = Nothing
@@ -138,7 +136,6 @@ Class TocBuilder
         Try
             PrintHelpers.Log.SetContext(className, EmbeddedStringTable.GetString(3345), "")
 
-            Dim text As String = ""
             treeView = nodeTree
             printDocument = renderArea.S1PrintDocument
             renderArea.SetPageHeaderFooter(EmbeddedStringTable.GetString(20849), PrintHelpers.BuildDocumentInfo(PrintHelpers.ActiveProject, PrintHelpers.ActiveComponent), 0, False, True)
@@ -155,9 +152,8 @@ Class TocBuilder
             tocRender.Style.Parent = tocStyle
             tocRender.Style.AmbientParent = tocStyle
             tocRender.LevelSpacing = EmbeddedStringTable.GetString(20888)
-            Dim index As Integer = renderArea.Children.Add(tocRender)
+            renderArea.Children.Add(tocRender)
 
-            Dim outline As OutlineNode = Nothing
             ' The check state is read once from the root and passed unchanged to every descendant.
             AddTocNode(multiDocument, nodeTree, rootNode, New Boolean?(rootNode.CheckState = TreeNode.CheckBoxState.Checked))
 
@@ -208,7 +204,7 @@ Class TocBuilder
         paragraph.Style.FontSize = 8
 
 
-        Dim index As Integer = renderArea.Children.Add(paragraph)
+        renderArea.Children.Add(paragraph)
 
         For Each child In node.Children
             AddNodeParagraphs(child, renderArea)

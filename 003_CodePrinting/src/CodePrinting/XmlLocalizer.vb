@@ -649,7 +649,6 @@ Friend Class XmlLocalizer
         Dim oDirectory As New DirectoryInfo(tFolder)
         Dim oFile As FileInfo
         Dim oEntry As XmlElement
-        Dim oItem As ListViewItem
         Dim oEntries As New SortedList
         Dim tBaseName As String
         Dim tImageKey As String
@@ -687,7 +686,7 @@ Friend Class XmlLocalizer
                         tImageKey = oEntry.GetAttribute(EmbeddedStringTable.GetString(14113))
                         ' One failing item is written to the console and the loop continues.
                         Try
-                            oItem = rListView.Items.Add(tKey, oEntry.GetAttribute(EmbeddedStringTable.GetString(8626)), tImageKey)
+                            rListView.Items.Add(tKey, oEntry.GetAttribute(EmbeddedStringTable.GetString(8626)), tImageKey)
                         Catch ex As Exception
                             Console.WriteLine(tImageKey & EmbeddedStringTable.GetString(13088))
                         End Try
@@ -698,7 +697,7 @@ Friend Class XmlLocalizer
                 For Each tKey In oEntries.Keys
                     oEntry = CType(oEntries(tKey), XmlElement)
                     tImageKey = oEntry.GetAttribute(EmbeddedStringTable.GetString(14113))
-                    oItem = rListView.Items.Add(tKey, oEntry.GetAttribute(EmbeddedStringTable.GetString(8626)), tImageKey)
+                    rListView.Items.Add(tKey, oEntry.GetAttribute(EmbeddedStringTable.GetString(8626)), tImageKey)
                 Next
             End If
         Catch ex As Exception

@@ -57,8 +57,7 @@ Class ErrorReportWindow
         ' With UseShellExecute True, RedirectStandardOutput must stay False or Start throws.
         Process.StartInfo.UseShellExecute = True
         Process.StartInfo.RedirectStandardOutput = False
-        Dim result As Boolean
-        result = Process.Start()
+        Process.Start()
         Process.Dispose()
         Return True
 
@@ -78,7 +77,7 @@ Class ErrorReportWindow
             subject = subject & My.Resources.error_body & UrlEncode(txtBody.Text)
 
 
-            Dim result As Boolean = ShellExecute(subject)
+            ShellExecute(subject)
         Catch ex As Exception
             PrintHelpers.ShowMessage(String.Format(My.Resources.error_sending_message, ex.Message), "", MsgBoxStyle.Critical)
 

@@ -129,8 +129,7 @@ Partial Friend Class PrintOptionsWindow
             AddHandler rbtnPageOrientationPortrait.Checked, AddressOf rbtnPageOrientationPortrait_Changed
             AddHandler rbtnPageOrientationLandscape.Checked, AddressOf rbtnPageOrientationLandscape_Changed
 
-            Dim ret As Boolean
-            ret = cboPaperSizes.Focus()
+            cboPaperSizes.Focus()
 #End Region
         Catch ex As Exception
             PrintHelpers.ReportException(ex, sThisProcName)

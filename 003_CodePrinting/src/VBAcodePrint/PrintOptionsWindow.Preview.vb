@@ -52,7 +52,7 @@ Partial Friend Class PrintOptionsWindow
     Public Sub RebuildPreview()
         ' BeginInvoke queues ResetStyle on the window's dispatcher and returns at once; the
         ' returned operation is not awaited.
-        Dim operation As DispatcherOperation = Dispatcher.BeginInvoke(New RefreshCallback(AddressOf ResetStyle))
+        Dispatcher.BeginInvoke(New RefreshCallback(AddressOf ResetStyle))
     End Sub
 
     ''' <summary>
@@ -97,7 +97,6 @@ Partial Friend Class PrintOptionsWindow
         Dim cFunctionName As String = "PrintPreview"
 
         Dim line As String = ""
-        Dim multiLine As Boolean = False
 
         ' Guards against reentry while a preview is being built. The flag and the wait cursor are
         ' reset after the Try block, so they are also cleared when generation throws.
@@ -204,7 +203,6 @@ Partial Friend Class PrintOptionsWindow
                     ' such entries are left out of the preview. Once HeaderPage is set it stays
                     ' for every later line, since the value is not reset inside the loop.
                     If line.IndexOf("Private Function") >= 0 Then
-                        multiLine = True
                         If PrintHelpers.Config.DividerLineOptions(1).Kind <> 0 Then
                             enumSourceCodeBlock = PrintHelpers.HeaderKind.HeaderPage
                         End If
