@@ -385,7 +385,6 @@ Partial Friend Class AppOptions2
             ' Indices 0 to 15, sixteen entries.
             PrintHelpers.Config.DividerLineOptions = New PrintHelpers.HeaderState(15) {}
 
-
             AppPath = PrintHelpers.CreateDetailsPath()
 
             If Not File.Exists(AppPath) Then

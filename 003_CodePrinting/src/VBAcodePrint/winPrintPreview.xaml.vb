@@ -37,7 +37,6 @@ Partial Friend Class winPrintPreview
 
 			PrintHelpers.Log.SetContext(EmbeddedStringTable.GetString(29411), EmbeddedStringTable.GetString(29442), "")
 
-
 			PrintHelpers.IsPreviewActive = False
 			'------------Read params here, setting window size
 			Dim aList() As String = Split(PrintHelpers.Config.Preview.LastPreviewSize & EmbeddedStringTable.GetString(5212), EmbeddedStringTable.GetString(5212))
