@@ -238,7 +238,7 @@ Partial Friend Class AppOptions2
                 ' green and blue.
                 If colorName.StartsWith(EmbeddedStringTable.GetString(18606)) = True Then
 
-                    WriteSetting(section, EmbeddedStringTable.GetString(15388), CStr(.LineColor.A.ToString & EmbeddedStringTable.GetString(1907) & .LineColor.R.ToString & EmbeddedStringTable.GetString(1907) & .LineColor.G.ToString & EmbeddedStringTable.GetString(1907) & .LineColor.B.ToString))
+                    WriteSetting(section, EmbeddedStringTable.GetString(15388), .LineColor.A.ToString & EmbeddedStringTable.GetString(1907) & .LineColor.R.ToString & EmbeddedStringTable.GetString(1907) & .LineColor.G.ToString & EmbeddedStringTable.GetString(1907) & .LineColor.B.ToString)
                 Else
 
                     WriteSetting(section, EmbeddedStringTable.GetString(15388), colorName)

@@ -21,7 +21,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
             End If
 
             Dim vbeApp As BelveNexTools.Interop.VBAExtensibility.VBE
-            vbeApp = DirectCast(CObj(PrintHelpers.VbeInstance), BelveNexTools.Interop.VBAExtensibility.VBE)
+            vbeApp = PrintHelpers.VbeInstance
             Dim roha As BelveNex.VBEditor.IHostApplication
             roha = vbeApp.HostApplication()
             Dim sVersion As String = roha.Version()

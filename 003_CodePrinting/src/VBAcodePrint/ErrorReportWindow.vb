@@ -26,7 +26,7 @@ Class ErrorReportWindow
 
         If e.LeftButton = System.Windows.Input.MouseButtonState.Pressed Then
             ReleaseCapture()
-            Dim wpfWindow As System.Windows.Interop.HwndSource = System.Windows.PresentationSource.FromVisual(CType(Me, System.Windows.Media.Visual))
+            Dim wpfWindow As System.Windows.Interop.HwndSource = System.Windows.PresentationSource.FromVisual(Me)
             Dim win32Handle As System.IntPtr = wpfWindow.Handle
             ' WM_NCLBUTTONDOWN with HT_CAPTION makes Windows treat the click as a press on a title
             ' bar, so it moves the window while the button stays down. ReleaseCapture must run
