@@ -22,10 +22,10 @@ Partial Friend Class CodePrintJob : Implements IDisposable
 
             Dim vbeApp As BelveNexTools.Interop.VBAExtensibility.VBE
             vbeApp = PrintHelpers.VbeInstance
-            Dim roha As BelveNex.VBEditor.IHostApplication
-            roha = vbeApp.HostApplication()
-            Dim sVersion As String = roha.Version()
-            roha = Nothing
+            Dim hostApplication As BelveNex.VBEditor.IHostApplication
+            hostApplication = vbeApp.HostApplication()
+            Dim sVersion As String = hostApplication.Version()
+            hostApplication = Nothing
 
             Dim hostName As String
             Dim sSeparator As String = EmbeddedStringTable.GetString(3358)
