@@ -19,9 +19,9 @@ Namespace CodePrintingTests
         End Sub
 
         <Fact>
-        Public Sub LicencesSortByCustomerOrByChecksum()
-            Dim a As New LicenseInfo With {.CustomerName = "Zed", .Checksum = 1}
-            Dim b As New LicenseInfo With {.CustomerName = "Amy", .Checksum = 9}
+        Public Sub ProceduresSortByNameOrByStartLine()
+            Dim a As New ProcedureInfo With {.Name = "Zed", .StartLine = 1}
+            Dim b As New ProcedureInfo With {.Name = "Amy", .StartLine = 9}
 
             Assert.True(New ComponentSortComparer(True).Compare(a, b) > 0)
             Assert.True(New ComponentSortComparer(False).Compare(a, b) < 0)

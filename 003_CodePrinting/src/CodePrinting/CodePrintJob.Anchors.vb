@@ -60,7 +60,7 @@ Partial Friend Class CodePrintJob
     ''' Anchors target for the node matching the status name and records the anchor and target on
     ''' that node's request. Returns True only when a new anchor was added.
     ''' </summary>
-    Private Function TryAddAnchor(ByVal document As BelveNex.PrintPreview.S1PrintDocument, ByVal project As VBProject, ByVal component As VBComponent, ByVal info As LicenseInfo, ByVal target As C1.C1Preview.RenderObject) As Boolean
+    Private Function TryAddAnchor(ByVal document As BelveNex.PrintPreview.S1PrintDocument, ByVal project As VBProject, ByVal component As VBComponent, ByVal info As ProcedureInfo, ByVal target As C1.C1Preview.RenderObject) As Boolean
         Dim anchor As C1.C1Preview.C1Anchor = Nothing
         Dim node As BelveNex.Controls.TreeNode
         Dim nodeName As String = ""
@@ -75,7 +75,7 @@ Partial Friend Class CodePrintJob
 
             ' The first lookup only decides whether to go on. The node that gets anchored is the
             ' one matching this second name, built from customer and edition.
-            nodeName = CStr(PrintHelpers.LogComponentStatus(project, component, info.CustomerName, info.Edition))
+            nodeName = CStr(PrintHelpers.LogComponentStatus(project, component, info.Name, info.Kind))
 
             node = FindNodeByName(_leftTreeview.RootNode, nodeName)
             If Not node Is Nothing Then

@@ -16,10 +16,10 @@ Namespace CodePrinting
 Partial Friend Class CodePrintJob
 
 
-    Private Sub PrintComponent(ByVal VBProj As VBProject, ByVal VBComp As VBComponent, ByVal procInfo As LicenseInfo)
+    Private Sub PrintComponent(ByVal VBProj As VBProject, ByVal VBComp As VBComponent, ByVal procInfo As ProcedureInfo)
 
         Dim p_bError As Boolean
-        Dim p_iProcStartLine As Integer
+        Dim p_iProcBodyLine As Integer
         Dim p_bIsProcLine, p_bLastLine As Boolean
         Dim cm As CodeModule
         Dim p_iLastLine As Integer
@@ -30,10 +30,9 @@ Partial Friend Class CodePrintJob
         Dim bAnchorSet As Boolean = False
         Dim p_lSTartLine As Integer = 0
         Dim p_Kind As PrintHelpers.SectionKind
-        Dim p_iSeats As Integer
         Dim p_lTempSelRowIndex As Integer = 0
         Dim l_sMemberName As String
-        Dim p_iProcBodyStartLine As Integer
+        Dim p_iProcStartLine As Integer
         Dim l_sComponentName As String
         Dim strTmp As String
         Dim strTmp2 As String
@@ -46,29 +45,27 @@ Partial Friend Class CodePrintJob
 
         PrintHelpers.CurrentPrintSection = PrintHelpers.PrintSection.PRINTING_SOURCE_CODE
 
-        p_iProcStartLine = CInt(procInfo.Version)
+        p_iProcBodyLine = CInt(procInfo.BodyLine)
 
         cm = VBComp.CodeModule
 
-        p_iLastLine = CInt(procInfo.Flags)
+        p_iLastLine = CInt(procInfo.EndLine)
 
-        p_iProcCountLines = CInt(procInfo.Days)
+        p_iProcCountLines = CInt(procInfo.LineCount)
 
         _currentLine = 1
 
-        p_iSeats = CInt(procInfo.Seats)
+        p_Kind = procInfo.Kind
 
-        p_Kind = procInfo.Edition
+        l_sMemberName = procInfo.Name
 
-        l_sMemberName = procInfo.CustomerName
-
-        p_iProcBodyStartLine = CInt(procInfo.Checksum)
+        p_iProcStartLine = CInt(procInfo.StartLine)
 
         _exportOptions = PrintHelpers.IndentKind.IndentOne
 
         Dim p_sProcedureCode As String
 
-        Dim l_sProjectName As String = CStr(PrintHelpers.LogComponentStatus(VBProj, VBComp, procInfo.CustomerName, procInfo.Edition))
+        Dim l_sProjectName As String = CStr(PrintHelpers.LogComponentStatus(VBProj, VBComp, procInfo.Name, procInfo.Kind))
 
         Dim l_TreeNode As BelveNex.Controls.TreeNode = m_winSolutionExplorer.FindNodeByName(_leftTreeview.RootNode, l_sProjectName)
 
@@ -79,11 +76,11 @@ Partial Friend Class CodePrintJob
 
                 If Not bAnchorSet Then bAnchorSet = TryAddAnchor(_printDocument, VBProj, VBComp, procInfo, _sourceRenderer.RenderAnchor())
 
-                For iCounter = p_iProcBodyStartLine To p_iLastLine
+                For iCounter = p_iProcStartLine To p_iLastLine
                     PrintHelpers.TotalPages = CInt(iCounter)
                     l_sLine = cm.Lines(CInt(iCounter), 1)
                     p_sProcedureCode = ""
-                    For p_lEndLine = iCounter To p_iProcBodyStartLine + p_iProcCountLines - 1
+                    For p_lEndLine = iCounter To p_iProcStartLine + p_iProcCountLines - 1
                         p_sProcedureCode &= Trim(cm.Lines(CInt(p_lEndLine), 1))
                         strTmp = EmbeddedStringTable.GetString(5036)
                         If Not PrintHelpers.EndsWithText(p_sProcedureCode, strTmp) Then
@@ -95,7 +92,7 @@ Partial Friend Class CodePrintJob
                     _lineRenderer.ProcessLine(CInt(iCounter), l_sLine, p_sProcedureCode, p_bError, True, False, False, False, False, _exportOptions, True, False)
 
                     l_iCounter += 1
-                    m_winSolutionExplorer.GoToLineAndSelect(procInfo.CustomerName, CInt(iCounter), p_iLastLine, l_TreeNode)
+                    m_winSolutionExplorer.GoToLineAndSelect(procInfo.Name, CInt(iCounter), p_iLastLine, l_TreeNode)
                     _currentLine += 1
                 Next
 
@@ -112,20 +109,20 @@ Partial Friend Class CodePrintJob
 
                 p_bLastLine = True
 
-                Dim p_lEndLine2 As Integer = p_iProcStartLine - 1
+                Dim p_lEndLine2 As Integer = p_iProcBodyLine - 1
 
-                m_winSolutionExplorer.MemberName = procInfo.CustomerName
+                m_winSolutionExplorer.MemberName = procInfo.Name
 
                 If Not bAnchorSet Then bAnchorSet = TryAddAnchor(_printDocument, VBProj, VBComp, procInfo, _sourceRenderer.RenderAnchor())
 
-                For iCounter = p_iProcBodyStartLine To p_lEndLine2
+                For iCounter = p_iProcStartLine To p_lEndLine2
                     PrintHelpers.TotalPages = CInt(iCounter)
                     l_sLine = cm.Lines(CInt(iCounter), 1)
                     _currentLine += 1
 
 
                     p_sProcedureCode = ""
-                    For p_lEndLine = iCounter To p_iProcStartLine - 1
+                    For p_lEndLine = iCounter To p_iProcBodyLine - 1
                         p_sProcedureCode &= cm.Lines(CInt(p_lEndLine), 1).Trim()
                         strTmp = EmbeddedStringTable.GetString(5036)
                         If Not PrintHelpers.EndsWithText(p_sProcedureCode, strTmp) Then
@@ -134,13 +131,13 @@ Partial Friend Class CodePrintJob
                         p_sProcedureCode = Left(p_sProcedureCode, Len(p_sProcedureCode) - 1)
                     Next
 
-                    p_bIsProcLine = iCounter = p_iProcStartLine
+                    p_bIsProcLine = iCounter = p_iProcBodyLine
                     _lineRenderer.ProcessLine(CInt(iCounter), l_sLine, p_sProcedureCode, p_bError, True, False, False, False, False, _exportOptions, True, False)
 
                     strTmp = Trim(l_sLine)
                     strTmp2 = EmbeddedStringTable.GetString(5036)
                     p_bLastLine = PrintHelpers.EndsWithText(strTmp, strTmp2)
-                    m_winSolutionExplorer.GoToLineAndSelect(procInfo.CustomerName, CInt(iCounter), p_iProcBodyStartLine + p_iProcCountLines - 1, l_TreeNode)
+                    m_winSolutionExplorer.GoToLineAndSelect(procInfo.Name, CInt(iCounter), p_iProcStartLine + p_iProcCountLines - 1, l_TreeNode)
 
 
                     If PrintHelpers.IsPrintingActive Then
@@ -154,7 +151,7 @@ Partial Friend Class CodePrintJob
                     Dim bPrintCode As Boolean = True
 
                     p_bError = True
-                    iCounter = p_iProcStartLine
+                    iCounter = p_iProcBodyLine
 
                     p_bLastLine = True
 
@@ -164,7 +161,7 @@ Partial Friend Class CodePrintJob
 
                         p_sProcedureCode = ""
 
-                        For p_lEndLine = iCounter To p_iProcStartLine + p_iProcCountLines - 1
+                        For p_lEndLine = iCounter To p_iProcBodyLine + p_iProcCountLines - 1
                             p_sProcedureCode &= cm.Lines(CInt(p_lEndLine), 1).Trim()
                             strTmp2 = EmbeddedStringTable.GetString(5036)
                             If Not PrintHelpers.EndsWithText(p_sProcedureCode, strTmp2) Then
@@ -198,11 +195,11 @@ Partial Friend Class CodePrintJob
                         p_bLastLine = True
 
 
-                        For iCounter = iCounter To p_iProcBodyStartLine + p_iProcCountLines - 1
+                        For iCounter = iCounter To p_iProcStartLine + p_iProcCountLines - 1
                             PrintHelpers.TotalPages = CInt(iCounter)
                             l_sLine = cm.Lines(CInt(iCounter), 1)
                             p_sProcedureCode = ""
-                            For p_lEndLine = iCounter To p_iProcBodyStartLine + p_iProcCountLines - 1
+                            For p_lEndLine = iCounter To p_iProcStartLine + p_iProcCountLines - 1
                                 p_sProcedureCode &= cm.Lines(CInt(p_lEndLine), 1).Trim()
                                 strTmp2 = EmbeddedStringTable.GetString(5036)
                                 If Not PrintHelpers.EndsWithText(p_sProcedureCode, strTmp2) Then
@@ -211,14 +208,14 @@ Partial Friend Class CodePrintJob
                                 p_sProcedureCode = Left(p_sProcedureCode, Len(p_sProcedureCode) - 1)
                             Next
 
-                            p_bIsProcLine = iCounter = p_iProcStartLine
+                            p_bIsProcLine = iCounter = p_iProcBodyLine
                             _lineRenderer.ProcessLine(CInt(iCounter), l_sLine, p_sProcedureCode, p_bError, True, False, False, False, False, _exportOptions, True, False)
 
                             strTmp2 = EmbeddedStringTable.GetString(5036)
                             p_bLastLine = Not PrintHelpers.EndsWithText(l_sLine, strTmp2)
 
 
-                            m_winSolutionExplorer.GoToLineAndSelect(procInfo.CustomerName, CInt(iCounter), p_iProcBodyStartLine + p_iProcCountLines - 1, l_TreeNode)
+                            m_winSolutionExplorer.GoToLineAndSelect(procInfo.Name, CInt(iCounter), p_iProcStartLine + p_iProcCountLines - 1, l_TreeNode)
 
 
                             If PrintHelpers.IsPrintingActive Then
@@ -226,7 +223,7 @@ Partial Friend Class CodePrintJob
                             End If
                         Next
 
-                        m_winSolutionExplorer.GoToLineAndSelect(procInfo.CustomerName, p_iProcBodyStartLine + p_iProcCountLines - 1, p_iProcBodyStartLine + p_iProcCountLines - 1, l_TreeNode)
+                        m_winSolutionExplorer.GoToLineAndSelect(procInfo.Name, p_iProcStartLine + p_iProcCountLines - 1, p_iProcStartLine + p_iProcCountLines - 1, l_TreeNode)
 
                         p_lSTartLine = _sourceRenderer.CurrentRowIndex - 1
 

@@ -195,16 +195,16 @@ Partial Class CodePrintJob
 
 	''' <summary>
 	''' Clears and refills the single shared list and returns that same instance, so any list
-	''' returned earlier is emptied too. For input 5 an entry gets Checksum 5 and Flags 15.
+	''' returned earlier is emptied too. For input 5 an entry gets StartLine 5 and EndLine 15.
 	''' </summary>
 	Friend Function BuildLineEntries(ParamArray lineNumbers As Integer()) As ArrayList
 		_codeLines.Clear()
 		For count = LBound(lineNumbers) To UBound(lineNumbers)
-			Dim objLine As New LicenseInfo
+			Dim objLine As New ProcedureInfo
 			With objLine
-				.Checksum = lineNumbers(count)
-				.Flags = lineNumbers(count) + 10
-				.Edition = SectionKind.SectionNone
+				.StartLine = lineNumbers(count)
+				.EndLine = lineNumbers(count) + 10
+				.Kind = SectionKind.SectionNone
 			End With
 			_codeLines.Add(objLine)
 		Next

@@ -22,7 +22,7 @@ Partial Friend Class CodePrintJob
             Dim lSelectedNode As BelveNex.Controls.TreeNode
             Dim lObjSolution As PrintHelpers.PrintRequest
             Dim sSelectedComponent As String
-            Dim lCodeItem As LicenseInfo
+            Dim lCodeItem As ProcedureInfo
 
             ' The label is changed again once document building starts, so an exception reported
             ' in the Catch shows which stage failed.

@@ -185,7 +185,7 @@ Namespace CodePrinting
 
          _lineRenderer.Lines = _codeLines
 
-         PrintComponent(oVBProject, oVBComponent, oPrintRequest.License)
+         PrintComponent(oVBProject, oVBComponent, oPrintRequest.Procedure)
 
          ' Source lines must be finalised before the watermark and overlay are added and the
          ' document is collected.

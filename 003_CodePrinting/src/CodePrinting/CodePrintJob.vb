@@ -148,7 +148,7 @@ Friend Partial Class CodePrintJob
 #Region "Code Processing Code"
 
     ''' <summary>
-    ''' Returns one LicenseInfo per section. The first entry is always the declarations block. A
+    ''' Returns one ProcedureInfo per section. The first entry is always the declarations block. A
     ''' module without code yields an empty list.
     ''' </summary>
     Friend Function GetProcedureList(ByVal oVBComponent As VBComponent, _
@@ -157,17 +157,17 @@ Friend Partial Class CodePrintJob
         Dim intLine As Integer
         Dim lngDeclarationLine As Integer
         Dim lngDeclarationLineCount As Integer
-        Dim oLine As LicenseInfo
+        Dim oLine As ProcedureInfo
         Dim strLine As String
 
         '' Collection to hold formatted module code for Code Render
         Dim colModuleLines As New ArrayList
 
-        Dim lngStartingLine As Integer
+        Dim lngBodyLine As Integer
         Dim lngEndingLine As Integer
         Dim o_enSectionKind As PrintHelpers.SectionKind
         Dim lngProcLineCount As Integer
-        Dim lngModificationIndicatorCount As Integer
+        Dim lngStartLine As Integer
         Dim strProcType As String = ""
         Dim strProcKey As String = ""
 
@@ -176,7 +176,7 @@ Friend Partial Class CodePrintJob
         Dim ctlProcedures As CodeModuleReader
         Dim vbeCodeModule As CodeModule = oVBComponent.CodeModule
 
-        oLine = New LicenseInfo
+        oLine = New ProcedureInfo
         If PrintHelpers.HasCode(oVBComponent.CodeModule) Then
 
             lngDeclarationLineCount = vbeCodeModule.CountOfDeclarationLines + 1
@@ -188,13 +188,13 @@ Friend Partial Class CodePrintJob
             Dim lngLastLine As Long
 
             With oLine
-                .Seats = 100
-                .Version = 1
-                .Flags = lngDeclarationLine
-                .Checksum = 1
-                .Days = lngDeclarationLineCount
-                .CustomerName = "Declarations"
-                .Edition = PrintHelpers.SectionKind.SectionUnknown
+                .Command = 100
+                .BodyLine = 1
+                .EndLine = lngDeclarationLine
+                .StartLine = 1
+                .LineCount = lngDeclarationLineCount
+                .Name = "Declarations"
+                .Kind = PrintHelpers.SectionKind.SectionUnknown
                 .Key = EmbeddedStringTable.GetString(1667)
             End With
 
@@ -211,42 +211,42 @@ Friend Partial Class CodePrintJob
                 ' are read only inside this branch.
                 If (ctlProcedures.TryGetProcedureInfo(oVBComponent.CodeModule, _
                             intLine, strLine, o_enSectionKind, _
-                            strProcKey, strProcType, lngModificationIndicatorCount, _
-                            lngEndingLine, lngStartingLine, lngProcLineCount)) Then
+                            strProcKey, strProcType, lngStartLine, _
+                            lngEndingLine, lngBodyLine, lngProcLineCount)) Then
 
-                    oLine = New LicenseInfo
+                    oLine = New ProcedureInfo
 
                     With oLine
-                        .Version = lngStartingLine
-                        .Flags = lngEndingLine
-                        .Edition = o_enSectionKind
+                        .BodyLine = lngBodyLine
+                        .EndLine = lngEndingLine
+                        .Kind = o_enSectionKind
                         .Key = strProcKey
-                        .Days = lngProcLineCount
-                        .Days = lngProcLineCount
-                        .CustomerName = strLine
-                        .Seats = CInt(PrintHelpers.ParseCommand(strProcType))
-                        .Checksum = lngModificationIndicatorCount
+                        .LineCount = lngProcLineCount
+                        .LineCount = lngProcLineCount
+                        .Name = strLine
+                        .Command = CInt(PrintHelpers.ParseCommand(strProcType))
+                        .StartLine = lngStartLine
                     End With
 
                     ' The same Checksum already in the list means the procedure boundaries
                     ' overlap. A SectionUnknown placeholder is replaced by the real entry. Any
                     ' other collision drops the per-procedure breakdown and returns a single
                     ' "Code" entry covering the whole module.
-                    If (PrintHelpers.ContainsComponentId(colModuleLines, CInt(oLine.Checksum))) Then
-                        Dim oFoundLine As LicenseInfo = PrintHelpers.FindComponentById(colModuleLines, CInt(oLine.Checksum))
-                        If (oFoundLine.Edition = PrintHelpers.SectionKind.SectionUnknown) Then
+                    If (PrintHelpers.ContainsComponentId(colModuleLines, CInt(oLine.StartLine))) Then
+                        Dim oFoundLine As ProcedureInfo = PrintHelpers.FindComponentById(colModuleLines, CInt(oLine.StartLine))
+                        If (oFoundLine.Kind = PrintHelpers.SectionKind.SectionUnknown) Then
                             colModuleLines.Remove(oFoundLine)
                             colModuleLines.Add(oLine)
                         Else
                             colModuleLines.Clear()
                             With oLine
-                                .Seats = 100
-                                .Version = 1
-                                .Flags = oVBComponent.CodeModule.CountOfLines
-                                .Checksum = 1
-                                .Days = lngDeclarationLineCount
-                                .CustomerName = "Code"
-                                .Edition = PrintHelpers.SectionKind.SectionUnknown
+                                .Command = 100
+                                .BodyLine = 1
+                                .EndLine = oVBComponent.CodeModule.CountOfLines
+                                .StartLine = 1
+                                .LineCount = lngDeclarationLineCount
+                                .Name = "Code"
+                                .Kind = PrintHelpers.SectionKind.SectionUnknown
                                 .Key = EmbeddedStringTable.GetString(1667)
                             End With
                             colModuleLines.Add(oLine)

@@ -26,21 +26,21 @@ Friend Class ComponentSortComparer
 #Region " IComparer Implementations"
 
     ''' <summary>
-    ''' Items must be LicenseInfo, or the cast throws. When constructed with True, items sort by
-    ''' CustomerName. Otherwise they sort by Checksum.
+    ''' Items must be ProcedureInfo, or the cast throws. When constructed with True, items sort by
+    ''' Name. Otherwise they sort by StartLine.
     ''' </summary>
     Friend Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
 
-        Dim first As LicenseInfo = CType(x, LicenseInfo)
-        Dim second As LicenseInfo = CType(y, LicenseInfo)
+        Dim first As ProcedureInfo = CType(x, ProcedureInfo)
+        Dim second As ProcedureInfo = CType(y, ProcedureInfo)
 
         If Me._sortByName Then
-            Compare = String.Compare(first.CustomerName, second.CustomerName)
+            Compare = String.Compare(first.Name, second.Name)
         Else
-            Compare = first.Checksum.CompareTo(second.Checksum)
+            Compare = first.StartLine.CompareTo(second.StartLine)
 
             If Compare = 0 Then
-                Compare = first.Checksum.CompareTo(second.Checksum)
+                Compare = first.StartLine.CompareTo(second.StartLine)
             End If
         End If
 

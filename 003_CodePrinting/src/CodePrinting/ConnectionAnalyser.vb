@@ -87,16 +87,16 @@ Friend Class ConnectionAnalyser
     End Sub
 
     ''' <summary>
-    ''' Matches an entry whose Version or Checksum equals the line number, ignoring entries whose
-    ''' CustomerName is GetString(52). Under Option Compare Text that test ignores case.
+    ''' Matches an entry whose BodyLine or StartLine equals the line number, ignoring entries whose
+    ''' Name is GetString(52). Under Option Compare Text that test ignores case.
     ''' </summary>
     Private Function ContainsComponentId(lstLines As System.Collections.ArrayList, _
                                          intPhysicalLineNo As Integer) As Boolean
-        Dim oLine As LicenseInfo
+        Dim oLine As ProcedureInfo
         Dim flgFound As Boolean = False
         For Each oLine In lstLines
-            If (intPhysicalLineNo = oLine.Version Or intPhysicalLineNo = oLine.Checksum) _
-                And (oLine.CustomerName <> EmbeddedStringTable.GetString(52)) Then
+            If (intPhysicalLineNo = oLine.BodyLine Or intPhysicalLineNo = oLine.StartLine) _
+                And (oLine.Name <> EmbeddedStringTable.GetString(52)) Then
                 flgFound = True
                 Exit For
             End If
@@ -106,16 +106,16 @@ Friend Class ConnectionAnalyser
     End Function
 
     ''' <summary>
-    ''' Matches on Version or Checksum, as ContainsComponentId does, so it returns the entry that
+    ''' Matches on BodyLine or StartLine, as ContainsComponentId does, so it returns the entry that
     ''' ContainsComponentId found.
     ''' </summary>
     Private Function FindComponentById(lstLines As System.Collections.ArrayList, _
-                                       intPhysicalLineNo As Integer) As LicenseInfo
-        Dim oLine As LicenseInfo = Nothing
+                                       intPhysicalLineNo As Integer) As ProcedureInfo
+        Dim oLine As ProcedureInfo = Nothing
         Dim flgFound As Boolean = False
         For Each oLine In lstLines
-            If (intPhysicalLineNo = oLine.Version Or intPhysicalLineNo = oLine.Checksum) _
-                And (oLine.CustomerName <> EmbeddedStringTable.GetString(52)) Then
+            If (intPhysicalLineNo = oLine.BodyLine Or intPhysicalLineNo = oLine.StartLine) _
+                And (oLine.Name <> EmbeddedStringTable.GetString(52)) Then
                 flgFound = True
 
                 Exit For
@@ -144,7 +144,7 @@ Friend Class ConnectionAnalyser
         ' Works on a shallow copy, so the skips and removals below never shorten the caller's
         ' list. The entries themselves are shared.
         Dim lstLinesClone As System.Collections.ArrayList = CType(lstLines.Clone, System.Collections.ArrayList)
-        Dim oLine As LicenseInfo
+        Dim oLine As ProcedureInfo
 
         Try
 
@@ -156,7 +156,7 @@ Friend Class ConnectionAnalyser
 
             If Not lstExcludeLineTypes Is Nothing Then
                 ' Despite its name, this is True when the exclude list has an entry for this
-                ' physical line (by Version or Checksum). It stays False when the list is Nothing.
+                ' physical line (by BodyLine or StartLine). It stays False when the list is Nothing.
                 flgExcludeLineTypesIsEmpty = ContainsComponentId(lstExcludeLineTypes, lngPhysicalLineNo)
             End If
 
@@ -205,16 +205,16 @@ Friend Class ConnectionAnalyser
                                 If flgExcludeLineTypesIsEmpty Then
                                     oLine = FindComponentById(lstExcludeLineTypes, lngPhysicalLineNo)
                                     ' No token is pushed when the entry is SectionNone and its
-                                    ' Version has no entry of its own. For SectionOne to
-                                    ' SectionThree, none is pushed either while Flags is below
-                                    ' Version.
-                                    If oLine.Edition = PrintHelpers.SectionKind.SectionNone _
-                                        And Not ContainsComponentId(lstExcludeLineTypes, CInt(oLine.Version)) Then
+                                    ' BodyLine has no entry of its own. For SectionOne to
+                                    ' SectionThree, none is pushed either while EndLine is below
+                                    ' BodyLine.
+                                    If oLine.Kind = PrintHelpers.SectionKind.SectionNone _
+                                        And Not ContainsComponentId(lstExcludeLineTypes, CInt(oLine.BodyLine)) Then
                                         ' Do nothing
-                                    ElseIf Not ((oLine.Edition = PrintHelpers.SectionKind.SectionThree _
-                                            Or oLine.Edition = PrintHelpers.SectionKind.SectionTwo _
-                                            Or oLine.Edition = PrintHelpers.SectionKind.SectionOne) _
-                                            And oLine.Flags < oLine.Version) Then
+                                    ElseIf Not ((oLine.Kind = PrintHelpers.SectionKind.SectionThree _
+                                            Or oLine.Kind = PrintHelpers.SectionKind.SectionTwo _
+                                            Or oLine.Kind = PrintHelpers.SectionKind.SectionOne) _
+                                            And oLine.EndLine < oLine.BodyLine) Then
 
                                         Call PushToken(strAlternativeType, _
                                                        True, _

@@ -237,15 +237,15 @@ Namespace CodePrinting
         End Enum
     End Class
 
-    Friend Class LicenseInfo
-        Friend CustomerName As String
-        Friend Edition As PrintHelpers.SectionKind
+    Friend Class ProcedureInfo
+        Friend Name As String
+        Friend Kind As PrintHelpers.SectionKind
         Friend Key As String
-        Friend Seats As Long
-        Friend Days As Long
-        Friend Checksum As Long
-        Friend Flags As Long
-        Friend Version As Long
+        Friend Command As Long
+        Friend LineCount As Long
+        Friend StartLine As Long
+        Friend EndLine As Long
+        Friend BodyLine As Long
     End Class
 
 End Namespace

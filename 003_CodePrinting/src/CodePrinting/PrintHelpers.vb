@@ -293,13 +293,13 @@ Module PrintHelpers
     End Function
 
     ''' <summary>
-    ''' Returns a Boolean boxed as Object and matches on Checksum. Every item must be a LicenseInfo,
+    ''' Returns a Boolean boxed as Object and matches on StartLine. Every item must be a ProcedureInfo,
     ''' because For Each casts each item and throws on any other type.
     ''' </summary>
     Friend Function ContainsComponentId(items As ArrayList, id As Integer) As Object
         Dim found As Boolean = False
-        For Each item As LicenseInfo In items
-            If item.Checksum = id Then
+        For Each item As ProcedureInfo In items
+            If item.StartLine = id Then
                 found = True
                 Exit For
             End If
@@ -308,13 +308,13 @@ Module PrintHelpers
     End Function
 
     ''' <summary>
-    ''' Returns the first item whose Checksum equals id, or Nothing if none does.
+    ''' Returns the first item whose StartLine equals id, or Nothing if none does.
     ''' </summary>
-    Friend Function FindComponentById(items As ArrayList, id As Integer) As LicenseInfo
+    Friend Function FindComponentById(items As ArrayList, id As Integer) As ProcedureInfo
         Dim found As Boolean = False
-        Dim item As LicenseInfo = Nothing
+        Dim item As ProcedureInfo = Nothing
         For Each item In items
-            If item.Checksum = id Then
+            If item.StartLine = id Then
                 found = True
                 Exit For
             End If
@@ -1169,7 +1169,7 @@ Module PrintHelpers
         Public IsSelected As Boolean
         Public Kind As ItemLevel
         Public Caption As String
-        Public License As LicenseInfo
+        Public Procedure As ProcedureInfo
         Public Component As VBComponent
         Public Project As VBProject
         Public Item As Object

@@ -95,11 +95,11 @@ Class TocBuilder
 
                     Case Else
                         If request.Kind = PrintHelpers.ItemLevel.LevelFour Then
-                            Dim license = request.License
+                            Dim procedureInfo = request.Procedure
 
                             ' The group name is added to the caption for every key except this one
                             ' string.
-                            If license.Key <> EmbeddedStringTable.GetString(1667) Then
+                            If procedureInfo.Key <> EmbeddedStringTable.GetString(1667) Then
                                 caption.Append(EmbeddedStringTable.GetString(20839))
                                 caption.Append(request.GroupName)
                                 caption.Append(EmbeddedStringTable.GetString(20844))
