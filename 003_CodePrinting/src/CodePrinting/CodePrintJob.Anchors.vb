@@ -75,7 +75,7 @@ Partial Friend Class CodePrintJob
 
             ' The first lookup only decides whether to go on. The node that gets anchored is the
             ' one matching this second name, built from customer and edition.
-            nodeName = CStr(PrintHelpers.LogComponentStatus(project, component, info.Name, info.Kind))
+            nodeName = CStr(PrintHelpers.FormatMemberName(project, component, info.Name, info.Kind))
 
             node = FindNodeByName(_leftTreeview.RootNode, nodeName)
             If Not node Is Nothing Then

@@ -65,7 +65,7 @@ Partial Friend Class CodePrintJob
 
         Dim p_sProcedureCode As String
 
-        Dim l_sProjectName As String = CStr(PrintHelpers.LogComponentStatus(VBProj, VBComp, procInfo.Name, procInfo.Kind))
+        Dim l_sProjectName As String = CStr(PrintHelpers.FormatMemberName(VBProj, VBComp, procInfo.Name, procInfo.Kind))
 
         Dim l_TreeNode As BelveNex.Controls.TreeNode = m_winSolutionExplorer.FindNodeByName(_leftTreeview.RootNode, l_sProjectName)
 

@@ -305,7 +305,7 @@ Partial Friend Class CodePrintJob : Implements IDisposable
                                         m_winSolutionExplorer.InitSolutionExplorerAddSelectionModule()
 
 
-                                        Dim nameModul As String = CStr(PrintHelpers.LogComponentStatus( _
+                                        Dim nameModul As String = CStr(PrintHelpers.FormatMemberName( _
                                              PrintHelpers.VbeInstance.ActiveVBProject, PrintHelpers.VbeInstance.SelectedVBComponent, sProcedureName, section))
                                         Dim ps As BelveNex.Controls.TreeNode = m_winSolutionExplorer.FindNodeByName(_leftTreeview.RootNode, nameModul)
 

@@ -939,9 +939,9 @@ Module PrintHelpers
         Return String.Format(EmbeddedStringTable.GetString(23599), FormatComponentPath(project, component), component.Name)
     End Function
 
-    Friend Function LogComponentStatus(project As VBProject, component As VBComponent, status As String, section As SectionKind) As Object
+    Friend Function FormatMemberName(project As VBProject, component As VBComponent, memberName As String, section As SectionKind) As Object
         ' The SectionKind argument is written as its member name, not its number.
-        Dim message As String = String.Format(EmbeddedStringTable.GetString(23614), FormatComponentName(project, component), status, section)
+        Dim message As String = String.Format(EmbeddedStringTable.GetString(23614), FormatComponentName(project, component), memberName, section)
         Console.WriteLine(message)
         Return message
     End Function
