@@ -232,8 +232,8 @@ Friend Partial Class CodePrintJob
                     ' overlap. A SectionUnknown placeholder is replaced by the real entry. Any
                     ' other collision drops the per-procedure breakdown and returns a single
                     ' "Code" entry covering the whole module.
-                    If (PrintHelpers.ContainsComponentId(colModuleLines, CInt(oLine.StartLine))) Then
-                        Dim oFoundLine As ProcedureInfo = PrintHelpers.FindComponentById(colModuleLines, CInt(oLine.StartLine))
+                    If (PrintHelpers.ContainsStartLine(colModuleLines, CInt(oLine.StartLine))) Then
+                        Dim oFoundLine As ProcedureInfo = PrintHelpers.FindByStartLine(colModuleLines, CInt(oLine.StartLine))
                         If (oFoundLine.Kind = PrintHelpers.SectionKind.SectionUnknown) Then
                             colModuleLines.Remove(oFoundLine)
                             colModuleLines.Add(oLine)

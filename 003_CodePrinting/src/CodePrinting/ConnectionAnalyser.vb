@@ -90,7 +90,7 @@ Friend Class ConnectionAnalyser
     ''' Matches an entry whose BodyLine or StartLine equals the line number, ignoring entries whose
     ''' Name is GetString(52). Under Option Compare Text that test ignores case.
     ''' </summary>
-    Private Function ContainsComponentId(lstLines As System.Collections.ArrayList, _
+    Private Function ContainsLine(lstLines As System.Collections.ArrayList, _
                                          intPhysicalLineNo As Integer) As Boolean
         Dim oLine As ProcedureInfo
         Dim flgFound As Boolean = False
@@ -102,14 +102,14 @@ Friend Class ConnectionAnalyser
             End If
         Next oLine
 
-        ContainsComponentId = flgFound
+        ContainsLine = flgFound
     End Function
 
     ''' <summary>
-    ''' Matches on BodyLine or StartLine, as ContainsComponentId does, so it returns the entry that
-    ''' ContainsComponentId found.
+    ''' Matches on BodyLine or StartLine, as ContainsLine does, so it returns the entry that
+    ''' ContainsLine found.
     ''' </summary>
-    Private Function FindComponentById(lstLines As System.Collections.ArrayList, _
+    Private Function FindByLine(lstLines As System.Collections.ArrayList, _
                                        intPhysicalLineNo As Integer) As ProcedureInfo
         Dim oLine As ProcedureInfo = Nothing
         Dim flgFound As Boolean = False
@@ -121,7 +121,7 @@ Friend Class ConnectionAnalyser
                 Exit For
             End If
         Next oLine
-        FindComponentById = oLine
+        FindByLine = oLine
     End Function
 
 
@@ -157,7 +157,7 @@ Friend Class ConnectionAnalyser
             If Not lstExcludeLineTypes Is Nothing Then
                 ' Despite its name, this is True when the exclude list has an entry for this
                 ' physical line (by BodyLine or StartLine). It stays False when the list is Nothing.
-                flgExcludeLineTypesIsEmpty = ContainsComponentId(lstExcludeLineTypes, lngPhysicalLineNo)
+                flgExcludeLineTypesIsEmpty = ContainsLine(lstExcludeLineTypes, lngPhysicalLineNo)
             End If
 
             SkipWhitespace(lstLinesClone)
@@ -203,13 +203,13 @@ Friend Class ConnectionAnalyser
                                 ' Do nothing
                             Else
                                 If flgExcludeLineTypesIsEmpty Then
-                                    oLine = FindComponentById(lstExcludeLineTypes, lngPhysicalLineNo)
+                                    oLine = FindByLine(lstExcludeLineTypes, lngPhysicalLineNo)
                                     ' No token is pushed when the entry is SectionNone and its
                                     ' BodyLine has no entry of its own. For SectionOne to
                                     ' SectionThree, none is pushed either while EndLine is below
                                     ' BodyLine.
                                     If oLine.Kind = PrintHelpers.SectionKind.SectionNone _
-                                        And Not ContainsComponentId(lstExcludeLineTypes, CInt(oLine.BodyLine)) Then
+                                        And Not ContainsLine(lstExcludeLineTypes, CInt(oLine.BodyLine)) Then
                                         ' Do nothing
                                     ElseIf Not ((oLine.Kind = PrintHelpers.SectionKind.SectionThree _
                                             Or oLine.Kind = PrintHelpers.SectionKind.SectionTwo _

@@ -296,7 +296,7 @@ Module PrintHelpers
     ''' Returns a Boolean boxed as Object and matches on StartLine. Every item must be a ProcedureInfo,
     ''' because For Each casts each item and throws on any other type.
     ''' </summary>
-    Friend Function ContainsComponentId(items As ArrayList, id As Integer) As Object
+    Friend Function ContainsStartLine(items As ArrayList, id As Integer) As Object
         Dim found As Boolean = False
         For Each item As ProcedureInfo In items
             If item.StartLine = id Then
@@ -310,7 +310,7 @@ Module PrintHelpers
     ''' <summary>
     ''' Returns the first item whose StartLine equals id, or Nothing if none does.
     ''' </summary>
-    Friend Function FindComponentById(items As ArrayList, id As Integer) As ProcedureInfo
+    Friend Function FindByStartLine(items As ArrayList, id As Integer) As ProcedureInfo
         Dim found As Boolean = False
         Dim item As ProcedureInfo = Nothing
         For Each item In items
